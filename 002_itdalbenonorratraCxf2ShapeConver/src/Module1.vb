@@ -55,9 +55,9 @@ Module Module1
         Dim m_strAppPath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
 
         ' The path is the assembly directory plus \conf\. An executable in C:\App gives
-        ' C:\App\conf\Cxf2ShapeConverter.log4net. With no backslash in the location, LastIndexOf
-        ' returns -1 and Substring throws, outside the Try in Main.
-        logger = talsatorLog.configureLogger(m_strAppPath.Substring(0, m_strAppPath.LastIndexOf("\")) & "\conf\" & "Cxf2ShapeConverter.log4net", "CxfNorlebexConverter")
+        ' C:\App\conf\Cxf2ShapeConverter.log4net. The location is split at the system's own
+        ' directory separator.
+        logger = talsatorLog.configureLogger(m_strAppPath.Substring(0, m_strAppPath.LastIndexOf(IO.Path.DirectorySeparatorChar)) & "\conf\" & "Cxf2ShapeConverter.log4net", "CxfNorlebexConverter")
 
     End Sub
     Private Sub Cancella4net()

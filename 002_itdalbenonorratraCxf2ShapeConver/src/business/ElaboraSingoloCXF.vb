@@ -34,17 +34,16 @@ Namespace business
 
                 DatiCXF = New objects.InfoCXF
 
-                ' The file name is the text after the last backslash. With no backslash,
-                ' LastIndexOf gives -1, so the whole path is used. A non-Cassini system always
-                ' gets area "U".
-                Dim NomeArea As String = DeterminoAreaOmogeneaPerCxf(pathcxf.Substring(pathcxf.LastIndexOf("\") + 1), sistema, DatiAreeOmog)
+                ' The file name is the text after the last directory separator. A non-Cassini
+                ' system always gets area "U".
+                Dim NomeArea As String = DeterminoAreaOmogeneaPerCxf(pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1), sistema, DatiAreeOmog)
 
                 ' ListDictionary returns Nothing for a missing key, so DatShape can be Nothing. A
                 ' Nothing area name makes the lookup throw, and the catch below returns Nothing.
                 DatiCXF.DatShape = datiInput.ListeShape.Item(NomeArea)
 
                 DatiCXF.QuadroUnione = False
-                DatiCXF.NomeFile = pathcxf.Substring(pathcxf.LastIndexOf("\") + 1)
+                DatiCXF.NomeFile = pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
 
                 '********LETTURA FILE SUP************
                 DatiCXF.dataGeneraz = LetturaSup(pathcxf)
@@ -59,7 +58,7 @@ Namespace business
                 If CreaCXF_new = True And sistema <> talsatorEnums.TipoSistemaRiferimento.eCassini Then
                     ' The converted copy is made only for non-Cassini systems. The FileClose below
                     ' uses the same condition, so keep the two in step.
-                    fileC_GB = GeneraCXFGBvuoto(datiInput.PathDirCXFnew, pathcxf.Substring(pathcxf.LastIndexOf("\") + 1).Trim)
+                    fileC_GB = GeneraCXFGBvuoto(datiInput.PathDirCXFnew, pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1).Trim)
                 Else
                     fileC_GB = 0
                 End If
@@ -74,7 +73,7 @@ Namespace business
                 ElseIf sistema <> talsatorEnums.TipoSistemaRiferimento.eCassini Then
 
                     '*******ANALISI QU GIÀ GB**********
-                    OriginePerConversione(pathcxf.Substring(pathcxf.LastIndexOf("\") + 1), sistema)
+                    OriginePerConversione(pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1), sistema)
                     ' Without a union sheet, an origin or an already converted map, the file
                     ' cannot be converted and is abandoned.
                     If DatiCXF.QuadroUnione = False And DatiCXF.Origine Is Nothing And Not DatiCXF.MappaGiàGB Then
@@ -269,6 +268,25 @@ Namespace business
             Finally
                 Lettura = Nothing
                 dsh = Nothing
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Appends riga to the CSV report at path. A new file first gets the header of
+        ''' GestioneFileReport.preparoCsv; a Nothing riga adds no line.
+        ''' </summary>
+        Private Sub ScriviCSV(ByVal path As String, ByVal riga As String)
+            Dim nuovo As Boolean = Not File.Exists(path)
+            Dim fileCsv As Integer = FreeFile()
+            FileOpen(fileCsv, path, OpenMode.Append)
+            Try
+                If nuovo Then
+                    Dim report As New GestioneFileReport
+                    report.preparoCsv(fileCsv)
+                End If
+                If riga IsNot Nothing Then PrintLine(fileCsv, riga)
+            Finally
+                FileClose(fileCsv)
             End Try
         End Sub
 

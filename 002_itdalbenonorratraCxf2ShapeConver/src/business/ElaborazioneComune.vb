@@ -240,7 +240,7 @@ Public Class ElaborazioneComune
             ' the previous ones. If the call throws, DatiPerAgg keeps its value from before the
             ' call.
             ElaboracxfSing.setDatiComune(DatiPerAgg)
-            InfoCxf = ElaboracxfSing.ElaboraCXF(pathcxf, CreaCXFGB, sistema, datiareeOmog)
+            InfoCxf = ElaboracxfSing.ElaboraSingoloCXF(pathcxf, CreaCXFGB, sistema, datiareeOmog)
             DatiPerAgg = ElaboracxfSing.GetDatiComune
 
             Return InfoCxf

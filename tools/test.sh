@@ -1,0 +1,22 @@
+#!/usr/bin/env bash
+# Builds everything and runs all tests under Mono (MONO_IOMAP=all, on an X display: Xvfb when none is set).
+set -e
+top=$(cd "$(dirname "$0")/.." && pwd)
+cd "$top"
+export MONO_IOMAP=all
+if [ -z "$DISPLAY" ]; then
+    Xvfb :97 -screen 0 1280x1024x24 >/dev/null 2>&1 &
+    trap 'kill $!' EXIT
+    export DISPLAY=:97
+    sleep 1
+fi
+runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe 2>/dev/null || true)
+status=0
+rm -f tests/*.results.xml
+for proj in tests/*.Tests/*.vbproj; do
+    dotnet build -nologo -v q "$proj"
+    name=$(basename "$proj" .vbproj)
+    [ -n "$runner" ] || runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
+    mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noappdomain -xml "tests/$name.results.xml" || status=1
+done
+exit $status
