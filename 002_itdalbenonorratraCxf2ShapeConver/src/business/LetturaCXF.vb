@@ -2606,6 +2606,7 @@ Public Class LetturaCXF
             libretto.Tratto = TrattoLib
             libretto.N_VerticiLib = numVertLib
             libretto.CoordVerticiLib = Cordinate
+            libretto.scrivere = statoFunzione
             Return libretto
 
         Catch ex As Exception

@@ -267,15 +267,15 @@ Public Class ScritturaBordo
 
                             If sezcens = "_" Then
                                 If cod_comune = "00" Then
-                                    ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), num_foglio)
+                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), num_foglio)
                                 Else
-                                    ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), num_foglio & cod_comune)
+                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), num_foglio & cod_comune)
                                 End If
                             Else
                                 If cod_comune = "00" Then
-                                    ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio)
+                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio)
                                 Else
-                                    ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_comune)
+                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_comune)
                                 End If
                             End If
                             ' IDMAPPA takes the value set by the polygon step above. If that step
@@ -637,7 +637,7 @@ Public Class ScritturaBordo
                         End Try
 
 
-                        rett_txt.numRecord = infotestoA.maxID
+                        rett_txt.numRecord = InfoTesto.maxID
                         listRett.Add("GC_TESTOSTRADA", rett_txt)
 
                     End If
@@ -677,10 +677,6 @@ Public Class ScritturaBordo
 
                         rett_lin.numRecord = Infolinecol.maxID
                         listRett.Add("GC_LINEACOLLSTRADA", rett_lin)
-
-
-                        rett_lin.numRecord = Infolinecol.maxID
-                        listRett.Add("GC_LINEACOLLFOGLIO", rett_lin)
 
 
                     End If
@@ -1049,7 +1045,7 @@ Public Class ScritturaBordo
             End If
 
             nome_edificio_Feat = nome_edificio_Cod_b.Substring(nome_edificio_Cod_b.Length - 1)
-            If Asc(nome_edificio_Feat) <= 48 And Asc(nome_edificio_Feat) >= 57 Then
+            If Asc(nome_edificio_Feat) >= 48 And Asc(nome_edificio_Feat) <= 57 Then
                 idecav = nome_edificio_Feat
             Else
                 idecav = ""
@@ -1188,7 +1184,7 @@ Public Class ScritturaBordo
                 edificio = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000")
 
 
-                rett_geom.numRecord = edificio
+                rett_geom.numRecord = infoPoligono.maxID
                 listRett.Add("GC_EDIFICIO", rett_geom)
             End If
             ' The label always goes to GC_TESTOEDIFICIOAT, and also to GC_TESTOEDIFICIO when
@@ -1384,7 +1380,7 @@ Public Class ScritturaBordo
 
             If InStr(bordo.Cod_Bordo, "NLL") = 0 Then 'se il comune è senza il codice della particella non assegno l'esponente.
 
-                If Asc(esponente) <= 48 And Asc(esponente) >= 57 Then
+                If Asc(esponente) >= 48 And Asc(esponente) <= 57 Then
                     comune = esponente
                 Else
                     comune = ""
@@ -1616,12 +1612,12 @@ Public Class ScritturaBordo
                         ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nparticella, "000000"))
                         If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
 
-                            ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "EST_INT"), "E")
+                            ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "EST_INT"), "E")
                         Else
 
-                            ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "EST_INT"), "I")
+                            ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "EST_INT"), "I")
                         End If
-                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "IDPARTIC"), num_quadro)
+                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "IDPARTIC"), num_quadro)
 
                         rett_txt.numRecord = infotesto.maxID
                         listRett.Add("GC_TESTOPARTICELLA", rett_txt)
@@ -1632,7 +1628,7 @@ Public Class ScritturaBordo
             ' This leader line is outside the ScrivereText block. It is written whenever the label
             ' point differs from the inner point.
             If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
-                datiCXF.nlineacolledificio = datiCXF.nlineacolledificio + 1
+                datiCXF.Nlineacollparticella = datiCXF.Nlineacollparticella + 1
                 datiCXF.DatShape("GC_LINEACOLLPARTICELLA").maxID = datiCXF.DatShape("GC_LINEACOLLPARTICELLA").maxID + 1
                 infolinecol = DirectCast(datiCXF.DatShape("GC_LINEACOLLPARTICELLA"), InfoShape)
                 If Clasgeom.CostruisciLineaColl(infolinecol, bordo) Then

@@ -94,6 +94,7 @@ Public Class ScritturaTesto
 
             Else
                 datiCXF.DatShape("GC_CENTPARTRASTER").maxID = datiCXF.DatShape("GC_CENTPARTRASTER").maxID + 1
+                datiCXF.NcentroideParticRaster = datiCXF.NcentroideParticRaster + 1
                 mygeometria = datiCXF.DatShape("GC_CENTPARTRASTER")
                 If Clasgeom.CostruisciTestoPuntiforme(testo.coord_testo, mygeometria) Then
                     DbfCentPartRaster(mygeometria, testo)

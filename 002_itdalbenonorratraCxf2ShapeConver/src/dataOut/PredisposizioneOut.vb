@@ -20,19 +20,19 @@ Public Class PredisposizioneOut
       'crea cartella di output
       pathMadre = oCartelle.creaCartellaOutputData(pathOut)
 
-      ' ArrayList.Contains compares boxed values, so the list must hold TipoSistemaRiferimento
-      ' values rather than plain integers.
-      If sistemiRif.Contains(TipoSistemaRiferimento.eCassini) Then
+      ' ArrayList.Contains compares boxed values and the settings controller stores the systems
+      ' as Integers, so the enum goes through CInt.
+      If sistemiRif.Contains(CInt(TipoSistemaRiferimento.eCassini)) Then
         paths.PathDirCS = oCartelle.CreaCartella(pathMadre & "\" & "CS")
         oCartelle.CreaCartella(paths.PathDirCS & "\" & "DATI")
         oCartelle.CreaCartella(paths.PathDirCS & "\" & "INFO")
       End If
-      If sistemiRif.Contains(TipoSistemaRiferimento.eGaussBoaga) Then
+      If sistemiRif.Contains(CInt(TipoSistemaRiferimento.eGaussBoaga)) Then
         paths.PathDirGB = oCartelle.CreaCartella(pathMadre & "\" & "GB")
         oCartelle.CreaCartella(paths.PathDirGB & "\" & "DATI")
         oCartelle.CreaCartella(paths.PathDirGB & "\" & "INFO")
       End If
-      If sistemiRif.Contains(TipoSistemaRiferimento.eWGS84) Then
+      If sistemiRif.Contains(CInt(TipoSistemaRiferimento.eWGS84)) Then
         paths.PathDirWG = oCartelle.CreaCartella(pathMadre & "\" & "WG")
         oCartelle.CreaCartella(paths.PathDirWG & "\" & "DATI")
         oCartelle.CreaCartella(paths.PathDirWG & "\" & "INFO")

@@ -208,8 +208,8 @@ Public Class GeneraGeomShp
     ''' crea la geometria lineare usando la libreria MapTools
     ''' </summary>
     Public Function CostruisciRiferimRaster(ByVal datiShape As InfoShape, ByVal Coord_Polig(,) As Double) As Boolean
-        ' num is UBound without + 1, so the last row is not copied. Rows 0..5 give 5 vertices.
-        Dim num As Long = UBound(Coord_Polig)
+        ' num is the row count: rows 0..4 give the 5 vertices of the closed rectangle.
+        Dim num As Long = UBound(Coord_Polig) + 1
         Dim xPoint(num - 1) As Double
         Dim yPoint(num - 1) As Double
         Dim Oggetto As IntPtr
@@ -223,6 +223,7 @@ Public Class GeneraGeomShp
             Oggetto = ShapeLib.SHPCreateSimpleObject(ShapeLib.ShapeType.Polygon, 5, xPoint, yPoint, Nothing) 'Creo forma
             ShapeLib.SHPWriteObject(datiShape.FileShp, datiShape.maxID - 1, Oggetto) 'Scrivo forma
             ShapeLib.SHPDestroyObject(Oggetto) 'distruggo forma
+            Return True
         Catch ex As Exception
             logger.Error("Errore nella costruzione del riferimento raster del file: " & datiShape.PathShp & " (funzione CostruisciRiferimRaster): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: riferimento raster del file: " & datiShape.PathShp & " (funzione CostruisciRiferimRaster)  " & ex.Message)

@@ -417,7 +417,7 @@ Public Class MetodiTrasformaz
                 ri = t / Cos(f0) - N
                 g = Atan(dzb * a / (t * b))
                 f0 = Atan((dzb + Grad_f * b * (Sin(g)) ^ 3) / (t - f * a * (Cos(g)) ^ 3))
-            Loop Until Abs(f0 - r0) > 10 ^ (-12)
+            Loop Until Abs(f0 - r0) < 10 ^ (-12)
             fic = f0
 
             ' A packed degrees.minutes value. The resulting longitude is measured from it.
