@@ -70,7 +70,7 @@ Module Module1
         Dim pathXml As String = System.Reflection.Assembly.GetExecutingAssembly.Location
 
         ' The config file is expected at <exe folder>\conf\CxfNorlebexConverter.log4net.
-        logger = talsatorLog.configureLogger(pathXml.Substring(0, pathXml.LastIndexOf("\")) & "\conf\CxfNorlebexConverter.log4net", "CxfNorlebexConverter")
+        logger = talsatorLog.configureLogger(pathXml.Substring(0, pathXml.LastIndexOf(IO.Path.DirectorySeparatorChar)) & "\conf\CxfNorlebexConverter.log4net", "CxfNorlebexConverter")
     End Sub
     Private Sub Cancella4net()
         Call talsatorLog.CancellaFileLog()

@@ -41,12 +41,12 @@ Namespace business
 
                 DatiCXF = New InfoCXF
 
-                ' LastIndexOf gives -1 when there is no backslash, so +1 keeps the whole string.
-                ' "C:\in\X.CXF" gives "X.CXF".
-                DatiCXF.MdbCXF = DeterminoQualeMdbPerCxf(pathcxf.Substring(pathcxf.LastIndexOf("\") + 1), sistema, DatiAreeOmog)
+                ' The name is the text after the last directory separator: "C:\in\X.CXF" gives
+                ' "X.CXF".
+                DatiCXF.MdbCXF = DeterminoQualeMdbPerCxf(pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1), sistema, DatiAreeOmog)
 
                 DatiCXF.QuadroUnione = False
-                DatiCXF.NomeFile = pathcxf.Substring(pathcxf.LastIndexOf("\") + 1) ' il nome del cxf
+                DatiCXF.NomeFile = pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1) ' il nome del cxf
 
                 DatiCXF.dataGeneraz = LetturaSup(pathcxf)
 
@@ -61,7 +61,7 @@ Namespace business
                 End If
 
                 If CreaCXF_new And Not (sistema = talsatorEnums.TipoSistemaRiferimento.eCassini) Then ' crea il cxf vuoto
-                    fileC_GB = GeneraCXFGBvuoto(datiInput.PathDirCXFnew, pathcxf.Substring(pathcxf.LastIndexOf("\") + 1).Trim)
+                    fileC_GB = GeneraCXFGBvuoto(datiInput.PathDirCXFnew, pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1).Trim)
                 Else
                     ' 0 tells the reader and the early return below that no converted copy is
                     ' being written.
@@ -76,7 +76,7 @@ Namespace business
                 Else
                     ' Cassini files never look up an origin and never get a converted copy.
                     If Not (sistema = talsatorEnums.TipoSistemaRiferimento.eCassini) Then
-                        OriginePerConversione(pathcxf.Substring(pathcxf.LastIndexOf("\") + 1), sistema) ' per SDO solo le magie di GB vengono convertite
+                        OriginePerConversione(pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1), sistema) ' per SDO solo le magie di GB vengono convertite
                         ' A missing origin skips the file only if it is neither a quadro unione
                         ' nor already GB. Both handles are closed here because the Finally block
                         ' only resets the numbers.
@@ -293,6 +293,25 @@ Namespace business
             End Try
         End Sub
 
+        ''' <summary>
+        ''' Appends riga to the CSV report at path. A new file first gets the header of
+        ''' GestioneFileReport.preparoCsv; a Nothing riga adds no line.
+        ''' </summary>
+        Private Sub ScriviCSV(ByVal path As String, ByVal riga As String)
+            Dim nuovo As Boolean = Not File.Exists(path)
+            Dim fileCsv As Integer = FreeFile()
+            FileOpen(fileCsv, path, OpenMode.Append)
+            Try
+                If nuovo Then
+                    Dim report As New GestioneFileReport
+                    report.preparoCsv(fileCsv)
+                End If
+                If riga IsNot Nothing Then PrintLine(fileCsv, riga)
+            Finally
+                FileClose(fileCsv)
+            End Try
+        End Sub
+
         Private Function DeterminoQualeMdbPerCxf(ByVal nomeCxf As String, ByVal SistRif As talsatorEnums.TipoSistemaRiferimento, ByVal DatiAreeOmogenee As ListDictionary) As InfoMDB
             Dim cod As String
 
@@ -356,7 +375,6 @@ Namespace business
                 logger.Error("Errore Determinazione file mdb per : " + nomeCxf + " (funzione DeterminoQualeMdbPerCxf): " + ex.Message + "; " + ex.StackTrace)
                 Return Nothing
             Finally
-                DeterminoQualeMdbPerCxf = Nothing
             End Try
         End Function
     End Class

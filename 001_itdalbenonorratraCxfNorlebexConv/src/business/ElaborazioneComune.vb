@@ -203,7 +203,7 @@ Namespace business
                 singoloCXF.csvComplessivo = csvTotale
                 singoloCXF.log = log
                 singoloCXF.setDatiComune(DatiPerAgg)
-                datiorigcxf = singoloCXF.b(pathcxf, CreaCXFGB, sistema, datiareeOmog)
+                datiorigcxf = singoloCXF.ElaboraSingoloCXF(pathcxf, CreaCXFGB, sistema, datiareeOmog)
                 DatiPerAgg = singoloCXF.GetDatiComune()
                 ' The value to return is taken before Finally runs, so clearing datiorigcxf there
                 ' does not change it.
@@ -312,7 +312,7 @@ Namespace business
                     ' below run pending finalizers. This lets go of the GeoMedia hold on each mdb
                     ' before RiempiCampiADO opens the same files through OLE DB.
                     mdb.warehouse.Close()
-                    Runtime.InteropServices.Marshal.ReleaseComObject(mdb.warehouse)
+                    If Runtime.InteropServices.Marshal.IsComObject(mdb.warehouse) Then Runtime.InteropServices.Marshal.ReleaseComObject(mdb.warehouse)
 
                 Next
                 System.GC.Collect()
@@ -385,7 +385,7 @@ Namespace business
         ''' </summary>
         Private Sub ChiudiGDB(ByVal datab As Intergraph.GeoMedia.PClient.GDatabase)
             datab.Close()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(datab)
+            If System.Runtime.InteropServices.Marshal.IsComObject(datab) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(datab)
         End Sub
 
         Private Sub CreateMetaGeomedia()

@@ -103,20 +103,20 @@ Public Class ScritturaFiduciale
             ' The geometry objects are only needed until they are converted to storage form.
             ' Releasing them here frees the COM references even when an earlier call has thrown.
             If Not geom_PTO Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(geom_PTO)
+                If System.Runtime.InteropServices.Marshal.IsComObject(geom_PTO) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(geom_PTO)
                 geom_PTO = Nothing
             End If
             If Not geom_txt Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(geom_txt)
+                If System.Runtime.InteropServices.Marshal.IsComObject(geom_txt) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(geom_txt)
                 geom_txt = Nothing
             End If
             If Not gmstrg Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(gmstrg)
+                If System.Runtime.InteropServices.Marshal.IsComObject(gmstrg) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(gmstrg)
                 gmstrg = Nothing
             End If
 
             If Not geom_ortPOint Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(geom_ortPOint)
+                If System.Runtime.InteropServices.Marshal.IsComObject(geom_ortPOint) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(geom_ortPOint)
                 geom_ortPOint = Nothing
             End If
 

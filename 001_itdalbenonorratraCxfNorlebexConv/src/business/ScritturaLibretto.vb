@@ -73,12 +73,12 @@ Public Class ScritturaLibretto
         Finally
 
             If Not geom_OBJ Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(geom_OBJ)
+                If System.Runtime.InteropServices.Marshal.IsComObject(geom_OBJ) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(geom_OBJ)
                 geom_OBJ = Nothing
 
             End If
             If Not gmstrg Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(gmstrg)
+                If System.Runtime.InteropServices.Marshal.IsComObject(gmstrg) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(gmstrg)
                 gmstrg = Nothing
             End If
             cCreaGeom = Nothing

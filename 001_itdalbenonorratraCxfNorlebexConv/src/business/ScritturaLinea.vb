@@ -82,11 +82,13 @@ Public Class ScritturaLinea
         Finally
             ' Both COM references are released on success and on failure alike.
             If Not vPLINEGEOM Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(vPLINEGEOM) : vPLINEGEOM = Nothing
+                If System.Runtime.InteropServices.Marshal.IsComObject(vPLINEGEOM) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(vPLINEGEOM)
+                vPLINEGEOM = Nothing
             End If
 
             If Not gssPolyline Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(gssPolyline) : gssPolyline = Nothing
+                If System.Runtime.InteropServices.Marshal.IsComObject(gssPolyline) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(gssPolyline)
+                gssPolyline = Nothing
             End If
 
             objPLINEGEOMFACTORY = Nothing

@@ -83,10 +83,12 @@ Public Class ScritturaRaster
             ' COM references are released on both success and failure, so each element does not
             ' leave its objects to the garbage collector.
             If Not gssPolygon Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(gssPolygon) : gssPolygon = Nothing
+                If System.Runtime.InteropServices.Marshal.IsComObject(gssPolygon) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(gssPolygon)
+                gssPolygon = Nothing
             End If
             If Not vPOLEGEOM Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(vPOLEGEOM) : vPOLEGEOM = Nothing
+                If System.Runtime.InteropServices.Marshal.IsComObject(vPOLEGEOM) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(vPOLEGEOM)
+                vPOLEGEOM = Nothing
             End If
             objPOLEGEOMFACTORY = Nothing
         End Try

@@ -78,11 +78,13 @@ Public Class ScritturaSimbolo
         Finally
             ' Both COM objects are released whether or not the conversion succeeded.
             If Not gssPTOGEOM Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(gssPTOGEOM) : gssPTOGEOM = Nothing
+                If System.Runtime.InteropServices.Marshal.IsComObject(gssPTOGEOM) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(gssPTOGEOM)
+                gssPTOGEOM = Nothing
             End If
 
             If Not vPTOGEOM Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(vPTOGEOM) : vPTOGEOM = Nothing
+                If System.Runtime.InteropServices.Marshal.IsComObject(vPTOGEOM) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(vPTOGEOM)
+                vPTOGEOM = Nothing
             End If
 
             objPuntoGeomFactory = Nothing
@@ -102,10 +104,10 @@ Public Class ScritturaSimbolo
             ' A point's rectangle collapses onto the point itself: item 0 gives both X bounds and
             ' item 1 both Y bounds. Coordinates (10, 20) give Xmin = Xmax = 10 and Ymin = Ymax =
             ' 20.
-            rett_PTO.Xmax = simb.Coord_Punto.Item(0)
-            rett_PTO.Xmin = simb.Coord_Punto.Item(0)
-            rett_PTO.Ymax = simb.Coord_Punto.Item(1)
-            rett_PTO.Ymin = simb.Coord_Punto.Item(1)
+            rett_PTO.Xmax = simb.Coord_Punto(0)
+            rett_PTO.Xmin = simb.Coord_Punto(0)
+            rett_PTO.Ymax = simb.Coord_Punto(1)
+            rett_PTO.Ymin = simb.Coord_Punto(1)
         Catch exd As Exception
             PrintLine(log, "Errore: nel calcolo rettangolo ingombro del simbolo " & simb.Codice & " ;" & exd.Message)
             logger.Error("Errore nel calcolo rettangolo ingombro  dell'elemento simbolo " & simb.Codice & " del file: " & datiCXF.NomeFile & " (funzione CalcolaRettangoliIngombro): " & exd.Message & "; " & exd.StackTrace)

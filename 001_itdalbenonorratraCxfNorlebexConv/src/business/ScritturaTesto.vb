@@ -82,15 +82,15 @@ Public Class ScritturaTesto
             ' COM objects are released on both the success and the error path, so a failed label
             ' does not leave GeoMedia references alive.
             If Not geometriaTesto Is Nothing Then
-                ReleaseComObject(geometriaTesto)
+                If IsComObject(geometriaTesto) Then ReleaseComObject(geometriaTesto)
                 geometriaTesto = Nothing
             End If
             If Not GeoStorageService Is Nothing Then
-                ReleaseComObject(GeoStorageService)
+                If IsComObject(GeoStorageService) Then ReleaseComObject(GeoStorageService)
                 GeoStorageService = Nothing
             End If
             If Not orPunto Is Nothing Then
-                ReleaseComObject(orPunto)
+                If IsComObject(orPunto) Then ReleaseComObject(orPunto)
                 orPunto = Nothing
             End If
             crea_g = Nothing

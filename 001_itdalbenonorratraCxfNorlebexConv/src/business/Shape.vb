@@ -62,12 +62,12 @@ Public Class Shape
             ' so the database and the exporter are not left held open.
             If Not AutoCADConn Is Nothing Then
                 AutoCADConn.Disconnect()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(AutoCADConn)
+                If System.Runtime.InteropServices.Marshal.IsComObject(AutoCADConn) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(AutoCADConn)
                 AutoCADConn = Nothing
             End If
 
             If Not AcadObject Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(AcadObject)
+                If System.Runtime.InteropServices.Marshal.IsComObject(AcadObject) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(AcadObject)
                 AcadObject = Nothing
             End If
             i = Nothing
@@ -255,8 +255,8 @@ Public Class Shape
             logger.Error("Errore nella creazione dello Shape " + NomeTab + " (funzione EseguiExport): " + ex.Message + "; " + ex.StackTrace)
         Finally
             oCon.Disconnect()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ShapeExporter)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oCon)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ShapeExporter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ShapeExporter)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oCon) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oCon)
             ListaFeaFiltro = Nothing
             OutPipe = Nothing
             oCon = Nothing

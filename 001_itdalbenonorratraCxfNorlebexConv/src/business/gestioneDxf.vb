@@ -116,8 +116,8 @@ Public Class gestioneDXF
 
             GeoConnection.Disconnect()
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ObjdxfService)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(GeoConnection)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ObjdxfService) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ObjdxfService)
+            If System.Runtime.InteropServices.Marshal.IsComObject(GeoConnection) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(GeoConnection)
             ' Clearing the references stops the Finally block from releasing the same objects a
             ' second time.
             GeoConnection = Nothing
@@ -134,11 +134,11 @@ Public Class gestioneDXF
         Finally
             ' Live references remain here only when an error happened before the release above.
             If GeoConnection IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(GeoConnection)
+                If System.Runtime.InteropServices.Marshal.IsComObject(GeoConnection) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(GeoConnection)
                 GeoConnection = Nothing
             End If
             If ObjdxfService IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ObjdxfService)
+                If System.Runtime.InteropServices.Marshal.IsComObject(ObjdxfService) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ObjdxfService)
                 ObjdxfService = Nothing
             End If
             pathdxf = vbNullString

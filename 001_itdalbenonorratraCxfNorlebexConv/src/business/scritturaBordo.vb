@@ -148,22 +148,22 @@ Public Class ScritturaBordo
       ' Only the temporary builders are released here. BordoGeom and BordoConIsoleGeom stay alive
       ' for the area calculation.
       If txtG IsNot Nothing Then
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(txtG)
+        If System.Runtime.InteropServices.Marshal.IsComObject(txtG) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(txtG)
         txtG = Nothing
       End If
 
       If linG IsNot Nothing Then
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(linG)
+        If System.Runtime.InteropServices.Marshal.IsComObject(linG) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(linG)
         linG = Nothing
       End If
 
       If txtOrP IsNot Nothing Then
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(txtOrP)
+        If System.Runtime.InteropServices.Marshal.IsComObject(txtOrP) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(txtOrP)
         txtOrP = Nothing
       End If
 
       If gss IsNot Nothing Then
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(gss)
+        If System.Runtime.InteropServices.Marshal.IsComObject(gss) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(gss)
         gss = Nothing
       End If
 
@@ -558,12 +558,12 @@ Public Class ScritturaBordo
       ' Releasing the geometry here, after the records are written, ends the COM lifetime that
       ' PredisponeGeometria started.
       If BordoGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
         BordoGeom = Nothing
       End If
 
       If BordoConIsoleGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoConIsoleGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
         BordoConIsoleGeom = Nothing
       End If
     End Try
@@ -939,12 +939,12 @@ Public Class ScritturaBordo
       recTxtOrAtt = Nothing
 
       If BordoGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
         BordoGeom = Nothing
       End If
 
       If BordoConIsoleGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoConIsoleGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
         BordoConIsoleGeom = Nothing
       End If
     End Try
@@ -1310,12 +1310,12 @@ Public Class ScritturaBordo
       recTxtOrAtt = Nothing
 
       If BordoGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
         BordoGeom = Nothing
       End If
 
       If BordoConIsoleGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoConIsoleGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
         BordoConIsoleGeom = Nothing
       End If
 
@@ -1377,7 +1377,7 @@ Public Class ScritturaBordo
 
       suffisso = mappaleE.Substring(mappaleE.Length - 1)
 
-      If (Asc(suffisso) <= 48 And Asc(suffisso) >= 57) = True Then
+      If (Asc(suffisso) >= 48 And Asc(suffisso) <= 57) = True Then
         contatoreEdif = suffisso
       Else
         contatoreEdif = ""
@@ -1654,12 +1654,12 @@ Public Class ScritturaBordo
       recTxtOrAtt = Nothing
 
       If BordoGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
         BordoGeom = Nothing
       End If
 
       If BordoConIsoleGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoConIsoleGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
         BordoConIsoleGeom = Nothing
       End If
 
@@ -1745,7 +1745,7 @@ Public Class ScritturaBordo
       ' codSub is filled only for codes without "NLL". Otherwise it stays "" and is padded to
       ' "0000" below.
       If (InStr(bordo.Cod_Bordo, "NLL")) = 0 Then
-        If (Asc(a_text) <= 48 And Asc(a_text) >= 57) = True Then
+        If (Asc(a_text) >= 48 And Asc(a_text) <= 57) = True Then
           codSub = a_text
         Else
           codSub = ""
@@ -2101,12 +2101,12 @@ Public Class ScritturaBordo
       recOrPntAtt = Nothing
 
       If BordoGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoGeom)
         BordoGeom = Nothing
       End If
 
       If BordoConIsoleGeom IsNot Nothing Then
-        Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
+        If Runtime.InteropServices.Marshal.IsComObject(BordoConIsoleGeom) Then Runtime.InteropServices.Marshal.ReleaseComObject(BordoConIsoleGeom)
         BordoConIsoleGeom = Nothing
       End If
 
@@ -2147,7 +2147,7 @@ Public Class ScritturaBordo
       ms.Geometry = Geom
       ms.CoordSystem = datiCXF.MdbCXF.SistemaCoord
       Area = ms.Area
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(ms)
+      If System.Runtime.InteropServices.Marshal.IsComObject(ms) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ms)
       ms = Nothing
 
       calcolaAreaGeomedia = Area

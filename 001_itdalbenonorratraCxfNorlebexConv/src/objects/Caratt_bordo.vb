@@ -26,6 +26,7 @@ Namespace objects
         Public NverticiBordo As Long
         Public NverticiIsole() As Long
         Public NverticiIsolaSingola As Long
+        Public NverticiTot As Long
 
 
     End Class

@@ -18,6 +18,68 @@ Public Class CreazioneGDatabase
     Private ListaFeature As Collections.Specialized.ListDictionary
 
     ''' <summary>
+    ''' Creates pathOut\DATI\name.mdb with the coordinate system of pathCsf and the feature classes
+    ''' of the template warehouse Template.mdb in the configuration folder. Returns the path of the
+    ''' new warehouse, closed, or Nothing on failure.
+    ''' </summary>
+    Public Function creaGDB(ByVal name As String, ByVal pathOut As String, ByVal pathCsf As String) As String
+
+        Dim path As String = pathOut & "\DATI\" & name & ".mdb"
+
+        Try
+
+            Dim db As GDatabase = CreaGDatabaseNuovo(path)
+            If db Is Nothing Then Return Nothing
+
+            Dim esito As Boolean = AssocioSistemaCoord(pathCsf, db) AndAlso AggiungiFeature(db, getPathCartellaConfig() & "\Template.mdb") IsNot Nothing
+            db.Close()
+
+            If esito Then Return path
+            Return Nothing
+
+        Catch ex As Exception
+            logger.Error("Errore nella creazione database " + path + " (funzione creaGDB): " + ex.Message + "; " + ex.StackTrace)
+            Return Nothing
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' The feature classes are copied without their metadata: each feature of listaFeature is
+    ''' registered here in the GFeatures table of the warehouse at pathMdb, with its primary
+    ''' geometry field and geometry type, as the template holds them.
+    ''' </summary>
+    Public Sub CreateMeta(ByVal pathMdb As String, ByVal listaFeature As Collections.Specialized.ListDictionary)
+
+        Dim db As GDatabase = Nothing
+        Dim rs As GRecordset
+
+        Try
+
+            db = CType(CreateObject("Access.GDatabase"), GDatabase)
+            db.OpenDatabase(pathMdb)
+            rs = db.OpenRecordset("GFeatures")
+
+            For Each feature As InfoFeature In listaFeature.Values
+                rs.AddNew()
+                rs.GFields("FeatureName").Value = feature.FeatureName
+                rs.GFields("PrimaryGeometryFieldName").Value = feature.GeometryName
+                rs.GFields("GeometryType").Value = feature.GeometryType
+                rs.Update()
+            Next
+
+            rs.Close()
+
+        Catch ex As Exception
+            logger.Error("Errore nella registrazione delle feature in " + pathMdb + " (funzione CreateMeta): " + ex.Message + "; " + ex.StackTrace)
+        Finally
+            If db IsNot Nothing Then db.Close()
+            rs = Nothing
+        End Try
+
+    End Sub
+
+    ''' <summary>
     ''' Returns the opened database, or Nothing if creating or opening it fails.
     ''' </summary>
     Private Function CreaGDatabaseNuovo(ByVal path As String) As GDatabase
