@@ -11,22 +11,30 @@ Public Class Esecuzione
     Public ReadOnly Uscita As String
 
     Public Sub New()
+        Uscita = Esegui(CartellaCampioni, True)
+    End Sub
+
+    ''' <summary>
+    ''' Saves the settings and runs Elaborazione.Elabora on cartellaCxf: every system with DXF,
+    ''' SHAPE and "CXF convertiti", or Cassini-Soldner alone. Returns the dated output folder.
+    ''' </summary>
+    Shared Function Esegui(cartellaCxf As String, tutto As Boolean) As String
         AvviaLog()
         Dim cartellaOut = Path.Combine(Path.GetTempPath(), "norlebex-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(cartellaOut)
-        Impostazioni.PathCXF = CartellaCampioni
+        Impostazioni.PathCXF = cartellaCxf
         Impostazioni.PathOUT = cartellaOut
         Impostazioni.CassiniSoldner = True
-        Impostazioni.GaussBoaga = True
-        Impostazioni.UTMETRF2000 = True
-        Impostazioni.DXF = True
-        Impostazioni.SHAPE = True
-        Impostazioni.CXF_convertiti = True
+        Impostazioni.GaussBoaga = tutto
+        Impostazioni.UTMETRF2000 = tutto
+        Impostazioni.DXF = tutto
+        Impostazioni.SHAPE = tutto
+        Impostazioni.CXF_convertiti = tutto
         Impostazioni.DataScarico = New Date(2011, 3, 1)
         Dim input = New dataInput.recuperoInfoInput().CaricaInfoInput()
         ChiudendoFinestreModali(Sub() Assert.True(New business.Elaborazione(input).Elabora()))
-        Uscita = Directory.GetDirectories(cartellaOut).Single()
-    End Sub
+        Return Directory.GetDirectories(cartellaOut).Single()
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(Path.GetDirectoryName(Uscita), True)

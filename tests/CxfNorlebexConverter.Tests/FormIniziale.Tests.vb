@@ -29,7 +29,7 @@ Public Class FormInizialeTests
         Dim input = New dataInput.recuperoInfoInput().CaricaInfoInput()
         Assert.Equal("/dati/cxf", input.PathDirCXF)
         Assert.Equal("/dati/out", input.PathDirOut)
-        Assert.Equal(New TipoSistemaRiferimento() {TipoSistemaRiferimento.eCassini, TipoSistemaRiferimento.eWGS84}, input.SistemiRif)
+        Assert.Equal({CInt(TipoSistemaRiferimento.eCassini), CInt(TipoSistemaRiferimento.eWGS84)}, input.SistemiRif.Select(Function(s) CInt(s)))
         Assert.Equal({True, False, True, False}, {input.CreaDXF, input.CreaShape, input.CreaCXFnew, input.censuario})
         Assert.Equal(New Date(2011, 3, 1), Impostazioni.DataScarico)
         ' The line codes come from CodiceLinee.xml: tratto 2 is line type 102.
