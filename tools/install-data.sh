@@ -13,6 +13,4 @@ install_part() {
     fi
 }
 install_part 002_itdalbenonorratraCxf2ShapeConver Cxf2ShapeConverter
-if [ -d "$top/001_itdalbenonorratraCxfNorlebexConv/data" ]; then
-    install_part 001_itdalbenonorratraCxfNorlebexConv CxfNorlebexConverter
-fi
+install_part 001_itdalbenonorratraCxfNorlebexConv CxfNorlebexConverter
