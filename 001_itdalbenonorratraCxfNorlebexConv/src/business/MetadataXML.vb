@@ -216,7 +216,7 @@ Public Class MetadataXML
     Public Sub generaMetadata(ByVal pathMdb As String, ByVal datiXml As Hashtable, ByVal nomeMdb As String)
         Dim nome As String
         Dim iter As IEnumerator
-        Dim ParthPerCartM As String = pathMdb.Substring(0, pathMdb.LastIndexOf("") + 1) & nomeMdb & "_METADATA"
+        Dim ParthPerCartM As String = pathMdb.Substring(0, pathMdb.LastIndexOf("\") + 1) & nomeMdb & "_METADATA"
 
         Try
             creaCartellaMeta(ParthPerCartM)

@@ -332,6 +332,9 @@ Public Class GestioneFormElaboraz
             ' ShowDialog throws on a form that is already visible, so the modeless window is
             ' hidden first. The call then blocks until the user closes it.
             frm.Visible = False
+            ' Mono's ShowDialog takes the window that was active, this same hidden form, as its
+            ' owner and disables it: it is enabled again as it shows, so Chiudi answers.
+            AddHandler frm.VisibleChanged, Sub() frm.Enabled = True
             frm.ShowDialog()
             frm.Refresh()
         Catch ex As System.Exception

@@ -279,6 +279,9 @@ Public Class GestioneFormElaboraz
             ' ShowDialog throws on a form that is already visible, so it is hidden first. The call
             ' then blocks until the user closes the window.
             frm.Visible = False
+            ' Mono's ShowDialog takes the window that was active, this same hidden form, as its
+            ' owner and disables it: it is enabled again as it shows, so Chiudi answers.
+            AddHandler frm.VisibleChanged, Sub() frm.Enabled = True
             frm.ShowDialog()
             frm.Refresh()
 
