@@ -44,7 +44,12 @@ Public Class FormGenerale
             'Cerco un help con cui aiutare l'utente
             If System.IO.File.Exists(strPercorsoAiuto) Then
                 ' Opens the PDF with whatever viewer the system associates with it.
-                System.Diagnostics.Process.Start(strPercorsoAiuto)
+                If Environment.OSVersion.Platform = PlatformID.Unix Then
+                    ' Mono's Process.Start tries to run a document: the desktop's opener shows it.
+                    System.Diagnostics.Process.Start("xdg-open", New System.IO.FileInfo(strPercorsoAiuto).FullName)
+                Else
+                    System.Diagnostics.Process.Start(strPercorsoAiuto)
+                End If
             Else
                 Exit Sub
             End If

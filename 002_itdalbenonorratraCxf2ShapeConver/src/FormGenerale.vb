@@ -50,7 +50,12 @@ Public Class FormGenerale
             ' A missing help file does nothing. Any error from Process.Start, which opens the PDF
             ' with its associated viewer, is ignored.
             If File.Exists(pathHelp) = True Then
-                Process.Start(pathHelp)
+                If Environment.OSVersion.Platform = PlatformID.Unix Then
+                    ' Mono's Process.Start tries to run a document: the desktop's opener shows it.
+                    Process.Start("xdg-open", New FileInfo(pathHelp).FullName)
+                Else
+                    Process.Start(pathHelp)
+                End If
             End If
         Catch ex As Exception
 
