@@ -10,13 +10,12 @@ if [ -z "$DISPLAY" ]; then
     export DISPLAY=:97
     sleep 1
 fi
-runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe 2>/dev/null || true)
+runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 status=0
 rm -f tests/*.results.xml
 for proj in tests/*.Tests/*.vbproj; do
     dotnet build -nologo -v q "$proj"
     name=$(basename "$proj" .vbproj)
-    [ -n "$runner" ] || runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
     mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noappdomain -xml "tests/$name.results.xml" || status=1
 done
 exit $status
