@@ -13,6 +13,8 @@ fi
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 status=0
 rm -f tests/*.results.xml
+# Every run starts from no saved settings, as on a new machine: the runner's own user.config goes first.
+rm -rf "${XDG_DATA_HOME:-$HOME/.local/share}/.NET Foundation/"xunit.console.exe_*
 for proj in tests/*.Tests/*.vbproj; do
     dotnet build -nologo -v q "$proj"
     name=$(basename "$proj" .vbproj)

@@ -11,6 +11,8 @@ Public Class FormInizialeTests
 
     <Fact>
     Public Sub ApplicaSalvaLeImpostazioniCheDiventanoLInputDellaRun()
+        ' Main sets the download date before the settings form opens.
+        Impostazioni.DataScarico = Now.Month & "/01/" & Now.Year
         Dim frm As New FormImpostazioni
         Chiama(New GestioneFormImpostazioni, "configuroForm", frm)
         frm.Txt_pathCXF.Text = "/dati/cxf"
