@@ -18,7 +18,7 @@ Public Class MetodiTrasformaz
     Public filelogcomune As Integer
     Public Xp As Double
     Public Yp As Double
-    Public InfoOrigini As IT.Dalbeno.NORRATRA.Cxf2ShapeConverter.objects.DatiOrigini
+    Public InfoOrigini As objects.DatiOrigini
 
     ''' <summary>
     ''' CONVERSIONI DI COORDINATE DA CARTOGRAFICHE (CASSINI SOLDNER) IN GAUSS BOAGA CUBE BECKER
