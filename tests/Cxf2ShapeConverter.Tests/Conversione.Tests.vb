@@ -82,12 +82,16 @@ Public Class ConversioneTests
         For Each sistema In {"CS", "GB", "WG"}
             Dim comune = File.ReadAllLines(run.Info(sistema, A001 & ".csv"))
             Assert.StartsWith("NOME_FILE,SCALA,", comune(0))
-            Assert.Equal({"A001_000100", "A001_000200"}, comune.Skip(1).Select(Function(r) r.Split(","c)(0)).OrderBy(Function(n) n))
+            Assert.Equal({"A001_000100.CXF", "A001_000200.CXF"}, comune.Skip(1).Select(Function(r) r.Split(","c)(0)).OrderBy(Function(n) n))
             Dim complessivo = File.ReadAllLines(run.Info(sistema, "Complessivo.csv"))
             Assert.Equal(5, complessivo.Length)
             Assert.Single(complessivo, Function(r) r.StartsWith("NOME_FILE"))
         Next
-        Assert.Contains("A001_000100,A001,A001_000100.CXF,2000,", File.ReadAllText(run.Info("CS", A001 & ".csv")))
+        ' A data row has the header's columns: NOME_FILE, SCALA, ... DATA_GENERAZIONE from the SUP file.
+        Dim righe = File.ReadAllLines(run.Info("CS", A001 & ".csv"))
+        Dim campi = righe.Skip(1).Select(Function(r) r.Split(","c)).Single(Function(c) c(0) = "A001_000100.CXF")
+        Assert.Equal(righe(0).Split(","c).Length, campi.Length)
+        Assert.Equal({"2000", "20110311"}, {campi(1), campi.Last()})
     End Sub
 
     <Fact>

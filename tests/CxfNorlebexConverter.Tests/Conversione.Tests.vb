@@ -82,7 +82,11 @@ Public Class ConversioneTests
     Public Sub CsvECxfConvertiti()
         Dim comune = File.ReadAllLines(run.Info("GB", A001 & ".csv"))
         Assert.StartsWith("NOME_FILE,SCALA,", comune(0))
-        Assert.Equal({"A001_000100", "A001_000200"}, comune.Skip(1).Select(Function(r) r.Split(","c)(0)).OrderBy(Function(n) n))
+        Assert.Equal({"A001_000100.CXF", "A001_000200.CXF"}, comune.Skip(1).Select(Function(r) r.Split(","c)(0)).OrderBy(Function(n) n))
+        ' A data row has the header's columns: NOME_FILE, SCALA, ... DATA_GENERAZIONE from the SUP file.
+        Dim campi = comune.Skip(1).Select(Function(r) r.Split(","c)).Single(Function(c) c(0) = "A001_000200.CXF")
+        Assert.Equal(comune(0).Split(","c).Length, campi.Length)
+        Assert.Equal({"2000", "20110415"}, {campi(1), campi.Last()})
         Assert.Equal(5, File.ReadAllLines(run.Info("CS", "Complessivo.csv")).Length)
 
         Dim originale = File.ReadAllLines(Path.Combine(CartellaCampioni, "A001_000200.CXF"))

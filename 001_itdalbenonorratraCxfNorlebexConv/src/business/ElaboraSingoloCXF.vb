@@ -295,7 +295,9 @@ Namespace business
 
         ''' <summary>
         ''' Appends riga to the CSV report at path. A new file first gets the header of
-        ''' GestioneFileReport.preparoCsv; a Nothing riga adds no line.
+        ''' GestioneFileReport.preparoCsv; a Nothing riga adds no line. The row goes under the header
+        ''' from its NOME_FILE field on (after the keys map name and municipality code), followed by
+        ''' the survey date, DATA_GENERAZIONE.
         ''' </summary>
         Private Sub ScriviCSV(ByVal path As String, ByVal riga As String)
             Dim nuovo As Boolean = Not File.Exists(path)
@@ -306,7 +308,7 @@ Namespace business
                     Dim report As New GestioneFileReport
                     report.preparoCsv(fileCsv)
                 End If
-                If riga IsNot Nothing Then PrintLine(fileCsv, riga)
+                If riga IsNot Nothing Then PrintLine(fileCsv, riga.Split(New Char() {","c}, 3)(2) & DatiCXF.dataGeneraz)
             Finally
                 FileClose(fileCsv)
             End Try
