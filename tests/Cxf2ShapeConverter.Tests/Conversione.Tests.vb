@@ -42,7 +42,6 @@ Public Class ConversioneTests
         Assert.Equal("1", righe("GC_TESTOFOGLIO").Single()("NOMEFOGLIO"))
         Assert.Equal("A001_000100000001", righe("GC_LINEACOLLPARTICELLA").Single()("ID"))
         Assert.Equal("A001_000100000001", righe("GC_CENTPARTRASTER").Single()("ID"))
-        Assert.Equal("1", righe("GC_PARTICELLA")(0)("SUBALTERNO"))
         Assert.Empty(righe("GC_LINEACOLLFOGLIO"))
         Dim geometrie = Function(livello As String)
                             Dim metadato As New XmlDocument

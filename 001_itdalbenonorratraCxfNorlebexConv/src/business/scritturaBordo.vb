@@ -1377,7 +1377,7 @@ Public Class ScritturaBordo
 
       suffisso = mappaleE.Substring(mappaleE.Length - 1)
 
-      If (Asc(suffisso) >= 48 And Asc(suffisso) <= 57) = True Then
+      If (Asc(suffisso) <= 48 And Asc(suffisso) >= 57) = True Then
         contatoreEdif = suffisso
       Else
         contatoreEdif = ""
@@ -1745,7 +1745,7 @@ Public Class ScritturaBordo
       ' codSub is filled only for codes without "NLL". Otherwise it stays "" and is padded to
       ' "0000" below.
       If (InStr(bordo.Cod_Bordo, "NLL")) = 0 Then
-        If (Asc(a_text) >= 48 And Asc(a_text) <= 57) = True Then
+        If (Asc(a_text) <= 48 And Asc(a_text) >= 57) = True Then
           codSub = a_text
         Else
           codSub = ""

@@ -1045,7 +1045,7 @@ Public Class ScritturaBordo
             End If
 
             nome_edificio_Feat = nome_edificio_Cod_b.Substring(nome_edificio_Cod_b.Length - 1)
-            If Asc(nome_edificio_Feat) >= 48 And Asc(nome_edificio_Feat) <= 57 Then
+            If Asc(nome_edificio_Feat) <= 48 And Asc(nome_edificio_Feat) >= 57 Then
                 idecav = nome_edificio_Feat
             Else
                 idecav = ""
@@ -1380,7 +1380,7 @@ Public Class ScritturaBordo
 
             If InStr(bordo.Cod_Bordo, "NLL") = 0 Then 'se il comune è senza il codice della particella non assegno l'esponente.
 
-                If Asc(esponente) >= 48 And Asc(esponente) <= 57 Then
+                If Asc(esponente) <= 48 And Asc(esponente) >= 57 Then
                     comune = esponente
                 Else
                     comune = ""
