@@ -11,10 +11,9 @@ Public Class FormImpostazioni
     Private Function RicercaDirectory() As String
         Try
 
-            ' The dialog result is not checked. SelectedPath keeps the last chosen folder, so
-            ' cancelling returns the earlier choice.
-            FolderBrowserDialog1.ShowDialog()
-            If FolderBrowserDialog1.SelectedPath <> "" Then
+            ' SelectedPath keeps the last chosen folder, so it is taken only when the user
+            ' confirms the dialog.
+            If FolderBrowserDialog1.ShowDialog() = DialogResult.OK And FolderBrowserDialog1.SelectedPath <> "" Then
                 Return FolderBrowserDialog1.SelectedPath
             Else
                 ' Nothing becomes an empty string in the TextBox, which validafile then reports as

@@ -22,6 +22,7 @@ Public Class FormGenerale
         Dim FormLog As New FormLog
         FormLog.nomeFileDaVisualizzare = talsatorLog.nomeFileDiLog()
         FormLog.ShowDialog()
+        FormLog.Dispose()
         FormLog = Nothing
     End Sub
 
@@ -32,6 +33,7 @@ Public Class FormGenerale
     Private Sub ImpostazioniLogToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ImpostazioniLogToolStripMenuItem.Click
         Dim impostaLog As New FormImpostaLog
         impostaLog.ShowDialog()
+        impostaLog.Dispose()
         impostaLog = Nothing
     End Sub
 

@@ -12,14 +12,13 @@ Public Class FormImpostazioni
     End Sub
 
     ''' <summary>
-    ''' Shared by both Cerca buttons; returns Nothing when no path is set or the dialog throws,
-    ''' which leaves the text box empty.
+    ''' Shared by both Cerca buttons; returns Nothing when the dialog is cancelled, no path is set
+    ''' or the dialog throws, which leaves the text box empty.
     ''' </summary>
     Private Function RicercaDirectory() As String
         Try
             'Apertura folder browser dialog
-            FolderBrowserDialog1.ShowDialog()
-            If FolderBrowserDialog1.SelectedPath <> "" Then
+            If FolderBrowserDialog1.ShowDialog() = DialogResult.OK And FolderBrowserDialog1.SelectedPath <> "" Then
                 Return FolderBrowserDialog1.SelectedPath
             Else
                 Return Nothing

@@ -29,19 +29,18 @@ Module Module1
                 End If
                 Elabora_main()
             End If
-            ' Kill ends the process at once instead of returning from Main.
-            Process.GetCurrentProcess.Kill()
 
         Catch ex As Exception
             logger.Error("Errore errore nell'elaborazione(funzione Main): " & ex.Message & "; " & ex.StackTrace)
             MsgBox("Si è verificato un errore nell'elaborazione: " & ex.Message)
-            Process.GetCurrentProcess.Kill()
         Finally
             If logger.IsInfoEnabled Then
                 logger.Info("Termine procedura " & Now())
             End If
 
         End Try
+        ' Kill ends the process at once instead of returning from Main, after the closing log entry.
+        Process.GetCurrentProcess.Kill()
     End Sub
     Private Sub InizializzoCulture()
         Dim culturaCorrente As CultureInfo = Threading.Thread.CurrentThread.CurrentCulture

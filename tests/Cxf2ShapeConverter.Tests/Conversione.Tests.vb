@@ -32,6 +32,15 @@ Public Class ConversioneTests
         metadato.Load(run.Dati("CS", A001 & "_METADATA_1", "GC_PARTICELLA.xml"))
         Assert.Equal("3", metadato.SelectSingleNode("//Numero_di_geometrie").InnerText)
         Assert.Equal("2300", metadato.SelectSingleNode("//Nord").InnerText)
+
+        ' Metadata for a folder that already exists go into the new suffixed folder.
+        Dim dati = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "/Dalbeno/Cxf2ShapeConverter/"
+        Dim genera As New business.MetadataXML With {.pathXmlfeature = dati & "Feature.xml", .pathXmlCampi = dati & "CampiFeature.xml"}
+        Dim esistente = run.Dati("CS", "Prova_METADATA")
+        Directory.CreateDirectory(esistente)
+        genera.generaMetadata(genera.PredispongoHash("Prova_SHAPE"), esistente)
+        Assert.Empty(Directory.GetFiles(esistente))
+        Assert.True(File.Exists(Path.Combine(esistente & "_1", "GC_PARTICELLA.xml")))
     End Sub
 
     <Fact>

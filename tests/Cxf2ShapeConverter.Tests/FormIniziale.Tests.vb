@@ -26,6 +26,11 @@ Public Class FormInizialeTests
         Assert.Equal("/dati/out", riletto.Txt_cartellaOut.Text)
         Assert.Equal({True, False, True, True}, {riletto.CheckCassini.Checked, riletto.CheckGaussBoaga.Checked, riletto.CheckUTM.Checked, riletto.CheckCXFGB.Checked})
         Assert.Equal(New Object() {1, 3}, Impostazioni.SistemiRif.ToArray())
+
+        ' Cerca for the output folder, cancelled: the folder picked before for the CXF is not taken.
+        riletto.FolderBrowserDialog1.SelectedPath = "/dati/cxf"
+        ChiudendoFinestreModali(Sub() Chiama(riletto, "Btn_CercaOut_Click", riletto, EventArgs.Empty))
+        Assert.NotEqual("/dati/cxf", riletto.Txt_cartellaOut.Text)
     End Sub
 
     <Fact>

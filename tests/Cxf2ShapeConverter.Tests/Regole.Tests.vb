@@ -27,6 +27,17 @@ Public Class RegoleTests
         Dim delComune = conv.RecuperaParametriOrigini("A001_000100", origini, TipoSistemaRiferimento.eGaussBoaga)
         Assert.Equal({"GB_A001", "o"}, {delComune.codiceOrigine, delComune.metodo})
         Assert.Equal(0.8039, delComune.fiB, 7)
+
+        ' ETRS89-TM33n reads its own file layout: origin and method under the municipality.
+        Dim etrs = conv.RecuperaParametriOrigini("B002_000100", Xml("OriginiWG/B002_W.xml"), TipoSistemaRiferimento.eWGS84)
+        Assert.Equal({"WG_B002", "eAf"}, {etrs.codiceOrigine, etrs.metodo})
+
+        ' The probabilistic method takes t and sigma from the elements of the same name.
+        Dim probabilistico As New XmlDocument
+        probabilistico.LoadXml("<DatiOriginiCatastali><Comune><codice>C003</codice><fogliSpeciali><f><numero>C003_000100</numero><o><eseguire>S</eseguire><origine>P</origine><metodo>p</metodo></o></f></fogliSpeciali></Comune>" &
+                               "<Origine><codice>P</codice><Nord>0</Nord><Est>0</Est><r>1</r><s>0</s><t>2</t><sigma>7</sigma><T1>0</T1><T2>0</T2><RoB>1</RoB><RoH>1</RoH></Origine></DatiOriginiCatastali>")
+        Dim p = conv.RecuperaParametriOrigini("C003_000100", probabilistico, TipoSistemaRiferimento.eGaussBoaga)
+        Assert.Equal({2.0, 7.0}, {p.t, p.sigma})
     End Sub
 
     <Fact>

@@ -36,6 +36,11 @@ Public Class FormInizialeTests
         Assert.Equal(New Date(2011, 3, 1), Impostazioni.DataScarico)
         ' The line codes come from CodiceLinee.xml: tratto 2 is line type 102.
         Assert.Equal(102, input.TipoLinea(Array.IndexOf(input.TipoTratto, 2)))
+
+        ' Cerca for the output folder, cancelled: the folder picked before for the CXF is not taken.
+        frm.FolderBrowserDialog1.SelectedPath = "/dati/cxf"
+        ChiudendoFinestreModali(Sub() Chiama(frm, "Btn_CercaOut_Click", frm, EventArgs.Empty))
+        Assert.NotEqual("/dati/cxf", frm.Txt_cartellaOut.Text)
     End Sub
 
     <Fact>

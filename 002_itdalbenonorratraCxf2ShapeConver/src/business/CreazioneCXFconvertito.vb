@@ -17,10 +17,11 @@ Public Class CreazioneCXFconvertito
         Catch ex As Exception
             logger.Error("Errore creazione file cxf : " & pathCrtella & "\" & nome & " (funzione CreoCXFVuoto): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, New Object() {"Errore: creazione file cxf : " & pathCrtella & "\" & nome & " " & ex.Message})
+            file = 0
         End Try
 
-        ' The number is returned even when FileOpen failed, so later writes to it end up in the
-        ' Catch of ScrivoTesto.
+        ' When FileOpen failed the number is 0, which the caller reads as no converted copy; later
+        ' writes to it end up in the Catch of ScrivoTesto.
         Return file
     End Function
 

@@ -75,8 +75,10 @@ Namespace business
                     '*******ANALISI QU GIÀ GB**********
                     OriginePerConversione(pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1), sistema)
                     ' Without a union sheet, an origin or an already converted map, the file
-                    ' cannot be converted and is abandoned.
+                    ' cannot be converted and is abandoned, its input and converted copy closed.
                     If DatiCXF.QuadroUnione = False And DatiCXF.Origine Is Nothing And Not DatiCXF.MappaGiàGB Then
+                        FileClose(fileC)
+                        If fileC_GB <> 0 Then FileClose(fileC_GB)
                         Return Nothing
                     End If
 

@@ -12,13 +12,13 @@ Public Class GestioneSUP
         Dim pathfilesup As String
         Try
             'ritorna path sup
-            pathfilesup = pathcxf.Trim.Substring(0, pathcxf.Length - 4) & ".SUP"
+            pathfilesup = pathcxf.Trim.Substring(0, pathcxf.Trim.Length - 4) & ".SUP"
             If Not System.IO.File.Exists(pathfilesup) Then
                 'genero hit su log unico e continuo
                 PrintLine(fileLogComune, "Attenzione1: Non esiste il file SUP di : " & pathcxf)
                 logger.Warn("Non esiste il file SUP di : " & pathcxf)
                 ' Falls back to the ".SUP__" name. If neither file exists the result is "".
-                pathfilesup = pathcxf.Trim.Substring(0, pathcxf.Length - 4) & ".SUP__"
+                pathfilesup = pathcxf.Trim.Substring(0, pathcxf.Trim.Length - 4) & ".SUP__"
                 'verifica esistenza file 
                 If Not System.IO.File.Exists(pathfilesup) Then
                     'genero hit su log unico e continuo
@@ -38,6 +38,7 @@ Public Class GestioneSUP
             End If
 
         Catch ex As System.Exception
+            If filesup <> 0 Then FileClose(filesup)
             logger.Error("Errore analisi file SUP per " & pathcxf & " (funzione AnalisiSup): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(fileLogComune, "Errore: nel file SUP di: " & pathcxf & "; " & ex.Message)
             ' An error returns Nothing, which callers can tell apart from "" for a missing file.

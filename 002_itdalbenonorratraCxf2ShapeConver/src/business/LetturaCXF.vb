@@ -2769,7 +2769,7 @@ Public Class LetturaCXF
         For Each o In hashMetadata.Values
             If o.scala = Nothing Or o.scala = Nothing Then
                 o.scala = scala
-            ElseIf InStr(o.scala.trim, scala.Trim) = 0 Then
+            ElseIf Array.IndexOf(CStr(o.scala).Split(","c), scala.Trim) = -1 Then
                 o.scala = o.scala & "," & scala
             End If
         Next

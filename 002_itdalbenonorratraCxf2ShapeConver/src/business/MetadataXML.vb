@@ -237,13 +237,13 @@ Public Class MetadataXML
 
     End Sub
 
-    Private Sub creaCartellaMeta(ByVal pathsh As String)
+    Private Sub creaCartellaMeta(ByRef pathsh As String)
         Dim Dir As DirectoryInfo
         Dim cont As Int32 = 0
 
         Try
             ' The suffix accumulates because pathsh is reassigned: "Meta" becomes "Meta_1", then
-            ' "Meta_1_2", then "Meta_1_2_3".
+            ' "Meta_1_2", then "Meta_1_2_3". The caller writes into the folder finally created.
             If System.IO.Directory.Exists(pathsh) Then
                 Do
                     cont = cont + 1
@@ -457,6 +457,7 @@ Public Class MetadataXML
             logger.Error("Errore: nella scrittura del metadato xml: " & dati.NomeFeature & " (funzione GeneroXml): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nella scrittura del metadato xml: " & dati.NomeFeature & ex.Message)
         Finally
+            swXml.Close()
             fileToGen = Nothing
             swXml = Nothing
         End Try

@@ -11,6 +11,7 @@ Public Class GestioneFormImpostazioni
         Catch ex As Exception
             logger.Error("Errore nella visualizzione interfaccia impostazioni (funzione VisualizzoFormImpostazioni): " & ex.Message & "; " & ex.StackTrace)
         Finally
+            If frmImp IsNot Nothing Then frmImp.Dispose()
             frmImp = Nothing
         End Try
     End Sub
@@ -28,7 +29,7 @@ Public Class GestioneFormImpostazioni
             ElseIf frmIn.DialogResult = Windows.Forms.DialogResult.Cancel Then
                 Return False
             End If
-            frmIn.ShowDialog(frmIn)
+            frmIn.ShowDialog()
         Catch ex As Exception
             logger.Error("Errore nella visualizzione interfaccia impostazioni (funzione VisualizzoFormIni): " & ex.Message & "; " & ex.StackTrace)
             Return False
@@ -62,12 +63,10 @@ Public Class GestioneFormImpostazioni
                     frmIn.CheckUTM.Checked = True
                 Else : frmIn.CheckUTM.Checked = False
                 End If
-                ' CheckCXFGB is set only when at least one system is stored. Otherwise it keeps
-                ' its designer state.
-                If My.Settings.CXF_convertiti Then
-                    frmIn.CheckCXFGB.Checked = True
-                Else : frmIn.CheckCXFGB.Checked = False
-                End If
+            End If
+            If My.Settings.CXF_convertiti Then
+                frmIn.CheckCXFGB.Checked = True
+            Else : frmIn.CheckCXFGB.Checked = False
             End If
 
         Catch ex As Exception

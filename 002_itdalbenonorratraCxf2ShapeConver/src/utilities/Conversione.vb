@@ -328,12 +328,12 @@ Public Class Conversione
         Try
 
             codOrigine = Nothing
-            ' Both reference systems use the same lookup. Any other sistRif leaves codOrigine
+            ' Each reference system has its own lookup. Any other sistRif leaves codOrigine
             ' Nothing and falls through to the warning branch.
             If sistRif = talsatorEnums.TipoSistemaRiferimento.eGaussBoaga Then
                 codOrigine = Associo_codmappa_origine(codMap, ImpostazioniOrigini)
             ElseIf sistRif = talsatorEnums.TipoSistemaRiferimento.eWGS84 Then
-                codOrigine = Associo_codmappa_origine(codMap, ImpostazioniOrigini)
+                codOrigine = Associo_codmappa_origineWG(codMap, ImpostazioniOrigini)
             End If
 
             'in trasformaz inserisce il codice metodo ma anche nella variabile metodo memorizza il codice
@@ -380,8 +380,8 @@ Public Class Conversione
                         Info.E = origine("Est").InnerText
                         Info.r = origine("r").InnerText
                         Info.S = origine("s").InnerText
-                        Info.t = origine("sigma").InnerText
-                        Info.sigma = origine("t").InnerText
+                        Info.t = origine("t").InnerText
+                        Info.sigma = origine("sigma").InnerText
                         Info.T1 = origine("T1").InnerText
                         Info.T2 = origine("T2").InnerText
                         Info.RoB = origine("RoB").InnerText

@@ -61,7 +61,7 @@ Namespace utilities
             Dim cmd As OleDbCommand = New OleDbCommand()
             Dim dizio As ListDictionary = New ListDictionary()
             Dim dr As OleDbDataReader
-            Dim chiave As String
+            Dim chiave As Object
             Dim ex As System.Exception
 
             Try
@@ -120,7 +120,7 @@ Namespace utilities
             Dim dr As OleDbDataReader
             Dim cmdSelect As String
             Dim cmdSkeleton As String
-            Dim chiave As String
+            Dim chiave As Object
             Dim ex As System.Exception
 
             Try
@@ -349,6 +349,7 @@ Namespace utilities
 
                 Return dizioDati
             Catch ex
+                If dr IsNot Nothing Then dr.Close()
                 logger.Error("Errore nel caricamento di " + CampoVal + " (funzione Lettura2Dati): " & ex.Message & "; " & ex.StackTrace)
                 PrintLine(fileLogReport, "Errore: nel caricamento di " + CampoVal + "; " & ex.Message)
                 Return Nothing
@@ -482,7 +483,7 @@ Namespace utilities
             Try
                 cmd.Connection = conn
                 For Each campo In nomiCampo
-                    cmd.CommandText = "SELECT " & campo & " FROM " + nomeTab + " WHERE " + campo + " IS NOT NULL OR " + campo + "<>0"
+                    cmd.CommandText = "SELECT " & campo & " FROM " + nomeTab + " WHERE " + campo + " IS NOT NULL AND " + campo + "<>0"
                     dr = cmd.ExecuteReader
 
                     If Not dr Is Nothing Then
