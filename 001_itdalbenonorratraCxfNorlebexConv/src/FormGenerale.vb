@@ -95,6 +95,7 @@ Public Class FormGenerale
         ' nomeFileDaVisualizzare must be set before ShowDialog so the log form knows which file to
         ' show.
         frmTest.ShowDialog()
+        frmTest.Dispose()
         frmTest = Nothing
 
     End Sub
@@ -102,6 +103,7 @@ Public Class FormGenerale
     Private Sub ImpostazioniLogToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ImpostazioniLogToolStripMenuItem.Click
         Dim formImpostaLog As New FormImpostaLog
         formImpostaLog.ShowDialog()
+        formImpostaLog.Dispose()
         formImpostaLog = Nothing
     End Sub
 

@@ -50,11 +50,9 @@ Module Module1
                 End If
 
             End If
-            System.Diagnostics.Process.GetCurrentProcess.Kill()
         Catch ex As Exception
             logger.Error("Errore errore nell'elaborazione(funzione Main): " & ex.Message & "; " & ex.StackTrace)
             MsgBox("Si è verificato un errore nell'elaborazione: " & ex.Message)
-            System.Diagnostics.Process.GetCurrentProcess.Kill()
         Finally
             If logger.IsInfoEnabled Then logger.Info("Termine procedura " & Now)
             BU_culture = Nothing
@@ -62,6 +60,7 @@ Module Module1
             info = Nothing
             percorsiOut = Nothing
         End Try
+        System.Diagnostics.Process.GetCurrentProcess.Kill()
     End Sub
     Private Sub Inizializzo4net()
         talsatorLog = New TALSATORNetLogger()

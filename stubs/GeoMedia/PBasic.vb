@@ -55,7 +55,7 @@ Namespace Intergraph.GeoMedia.PBasic
         Public Property Rotation As Double
     End Class
 
-    <ProgId("GeoMedia.GeometryCollection")> Public Class GeometryCollection
+    Public Class GeometryCollection
         Friend ReadOnly Items As New List(Of Object)
 
         Public Sub Add(ByVal geometry As Object)
@@ -64,7 +64,7 @@ Namespace Intergraph.GeoMedia.PBasic
     End Class
 
     ''' <summary>
-    ''' A polygon with holes: each entry of Holes is a PolygonGeometry or a GeometryCollection of them.
+    ''' A polygon with holes: each entry of Holes is a PolygonGeometry.
     ''' </summary>
     <ProgId("GeoMedia.BoundaryGeometry")> Public Class BoundaryGeometry
         Public Property Exterior As Object

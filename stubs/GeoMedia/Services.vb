@@ -128,7 +128,7 @@ Namespace Intergraph.GeoMedia.PClient
         End Function
 
         ''' <summary>
-        ''' The rings of a PolygonGeometry or BoundaryGeometry: exterior first, then each hole (collections flattened).
+        ''' The rings of a PolygonGeometry or BoundaryGeometry: exterior first, then each hole.
         ''' </summary>
         Friend Function Rings(ByVal geometry As Object) As List(Of Double())
             Dim result As New List(Of Double())
@@ -136,7 +136,9 @@ Namespace Intergraph.GeoMedia.PClient
                 result.Add(Coordinates(geometry.Points))
             ElseIf TypeOf geometry Is BoundaryGeometry Then
                 result.AddRange(Rings(geometry.Exterior))
-                AddHoles(geometry.Holes, result)
+                For Each hole As Object In DirectCast(geometry, BoundaryGeometry).Holes.Items
+                    result.Add(Coordinates(hole.Points))
+                Next
             Else
                 Throw New ArgumentException("Not an area geometry.")
             End If
@@ -153,16 +155,6 @@ Namespace Intergraph.GeoMedia.PClient
             Next
             Return sum / 2
         End Function
-
-        Private Sub AddHoles(ByVal holes As GeometryCollection, ByVal result As List(Of Double()))
-            For Each hole As Object In holes.Items
-                If TypeOf hole Is GeometryCollection Then
-                    AddHoles(hole, result)
-                Else
-                    result.Add(Coordinates(hole.Points))
-                End If
-            Next
-        End Sub
 
         Private Function Coordinates(ByVal points As Points) As Double()
             Dim result(2 * points.Items.Count - 1) As Double

@@ -56,6 +56,18 @@ Public Class ConversioneTests
         Dim testi = File.ReadAllText(run.Dati("CS", A001 & "_1_SHAPE", "TESTI.dxf"))
         Assert.Contains("GCN_TESTOPARTICELLA", testi)
         Assert.Contains("Strada comunale", testi)
+
+        ' An export into a folder that already exists goes into the new suffixed folder.
+        Dim cartella = Path.Combine(Path.GetTempPath(), "norlebex-shape-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(cartella, "Copia_SHAPE"))
+        File.Copy(run.Dati("CS", A001 & "_1.mdb"), Path.Combine(cartella, "Copia.mdb"))
+        Dim classi = Righe("CS", A001 & "_1", "SELECT * FROM GFeatures")
+        Dim campo = Function(nome As String) classi.Select(Function(r) CStr(r(nome))).ToArray()
+        Dim esporta As New business.Shape With {.FeatureName = campo("FeatureName"), .GeomName = campo("PrimaryGeometryFieldName"), .GeomType = campo("GeometryType")}
+        esporta.CreaShape(cartella & "\Copia.mdb")
+        Assert.Empty(Directory.GetFiles(Path.Combine(cartella, "Copia_SHAPE")))
+        Assert.True(File.Exists(Path.Combine(cartella, "Copia_SHAPE_1", "GC_PARTICELLA.shp")))
+        Directory.Delete(cartella, True)
     End Sub
 
     <Fact>

@@ -3,8 +3,8 @@ Public Class CreazioneCXFconvertito
     Public log As Integer
 
     ''' <summary>
-    ''' Returns the FreeFile number for later ScrivoTesto calls; log must already hold an open file
-    ''' number, since failures are written there.
+    ''' Returns the FreeFile number for later ScrivoTesto calls, or 0 when the file cannot be
+    ''' created; log must already hold an open file number, since failures are written there.
     ''' </summary>
     Public Function CreoCXFVuoto(ByVal pathCrtella As String, ByVal nome As String) As Integer
         Dim i As Integer = FreeFile()
@@ -16,6 +16,7 @@ Public Class CreazioneCXFconvertito
         Catch ex As Exception
             logger.Error("Errore creazione file cxf : " & pathCrtella & "\" & nome & " (funzione CreoCXFVuoto): " + ex.Message + "; " + ex.StackTrace)
             PrintLine(log, "Errore: creazione file cxf : " & pathCrtella & "\" & nome & " " + ex.Message)
+            i = 0
         End Try
         Return i
     End Function

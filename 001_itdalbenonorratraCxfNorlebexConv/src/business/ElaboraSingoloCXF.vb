@@ -78,8 +78,8 @@ Namespace business
                     If Not (sistema = talsatorEnums.TipoSistemaRiferimento.eCassini) Then
                         OriginePerConversione(pathcxf.Substring(pathcxf.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1), sistema) ' per SDO solo le magie di GB vengono convertite
                         ' A missing origin skips the file only if it is neither a quadro unione
-                        ' nor already GB. Both handles are closed here because the Finally block
-                        ' only resets the numbers.
+                        ' nor already GB. Both handles are closed here, as in the Catch below,
+                        ' because the Finally block only resets the numbers.
                         If Not DatiCXF.QuadroUnione And DatiCXF.Origine Is Nothing And Not DatiCXF.MappaGiàGB Then
                             FileClose(fileC)
                             If fileC_GB <> 0 Then FileClose(fileC_GB)
@@ -106,6 +106,8 @@ Namespace business
 
                 logger.Error("Errore elaborazione cxf " + pathcxf + " (funzione ElaboraSingoloCXF): " + ex.Message + "; " + ex.StackTrace)
                 PrintLine(log, "Errore: elaborazione cxf " + pathcxf + "; " + ex.Message)
+                If fileC <> 0 Then FileClose(fileC)
+                If fileC_GB <> 0 Then FileClose(fileC_GB)
                 Return Nothing
 
             Finally

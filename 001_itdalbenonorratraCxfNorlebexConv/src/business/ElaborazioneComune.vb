@@ -374,6 +374,7 @@ Namespace business
                 PrintLine(log, "Errore: riempimento campi ID_PARTICELLA e DUPLICATI per " & DatiPerAgg.MDb(0).PathMdb.Substring(DatiPerAgg.MDb(0).PathMdb.LastIndexOf("\") + 1) & "; " & ex.Message)
 
             Finally
+                If connessione IsNot Nothing Then connessione.Close()
                 gestAdo = Nothing
                 connessione = Nothing
             End Try
@@ -553,6 +554,7 @@ Namespace business
                 PrintLine(log, "Errore: creazione dxf per " & nomeFile & "; " & ex.Message)
                 logger.Error("Errore creazione DXF per " & nomeFile & " (funzione CreaDXF): " & ex.Message & "; " & ex.StackTrace)
             Finally
+                If connessione IsNot Nothing Then connessione.Close()
                 connessione = Nothing
                 gestAdo = Nothing
                 creadxf = Nothing

@@ -25,12 +25,12 @@ Public Class GestioneSUP
             ' Drops the last four characters, the .cxf extension, and appends .SUP, so
             ' C:\dati\A001.cxf gives C:\dati\A001.SUP. A path shorter than four characters throws
             ' and ends in the handler below.
-            pathSUP = pathcxf.Trim.Substring(0, pathcxf.Length - 4) & ".SUP"
+            pathSUP = pathcxf.Trim.Substring(0, pathcxf.Trim.Length - 4) & ".SUP"
             If Not File.Exists(pathSUP) Then
                 PrintLine(fileLogComune, "Attenzione1: Non esiste il file SUP di : " & pathcxf)
                 logger.Warn("Non esiste il file SUP di : " & pathcxf)
                 ' The .SUP__ variant is tried only when the plain .SUP file is missing.
-                pathSUP = pathcxf.Trim.Substring(0, pathcxf.Length - 4) & ".SUP__"
+                pathSUP = pathcxf.Trim.Substring(0, pathcxf.Trim.Length - 4) & ".SUP__"
                 If Not File.Exists(pathSUP) Then
                     PrintLine(fileLogComune, "Attenzione1: Non esiste il file SUP__ di : " & pathcxf)
                     logger.Warn("Non esiste il file SUP__ di : " & pathcxf)
@@ -57,6 +57,7 @@ Public Class GestioneSUP
 
 
         Catch ex As Exception
+            If fileSUP <> 0 Then FileClose(fileSUP)
             logger.Error("Errore analisi file SUP per " & pathcxf & " (funzione AnalisiSup): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(fileLogComune, "Errore: nel file SUP di: " & pathcxf & "; " & ex.Message)
             Return Nothing

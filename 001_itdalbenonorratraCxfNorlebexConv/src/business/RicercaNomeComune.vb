@@ -49,6 +49,7 @@ Public Class RicercaNomeComune
             nomecom = nomecom & "_" & codcomune
             Return nomecom
         Catch ex As Exception
+            If connCod IsNot Nothing Then connCod.Close()
             logger.Error("Errore nella definizione del nome esteso del comune (funzione RicavaNomeCOMUNE): " & ex.Message & "; " & ex.StackTrace)
             Return Nothing
         Finally

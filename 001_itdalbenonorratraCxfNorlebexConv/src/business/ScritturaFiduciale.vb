@@ -50,8 +50,8 @@ Public Class ScritturaFiduciale
         Try
             'predispongo la geometria
             PredisponeGeometria(Pf)
-            ' Each step catches and logs its own errors, so the steps after a failed one still
-            ' run.
+            ' Each step catches and logs its own errors; a failed geometry step is passed on, so the
+            ' point is not stored without its geometry.
             CalcolaRettangoliIngombro(Pf)
             'archivio il punto fiduciale
             ArchiviaFiduciale(Pf)
@@ -98,6 +98,7 @@ Public Class ScritturaFiduciale
         Catch ex As Exception
             logger.Error("Errore nel predisporre la geometria del punto fiduciale " & pf.valore & " del file: " & datiCXF.NomeFile & " (funzione PredisponeGeometria): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nel predisporre la geometria del fiduciale " & pf.valore & " ;" & ex.Message)
+            Throw
 
         Finally
             ' The geometry objects are only needed until they are converted to storage form.

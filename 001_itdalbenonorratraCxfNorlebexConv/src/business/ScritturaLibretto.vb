@@ -70,6 +70,7 @@ Public Class ScritturaLibretto
         Catch ex As Exception
             PrintLine(log, "Errore: nel predisporre la geometria del libretto " & libr.Prot & " ;" & ex.Message)
             logger.Error("Errore nel predisporre la geometria del libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione PredisponeGeometria): " & ex.Message & "; " & ex.StackTrace)
+            Throw
         Finally
 
             If Not geom_OBJ Is Nothing Then

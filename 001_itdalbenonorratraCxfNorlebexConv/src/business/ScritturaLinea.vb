@@ -43,8 +43,8 @@ Public Class ScritturaLinea
         listRett = New System.Collections.Specialized.ListDictionary
 
         ' Plin must be filled before ArchiviaLinea writes it, and rett_lin must exist before its
-        ' record count is set. Each step catches and logs its own errors, so a failure in one does
-        ' not stop the next.
+        ' record count is set. Each step catches and logs its own errors; a failed geometry step is
+        ' passed on, so the line is not stored without its geometry.
         Try
             '        ***** PredisponeGeometria
             PredisponeGeometria(line)
@@ -78,7 +78,7 @@ Public Class ScritturaLinea
         Catch exP As Exception
             logger.Error("Errore nel predisporre la geometria dell'elemento linea di tratto " & line.Tratto & " del file: " & datiCXF.NomeFile & " (funzione PredisponeGeometria): " & exP.Message & "; " & exP.StackTrace)
             PrintLine(log, "Errore: nel predisporre la geometria della linea " & line.Tratto & " ;" & exP.Message)
-            Exit Sub
+            Throw
         Finally
             ' Both COM references are released on success and on failure alike.
             If Not vPLINEGEOM Is Nothing Then

@@ -43,8 +43,8 @@ Public Class ScritturaRaster
         listRett = New System.Collections.Specialized.ListDictionary
 
         ' The order matters: Pol must be filled before ArchiviaRaster writes it, and rett_geom
-        ' must exist before its record count is set. Each step catches and logs its own errors, so
-        ' a failure in one step does not stop the later ones.
+        ' must exist before its record count is set. Each step catches and logs its own errors; a
+        ' failed geometry step is passed on, so the raster is not stored without its geometry.
         Try
             '        ***** PredisponeGeometria
             PredisponeGeometria(rast)
@@ -78,7 +78,7 @@ Public Class ScritturaRaster
         Catch exP As Exception
             logger.Error("Errore nel predisporre la geometria  dell'elemento raster " & raster.NomeR & " del file: " & datiCXF.NomeFile & " (funzione PredisponeGeometria): " & exP.Message & "; " & exP.StackTrace)
             PrintLine(log, "Errore: nel predisporre la geometria del riferimento raster " & raster.NomeR & " ;" & exP.Message)
-            Exit Sub
+            Throw
         Finally
             ' COM references are released on both success and failure, so each element does not
             ' leave its objects to the garbage collector.

@@ -41,8 +41,8 @@ Public Class ScritturaSimbolo
         listRett = New System.Collections.Specialized.ListDictionary
 
         ' OrPnt must be filled before ArchiviaSimbolo writes it, and rett_PTO must exist before
-        ' its record count is set. Each step logs and catches its own errors, so later steps still
-        ' run after a failure.
+        ' its record count is set. Each step logs and catches its own errors; a failed geometry step
+        ' is passed on, so the symbol is not stored without its geometry.
         Try
             '        ***** PredisponeGeometria
             PredisponeGeometria(simb)
@@ -74,7 +74,7 @@ Public Class ScritturaSimbolo
 
             logger.Error("Errore nella scrittura  dell'elemento simbolo " & simb.Codice & " del file: " & datiCXF.NomeFile & " (funzione PredisponeGeometria): " & exP.Message & "; " & exP.StackTrace)
 
-            Exit Sub
+            Throw
         Finally
             ' Both COM objects are released whether or not the conversion succeeded.
             If Not gssPTOGEOM Is Nothing Then

@@ -41,8 +41,8 @@ Public Class ScritturaTesto
         ' written for the current label. If a write fails partway, it holds the entries added
         ' before the failure.
         listRett = New ListDictionary
-        ' Each step below catches and logs its own errors, so a failed step does not stop the next
-        ' one from running.
+        ' Each step below catches and logs its own errors. A failed geometry step is passed on, so
+        ' the label is not stored without its geometry; a later failed step does not stop the next.
         Try
             'predispone la geometria
             PredisponeGeometria(testo)
@@ -78,6 +78,7 @@ Public Class ScritturaTesto
         Catch ex As Exception
             PrintLine(log, "Errore: nel predisporre la geometria del testo " & testo.contenuto & " ;" & ex.Message)
             logger.Error("Errore nel predisporre la geometria dell'elemento testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " (funzione PredisponeGeometria): " & ex.Message & "; " & ex.StackTrace)
+            Throw
         Finally
             ' COM objects are released on both the success and the error path, so a failed label
             ' does not leave GeoMedia references alive.

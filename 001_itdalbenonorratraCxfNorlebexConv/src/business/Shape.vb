@@ -174,7 +174,7 @@ Public Class Shape
                     ReDim Preserve GeomName(i)
                     ReDim Preserve GeomType(i)
                     FeatureName(i) = CStr(oleDbReader("FeatureName"))
-                    GeomName(i) = CStr(oleDbReader("PrimaryGeometryFieldName"))
+                    GeomName(i) = oleDbReader("PrimaryGeometryFieldName").ToString()
                     GeomType(i) = CStr(oleDbReader("GeometryType"))
                     i += 1
                 End While
@@ -184,6 +184,7 @@ Public Class Shape
             connection.Close()
 
         Catch ex As Exception
+            If connection IsNot Nothing Then connection.Close()
             logger.Error("Errore nella creazione dello Shape " + pathDb + " (funzione RicavaFeatureGeom): " + ex.Message + "; " + ex.StackTrace)
             ' The caller gets a plain exception. The original message and stack trace are only in
             ' the logger.
@@ -197,9 +198,10 @@ Public Class Shape
 
     ''' <summary>
     ''' If the folder exists, suffixes accumulate. For example, X_SHAPE is tried, then X_SHAPE_1,
-    ''' then X_SHAPE_1_2. Errors are logged and not rethrown.
+    ''' then X_SHAPE_1_2, and the caller's pathsh becomes the folder created. Errors are logged and
+    ''' not rethrown.
     ''' </summary>
-    Private Sub creaCartellaShape(ByVal pathsh As String)
+    Private Sub creaCartellaShape(ByRef pathsh As String)
         Dim dir As System.IO.DirectoryInfo
         Try
             Dim cont As Integer = 0
@@ -255,7 +257,7 @@ Public Class Shape
             logger.Error("Errore nella creazione dello Shape " + NomeTab + " (funzione EseguiExport): " + ex.Message + "; " + ex.StackTrace)
         Finally
             oCon.Disconnect()
-            If System.Runtime.InteropServices.Marshal.IsComObject(ShapeExporter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ShapeExporter)
+            If ShapeExporter IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(ShapeExporter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ShapeExporter)
             If System.Runtime.InteropServices.Marshal.IsComObject(oCon) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oCon)
             ListaFeaFiltro = Nothing
             OutPipe = Nothing

@@ -134,6 +134,7 @@ Public Class gestioneDXF
         Finally
             ' Live references remain here only when an error happened before the release above.
             If GeoConnection IsNot Nothing Then
+                GeoConnection.Disconnect()
                 If System.Runtime.InteropServices.Marshal.IsComObject(GeoConnection) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(GeoConnection)
                 GeoConnection = Nothing
             End If
@@ -192,6 +193,7 @@ Public Class gestioneDXF
 
             grs.Close()
         Catch ex As Exception
+            If grs IsNot Nothing Then grs.Close()
             PrintLine(filelogcomune, "Errore: nell'export di " & NomeTabella & " : " & ex.Message)
             ' The new Exception does not carry the original, so the detail survives only in the
             ' log line above. Rethrowing stops CreazioneDxf at this table and skips every later
@@ -247,6 +249,7 @@ Public Class gestioneDXF
 
             grs.Close()
         Catch ex As Exception
+            If grs IsNot Nothing Then grs.Close()
             PrintLine(filelogcomune, "Errore: nell'export di " & NomeTabella & " : " & ex.Message)
             Throw New Exception
         Finally

@@ -80,9 +80,8 @@ Public Class ScritturaBordo
 
   'Legge i dati dalla struttura dati; crea la geometria e la archivia nelle variabiel globali pol, lin, txt etc
   Private Sub PredisponeGeometria(ByVal bordo As objects.Caratt_bordo)
-    ' PredisponeGeometria catches and logs its own errors without rethrowing. ScriviElementoBordo
-    ' then still computes the boxes and stores the element, using whatever storage values were set
-    ' before the failure.
+    ' PredisponeGeometria logs its own errors and passes them on, so ScriviElementoBordo stores
+    ' nothing for an element whose geometry failed, not the storage values of an earlier element.
     Dim txtG As Intergraph.GeoMedia.PBasic.TextPointGeometry = Nothing
     Dim linG As Intergraph.GeoMedia.PBasic.LineGeometry = Nothing
     Dim gss As Intergraph.GeoMedia.PClient.GeometryStorageService = Nothing
@@ -144,6 +143,7 @@ Public Class ScritturaBordo
     Catch ex As Exception
       PrintLine(log, "Errore: nel predisporre la geometria del bordo " & bordo.Cod_Bordo & " ;" & ex.Message)
       logger.Error("Errore nella predisposizione geometria del bordo " & bordo.Cod_Bordo & " (funzione PredisponeGeometria): " + ex.Message & "; " & ex.StackTrace)
+      Throw
     Finally
       ' Only the temporary builders are released here. BordoGeom and BordoConIsoleGeom stay alive
       ' for the area calculation.
@@ -2159,6 +2159,7 @@ Public Class ScritturaBordo
       calcolaAreaGeomedia = 0
     Finally
       Area = 0
+      If ms IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(ms) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ms)
       ms = Nothing
     End Try
   End Function

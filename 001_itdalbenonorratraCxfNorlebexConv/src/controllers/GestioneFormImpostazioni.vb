@@ -15,6 +15,7 @@ Public Class GestioneFormImpostazioni
         Catch ex As System.Exception
             logger.Error("Errore nella visualizzione interfaccia impostazioni (funzione VisualizzoFormImpostazioni): " & ex.Message & "; " & ex.StackTrace)
         Finally
+            If frmIn IsNot Nothing Then frmIn.Dispose()
             frmIn = Nothing
 
         End Try
@@ -39,7 +40,7 @@ Public Class GestioneFormImpostazioni
                 Return False
             End If
 
-            frmIn.ShowDialog(frmIn)
+            frmIn.ShowDialog()
 
         Catch ex As System.Exception
             logger.Error("Errore nella visualizzione interfaccia impostazioni (funzione VisualizzoFormIni): " & ex.Message & "; " & ex.StackTrace)

@@ -422,6 +422,7 @@ Public Class PredisposizioneFileComune
             Return SistemaCoord
 
         Catch ex As Exception
+            If recsort IsNot Nothing Then recsort.Close()
             Return Nothing
         Finally
             recsort = Nothing

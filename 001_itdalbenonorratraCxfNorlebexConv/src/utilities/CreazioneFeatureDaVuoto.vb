@@ -32,6 +32,7 @@ Public Class CreazioneFeatureDaVuoto
     Public Function CreaFeatures(ByVal pathDBvuoto As String) As Boolean
 
         CreaFeatures = False
+        Dim db As GDatabase = Nothing
 
         Try
 
@@ -39,7 +40,6 @@ Public Class CreazioneFeatureDaVuoto
             ListaFeature = RicavaFeatureGeom(pathDBvuoto)
 
             'apro il db blu
-            Dim db As GDatabase
             db = aproDBvuoto(pathDBvuoto)
 
             For Each Tab As Object In db.GTableDefs
@@ -120,6 +120,7 @@ Public Class CreazioneFeatureDaVuoto
             CreaFeatures = True
 
         Catch ex As Exception
+            If db IsNot Nothing Then db.Close()
             logger.Error("Errore nella creazione features (funzione CreaFeatures): " + ex.Message + "; " + ex.StackTrace)
             CreaFeatures = False
         Finally
@@ -237,6 +238,7 @@ Public Class CreazioneFeatureDaVuoto
             Return Lista
 
         Catch ex As Exception
+            If cnn IsNot Nothing Then cnn.Close()
             logger.Error("Errore nella creazione features (funzione RicavaFeatureGeom): " + ex.Message + "; " + ex.StackTrace)
             Return Nothing
         Finally

@@ -204,6 +204,7 @@ Public Class CreazioneGDatabase
 
             rsCoordsys.MoveFirst()
 
+            rsCoordsys.Close()
             rsCoordsys = Nothing
 
             objCoordSys = Nothing

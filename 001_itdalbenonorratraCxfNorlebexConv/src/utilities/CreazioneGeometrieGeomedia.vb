@@ -87,19 +87,16 @@ Public Class CreazioneGeometrieGeomedia
     End Function
 
     ''' <summary>
-    ''' C_VI holds one n×2 Double array per hole, laid out like C_VB. All holes go into one
-    ''' GeometryCollection, which is added as a single Holes entry. An empty list still adds an
-    ''' empty collection.
+    ''' C_VI holds one n×2 Double array per hole, laid out like C_VB. Each hole is added to Holes
+    ''' as its own polygon, so an empty list adds no hole.
     ''' </summary>
     Public Function Poligono_con_isole_G(ByVal C_VB(,) As Double, ByVal C_VI As ArrayList) As BoundaryGeometry
         Dim P, V As PolygonGeometry
         Dim p0 As point
-        Dim inner As GeometryCollection
         Dim B As BoundaryGeometry
         Try
             P = CreateObject("GeoMedia.PolygonGeometry")
             V = CreateObject("GeoMedia.PolygonGeometry")
-            inner = CreateObject("GeoMedia.GeometryCollection")
 
             B = CreateObject("GeoMedia.BoundaryGeometry")
             p0 = CreateObject("GeoMedia.Point")
@@ -120,15 +117,14 @@ Public Class CreazioneGeometrieGeomedia
                     V.Points.Add(p0)
                 Next
 
-                inner.Add(V)
+                B.Holes.Add(V)
                 ' A fresh polygon for each hole keeps the next hole's vertices out of the one just
-                ' added to inner.
+                ' added to Holes.
                 V = Nothing
                 V = CreateObject("GeoMedia.PolygonGeometry")
 
             Next
             B.Exterior = P
-            B.Holes.Add(inner)
 
             p0 = Nothing
             Return B
@@ -139,7 +135,6 @@ Public Class CreazioneGeometrieGeomedia
         Finally
             P = Nothing
             p0 = Nothing
-            inner = Nothing
             B = Nothing
             V = Nothing
 

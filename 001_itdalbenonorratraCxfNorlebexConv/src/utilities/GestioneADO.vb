@@ -294,6 +294,7 @@ Public Class GestioneAdo
             Return objDati
 
         Catch e
+            If dreader IsNot Nothing Then dreader.Close()
             logger.Error("Errore nel caricamento di " & CampoVal & " (funzione Lettura2Dati): " & e.Message & "; " & e.StackTrace)
             PrintLine(fileLogReport, "Errore: nel caricamento di " & CampoVal & "; " & e.Message)
             Return Nothing
@@ -415,7 +416,7 @@ Public Class GestioneAdo
                 ' A field is listed when the query finds no row, so every field of an empty table
                 ' is listed. A single failing query ends the loop, and the call returns Nothing
                 ' for all fields.
-                cmd.CommandText = "SELECT " & strCampo & " FROM " & nomeTab & " WHERE " & strCampo & " IS NOT NULL OR " & strCampo & "<>0"
+                cmd.CommandText = "SELECT " & strCampo & " FROM " & nomeTab & " WHERE " & strCampo & " IS NOT NULL AND " & strCampo & "<>0"
                 reader = cmd.ExecuteReader()
                 If Not reader Is Nothing Then
                     If Not reader.HasRows Then
@@ -488,6 +489,7 @@ Public Class GestioneAdo
 
 
         Catch e
+            If reader IsNot Nothing Then reader.Close()
             PrintLine(fileLogReport, "Errore: caricamento elenco fogli; " + e.Message)
             logger.Error("Problema nell'elenco fogli (funzione Elenco_Fogli) ; errore=" + e.Message)
             Return Nothing
