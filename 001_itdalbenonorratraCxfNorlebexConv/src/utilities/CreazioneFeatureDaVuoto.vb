@@ -225,7 +225,7 @@ Public Class CreazioneFeatureDaVuoto
                     While Rs.Read()
                         Dim infFeat As New InfoFeature
                         infFeat.FeatureName = CType(Rs("FEATURENAME"), String)
-                        infFeat.GeometryName = CType(Rs("PrimaryGeometryFieldName"), String)
+                        infFeat.GeometryName = Rs("PrimaryGeometryFieldName").ToString()
                         infFeat.GeometryType = CType(Rs("GeometryType"), String)
                         Lista.Add(infFeat.FeatureName, infFeat)
                     End While
