@@ -115,6 +115,24 @@ Public Class ConversioneTests
     End Sub
 
     <Fact>
+    Public Sub CxfCheNonSiRiesceAScrivereNonRisultaElaborato()
+        ' The overall report cannot be written: the file counts as failed, as a failed read does.
+        Dim uscita = Path.Combine(Path.GetTempPath(), "cxf2shape-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(uscita, "INFO"))
+        Directory.CreateDirectory(Path.Combine(uscita, "DATI"))
+        Dim aree = New business.GestioneAreeOmogeneeCS().RicavaAreeOmogenee()
+        Dim predisposizione As New dataOut.PredisposizioneFileComune
+        Assert.True(predisposizione.PredisposizioneFile("B002", uscita, talsatorEnums.TipoSistemaRiferimento.eCassini, "B002", aree))
+        Dim dati = predisposizione.returnDat()
+        dati.pathcsvCompless = Path.Combine(uscita, "manca", "Complessivo.csv")
+        dati.ListaReportCsv = New Specialized.ListDictionary
+        Dim singolo As New business.ElaboraSingoloCXF With {.log = dati.FileLOG}
+        singolo.setDatiComune(dati)
+        Assert.Null(singolo.ElaboraSingoloCXF(Path.Combine(CartellaCampioni, "B002_000100.CXF"), False, talsatorEnums.TipoSistemaRiferimento.eCassini, aree))
+        Directory.Delete(uscita, True)
+    End Sub
+
+    <Fact>
     Public Sub OgniBordoVaNelLivelloDelSuoCodice()
         Dim codici = Function(livello As String) New Shapefile(run.Dati("CS", B002 & "_SHAPE", livello)).Righe
         ' In a MAPPA FONDIARIO, S* and A* borders are roads and water; "+" marks a building.

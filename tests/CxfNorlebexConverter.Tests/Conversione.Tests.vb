@@ -71,6 +71,26 @@ Public Class ConversioneTests
     End Sub
 
     <Fact>
+    Public Sub CxfCheNonSiRiesceAScrivereNonRisultaElaborato()
+        ' The overall report cannot be written: the file counts as failed, its tables closed.
+        Dim uscita = Path.Combine(Path.GetTempPath(), "norlebex-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(uscita, "INFO"))
+        Directory.CreateDirectory(Path.Combine(uscita, "DATI"))
+        Dim aree = New business.GestioneAreeOmogeneeCS().RicavaAreeOmogenee()
+        Dim predisposizione As New dataOut.PredisposizioneFileComune
+        Assert.True(predisposizione.PredisposizioneFile("B002", uscita, New dataInput.recuperoInfoInput().CaricaInfoInput(), talsatorEnums.TipoSistemaRiferimento.eCassini, "B002", aree))
+        Dim dati = predisposizione.returnDat()
+        dati.pathcsvCompless = Path.Combine(uscita, "manca", "Complessivo.csv")
+        dati.ListaReportCsv = New Specialized.ListDictionary
+        Dim singolo As New business.ElaboraSingoloCXF With {.log = dati.FileLOG}
+        singolo.setDatiComune(dati)
+        Assert.Null(singolo.ElaboraSingoloCXF(Path.Combine(CartellaCampioni, "B002_000100.CXF"), False, talsatorEnums.TipoSistemaRiferimento.eCassini, aree))
+        Assert.All(dati.MDb(0).listaFeature.Values.Cast(Of Object), Sub(f) Assert.Null(f.RecSet))
+        dati.MDb(0).warehouse.Close()
+        Directory.Delete(uscita, True)
+    End Sub
+
+    <Fact>
     Public Sub DxfHaILivelliDiOgniFoglio()
         Dim dxf = File.ReadAllLines(run.Dati("CS", A001 & "_1.dxf")).Select(Function(r) r.Trim()).ToList()
         Dim livelli = dxf.Where(Function(r, i) i > 0 AndAlso dxf(i - 1) = "8").Distinct().ToList()

@@ -108,6 +108,7 @@ Namespace business
                 PrintLine(log, "Errore: elaborazione cxf " + pathcxf + "; " + ex.Message)
                 If fileC <> 0 Then FileClose(fileC)
                 If fileC_GB <> 0 Then FileClose(fileC_GB)
+                If DatiCXF.MdbCXF IsNot Nothing Then ChiudiTab(DatiCXF.MdbCXF)
                 Return Nothing
 
             Finally
@@ -284,11 +285,14 @@ Namespace business
                         ' adds the row, just without a date.
                         datiInput.ListaReportCsv.Add(DatiCXF.NomeFile, repocsv + DatiCXF.dataGeneraz)
                     End If
+                Else
+                    Throw New Exception("lettura del cxf non riuscita")
                 End If
 
             Catch ex As Exception
                 logger.Error("Errore lettura e scrittura del cxf " + DatiCXF.NomeFile + " (funzione LetturaConversioneScrittura): " + ex.Message + "; " + ex.StackTrace)
                 PrintLine(log, "Errore: lettura e scrittura del cxf " + DatiCXF.NomeFile + "; " + ex.Message)
+                Throw
             Finally
                 leggifile = Nothing
                 repocsv = Nothing

@@ -99,6 +99,8 @@ Namespace business
             Catch ex As Exception
                 logger.Error("Errore elaborazione cxf " + pathcxf + " (funzione ElaboraSingoloCXF): " + ex.Message + "; " + ex.StackTrace)
                 PrintLine(log, "Errore: elaborazione cxf " + pathcxf + "; " + ex.Message)
+                If fileC <> 0 Then FileClose(fileC)
+                If fileC_GB <> 0 Then FileClose(fileC_GB)
                 Return Nothing
             End Try
 
@@ -261,12 +263,15 @@ Namespace business
                         datiInput.ListaReportCsv.Add(DatiCXF.NomeFile, dsh + DatiCXF.dataGeneraz)
                     End If
 
+                Else
+                    Throw New Exception("lettura del cxf non riuscita")
                 End If
 
 
             Catch ex As Exception
                 logger.Error("Errore lettura e scrittura del cxf " + DatiCXF.NomeFile + " (funzione LetturaConversioneScrittura): " + ex.Message + "; " + ex.StackTrace)
                 PrintLine(log, "Errore: lettura e scrittura del cxf " + DatiCXF.NomeFile + "; " + ex.Message)
+                Throw
             Finally
                 Lettura = Nothing
                 dsh = Nothing
