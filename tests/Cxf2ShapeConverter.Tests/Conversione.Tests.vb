@@ -52,6 +52,8 @@ Public Class ConversioneTests
         Assert.Equal("A001_000100000001", righe("GC_LINEACOLLPARTICELLA").Single()("ID"))
         Assert.Equal("A001_000100000001", righe("GC_CENTPARTRASTER").Single()("ID"))
         Assert.Empty(righe("GC_LINEACOLLFOGLIO"))
+        ' A sheet whose label stands away from its border gets a leader line, as a union sheet does.
+        Assert.Equal("A001_000200000001", New Shapefile(run.Dati("CS", A001 & "_SHAPE_2", "GC_LINEACOLLFOGLIO")).Righe.Single()("ID"))
         Dim geometrie = Function(livello As String)
                             Dim metadato As New XmlDocument
                             metadato.Load(run.Dati("CS", A001 & "_METADATA_1", livello & ".xml"))

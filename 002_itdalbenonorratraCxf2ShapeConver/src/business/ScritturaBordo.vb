@@ -189,8 +189,8 @@ Public Class ScritturaBordo
                 sezcens = bordo.NomeFile.Substring(4, 1)
                 nomecorto = bordo.NomeFile
             End If
-            ' QuadroUnione chooses between the sheet layers and the union-sheet layers. Only the
-            ' union branch writes a leader line.
+            ' QuadroUnione chooses between the sheet layers and the union-sheet layers. The leader
+            ' line after them goes to GC_LINEACOLLFOGLIO in either case.
             If datiCXF.QuadroUnione = False Then
                 '--GC_FOGLIO
                 If datiCXF.DatShape("GC_FOGLIO") IsNot Nothing Then
@@ -364,31 +364,31 @@ Public Class ScritturaBordo
 
                     End If
                 End If
-                If bordo.ScrivereText = True Then
-                    ' A leader line is written only when the label is away from the element.
-                    ' Nlineacollmappa numbers these lines and is raised before the builder runs.
-                    If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or _
-                            bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
-                        If datiCXF.DatShape("GC_LINEACOLLFOGLIO") IsNot Nothing Then
-                            datiCXF.Nlineacollmappa += 1
-                            datiCXF.DatShape("GC_LINEACOLLFOGLIO").maxID = datiCXF.DatShape("GC_LINEACOLLFOGLIO").maxID + 1
-                            infoLinColl = DirectCast(datiCXF.DatShape("GC_LINEACOLLFOGLIO"), InfoShape)
-                            If Clasgeom.CostruisciLineaColl(infoLinColl, bordo) Then
+            End If
+            If bordo.ScrivereText = True Then
+                ' A leader line is written only when the label is away from the element.
+                ' Nlineacollmappa numbers these lines and is raised before the builder runs.
+                If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or _
+                        bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
+                    If datiCXF.DatShape("GC_LINEACOLLFOGLIO") IsNot Nothing Then
+                        datiCXF.Nlineacollmappa += 1
+                        datiCXF.DatShape("GC_LINEACOLLFOGLIO").maxID = datiCXF.DatShape("GC_LINEACOLLFOGLIO").maxID + 1
+                        infoLinColl = DirectCast(datiCXF.DatShape("GC_LINEACOLLFOGLIO"), InfoShape)
+                        If Clasgeom.CostruisciLineaColl(infoLinColl, bordo) Then
 
-                                ShapeLib.DBFWriteStringAttribute(infoLinColl.FilDbf, infoLinColl.maxID - 1, Clasgeom.ReturnIdField(infoLinColl.FilDbf, "IDMAPPA"), datiCXF.IDmappa)
-                                ShapeLib.DBFWriteStringAttribute(infoLinColl.FilDbf, infoLinColl.maxID - 1, Clasgeom.ReturnIdField(infoLinColl.FilDbf, "CODMAPPA"), bordo.Cod_Bordo)
-                                ' The line ID uses Nlineacollmappa, not Nmappa: a count of 3 gives
-                                ' nomecorto followed by "000003".
-                                ShapeLib.DBFWriteStringAttribute(infoLinColl.FilDbf, infoLinColl.maxID - 1, Clasgeom.ReturnIdField(infoLinColl.FilDbf, "ID"), nomecorto & Format(datiCXF.Nlineacollmappa, "000000"))
-                                rett_lin.numRecord = infoLinColl.maxID
-                                listRett.Add("GC_LINEACOLLFOGLIO", rett_lin)
-                            End If
+                            ShapeLib.DBFWriteStringAttribute(infoLinColl.FilDbf, infoLinColl.maxID - 1, Clasgeom.ReturnIdField(infoLinColl.FilDbf, "IDMAPPA"), datiCXF.IDmappa)
+                            ShapeLib.DBFWriteStringAttribute(infoLinColl.FilDbf, infoLinColl.maxID - 1, Clasgeom.ReturnIdField(infoLinColl.FilDbf, "CODMAPPA"), bordo.Cod_Bordo)
+                            ' The line ID uses Nlineacollmappa, not Nmappa: a count of 3 gives
+                            ' nomecorto followed by "000003".
+                            ShapeLib.DBFWriteStringAttribute(infoLinColl.FilDbf, infoLinColl.maxID - 1, Clasgeom.ReturnIdField(infoLinColl.FilDbf, "ID"), nomecorto & Format(datiCXF.Nlineacollmappa, "000000"))
+                            rett_lin.numRecord = infoLinColl.maxID
+                            listRett.Add("GC_LINEACOLLFOGLIO", rett_lin)
                         End If
                     End If
                 End If
-
-
             End If
+
+
         Catch ex As Exception
             logger.Error("Errore nella scrittura dell'elemento Bordo Mappa " & bordo.Cod_Bordo & " (funzione ArchiviaMappa): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nella scrittura dell'elemento Bordo Mappa " & bordo.Cod_Bordo & " del file: " & bordo.NomeFile & " " & ex.Message)
