@@ -546,10 +546,9 @@ Public Class Conversione
 
     'FUNZIONI PER CONVERSIONI SEXAGESIMALI
 
-    Private Function convesgradi(ByVal gradi As Integer, ByVal primi As Integer, ByVal centesimi As Double) As Double
-        ' The third argument is divided by 3600, so it is taken as seconds. For example, (0, 30,
-        ' 0) gives 0.5 degrees.
-        convesgradi = gradi + primi / 60 + centesimi / 3600
+    Private Function convesgradi(ByVal gradi As Integer, ByVal primi As Integer, ByVal secondi As Double) As Double
+        ' For example, (0, 30, 0) gives 0.5 degrees.
+        convesgradi = gradi + primi / 60 + secondi / 3600
         ' Acos(-1) is pi, so the result is in radians: 0.5 degrees becomes 0.0087266.
         convesgradi = convesgradi * Acos(-1) / 180
     End Function

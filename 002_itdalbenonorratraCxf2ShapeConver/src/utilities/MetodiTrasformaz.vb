@@ -195,7 +195,7 @@ Public Class MetodiTrasformaz
         Dim var_primofiB, var_primoN As Double
 
         Dim var_ultimoleu, var_ultimoG, var_ultimoB As Double
-        Dim Graddifelil As Double
+        Dim Tan2 As Double
 
 
         Try
@@ -230,14 +230,14 @@ Public Class MetodiTrasformaz
 
             Leu = R * (1 - E) / (1 - E * (Sin(var_ultimoB)) ^ 2) ^ 1.5
 
-            Graddifelil = (Tan(var_ultimoB)) ^ 2
+            Tan2 = (Tan(var_ultimoB)) ^ 2
 
             ' The east offset expressed as an angle on the prime vertical.
             var_ultimoleu = (Yp - N) / Nsf
 
-            rtmp = var_ultimoB - (((Nsf * Tan(var_ultimoB)) / Leu) * (((var_ultimoleu ^ 2) / 2) - (((1 + 3 * Graddifelil) * (var_ultimoleu ^ 4)) / 24)))
+            rtmp = var_ultimoB - (((Nsf * Tan(var_ultimoB)) / Leu) * (((var_ultimoleu ^ 2) / 2) - (((1 + 3 * Tan2) * (var_ultimoleu ^ 4)) / 24)))
 
-            lamb02 = InfoOrigini.loB + (var_ultimoleu - (Graddifelil * (var_ultimoleu ^ 3) / 3) + ((1 + 3 * Graddifelil) * Graddifelil * (var_ultimoleu ^ 5)) / 15) / Cos(var_ultimoB)
+            lamb02 = InfoOrigini.loB + (var_ultimoleu - (Tan2 * (var_ultimoleu ^ 3) / 3) + ((1 + 3 * Tan2) * Tan2 * (var_ultimoleu ^ 5)) / 15) / Cos(var_ultimoB)
 
             '//////////////////////////////////////////////////////////////////////
             latCalc = rtmp
@@ -253,8 +253,7 @@ Public Class MetodiTrasformaz
             arrayCoordinateR(0) = latFin
             arrayCoordinateR(1) = lonFin
 
-            Dim arraycoord As Double() = arrayCoordinateR
-            Return arraycoord
+            Return arrayCoordinateR
 
         Catch ex As Exception
             logger.Error("Errore nel calcolo coordinate Geografiche da punti GB con Helmert (funzione CalcoloCoordGeografiche): " & ex.Message & "; " & ex.StackTrace)
@@ -275,7 +274,7 @@ Public Class MetodiTrasformaz
             var_ultimoB = Nothing
             Nsf = Nothing
             Leu = Nothing
-            Graddifelil = Nothing
+            Tan2 = Nothing
             var_ultimoleu = Nothing
             lamb01 = Nothing
             latCalc = Nothing
@@ -293,26 +292,25 @@ Public Class MetodiTrasformaz
     ''' <remarks></remarks>
     Private Function CalcoloCoordCartesiane(ByVal geog As Double()) As Double()
         'formulario distruttorio che ritorna le coordinate Cartesiane su Ellipsoide di partenza
-        Dim fiB, loB, olo, HeB, Recxp, Et, riccioldir, Zcart As Double
+        Dim fiB, loB, Nsf, Xcart, R, Et, Ycart, Zcart As Double
         Dim arraycoord(2) As Double
         Try
             ' Expects (latitude, longitude) in radians. Height is taken as zero.
             fiB = geog(0)
             loB = geog(1)
-            Recxp = 6377397.155
+            R = 6377397.155
             Et = 0.00667437223
             ' Prime-vertical radius. Example: at fiB = 0 and loB = 0, the point is (6377397.155,
             ' 0, 0).
-            olo = Recxp / ((1 - Et * (Sin(fiB)) ^ 2)) ^ (1 / 2)
-            HeB = olo * Cos(fiB) * Cos(loB)
-            riccioldir = olo * Cos(fiB) * Sin(loB)
-            Zcart = olo * (1 - Et) * (Sin(fiB))
-            arraycoord(0) = HeB
-            arraycoord(1) = riccioldir
+            Nsf = R / ((1 - Et * (Sin(fiB)) ^ 2)) ^ (1 / 2)
+            Xcart = Nsf * Cos(fiB) * Cos(loB)
+            Ycart = Nsf * Cos(fiB) * Sin(loB)
+            Zcart = Nsf * (1 - Et) * (Sin(fiB))
+            arraycoord(0) = Xcart
+            arraycoord(1) = Ycart
             arraycoord(2) = Zcart
             'ritorna un array con coord cartesiane su ellisoide partenza
-            Dim arrayfinale As Double() = arraycoord
-            Return arrayfinale
+            Return arraycoord
         Catch ex As Exception
             logger.Error("Errore nel calcolo coordinate Cartesiane da punti CS con Helmert (funzione CalcoloCoordCartesiane): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(filelogcomune, "Errore: nel calcolo coordinate Cartesiane da punti CS con Helmert " & ex.Message)
@@ -320,11 +318,11 @@ Public Class MetodiTrasformaz
         Finally
             fiB = Nothing
             loB = Nothing
-            Recxp = Nothing
+            R = Nothing
             Et = Nothing
-            olo = Nothing
-            HeB = Nothing
-            riccioldir = Nothing
+            Nsf = Nothing
+            Xcart = Nothing
+            Ycart = Nothing
             Zcart = Nothing
             arraycoord = Nothing
         End Try
@@ -382,7 +380,7 @@ Public Class MetodiTrasformaz
         Dim arraycoord As Double() = New Double(1) {}
         Dim a, f, Z, _
             Aw, _
-            N, N0, _
+            N, E0, _
             t, b, _
             r0, f0, fic, l, _
             Grad_f, _
@@ -399,7 +397,7 @@ Public Class MetodiTrasformaz
             ' is the second eccentricity squared.
             a = 6378388.0E+00
             f = 0.00672267
-            N0 = 2520000.0E+00
+            E0 = 2520000.0E+00
             dif = 0.0E+00
             Rket = 0.9996
 
@@ -453,7 +451,7 @@ Public Class MetodiTrasformaz
             fic = Nothing
             a = Nothing
             f = Nothing
-            N0 = Nothing
+            E0 = Nothing
             dif = Nothing
             Rket = Nothing
             t = Nothing
@@ -469,8 +467,8 @@ Public Class MetodiTrasformaz
     Private Function calcoloGaussBoaga(ByVal geog As Double()) As Double()
         'Questo pezzo ritorna le coordinate Gauss-Boaga
         Dim arraycartoGB As Double()
-        Dim Fis, arrclong, educ, Ra, Rp, _
-            N0, E0, Wo, _
+        Dim Fis, arrclong, E, Ra, Rp, _
+            E0, N0, Wo, _
             Xa, Ya, Nu, A, Gradif, Eta2, Tan2, EbH, NbH As Double
         Dim arraycoord As Double() = New Double(1) {}
         Dim lon, lati As Double
@@ -485,25 +483,25 @@ Public Class MetodiTrasformaz
             ' A packed value converted to radians, used as the central meridian in A.
             arrclong = trasforma_gradi_radianti(Wo)
             Ra = 6378388.0E+00
-            educ = 0.00672267
+            E = 0.00672267
 
-            N0 = 2520000.0E+00
-            E0 = 0.0E+00
+            E0 = 2520000.0E+00
+            N0 = 0.0E+00
             Rp = 0.9996
-            Xa = Ra * ((1 - educ / 4 - (3 * educ ^ 2) / 64 - (5 * educ ^ 3) / 256) * Fis - ((3 * educ) / 8 + (3 * educ ^ 2) / 32 + (45 * educ ^ 3) / 1024) * Sin(2 * Fis) + ((15 * educ ^ 2) / 256 + (45 * educ ^ 3) / 1024) * Sin(4 * Fis) - ((35 * educ ^ 3) / 3072) * Sin(6 * Fis))
-            Gradif = educ / (1 - educ)
+            Xa = Ra * ((1 - E / 4 - (3 * E ^ 2) / 64 - (5 * E ^ 3) / 256) * Fis - ((3 * E) / 8 + (3 * E ^ 2) / 32 + (45 * E ^ 3) / 1024) * Sin(2 * Fis) + ((15 * E ^ 2) / 256 + (45 * E ^ 3) / 1024) * Sin(4 * Fis) - ((35 * E ^ 3) / 3072) * Sin(6 * Fis))
+            Gradif = E / (1 - E)
             ' Meridian arc to the point's latitude, using the same series as
             ' CalcoloCoordGeografiche with this ellipsoid's constants.
-            Ya = Ra * ((1 - educ / 4 - (3 * educ ^ 2) / 64 - (5 * educ ^ 3) / 256) * lati - ((3 * educ) / 8 + (3 * educ ^ 2) / 32 + (45 * educ ^ 3) / 1024) * Sin(2 * lati) + ((15 * educ ^ 2) / 256 + (45 * educ ^ 3) / 1024) * Sin(4 * lati) - ((35 * educ ^ 3) / 3072) * Sin(6 * lati))
-            Nu = Ra / (1 - educ * (Sin(lati)) ^ 2) ^ (1 / 2)
+            Ya = Ra * ((1 - E / 4 - (3 * E ^ 2) / 64 - (5 * E ^ 3) / 256) * lati - ((3 * E) / 8 + (3 * E ^ 2) / 32 + (45 * E ^ 3) / 1024) * Sin(2 * lati) + ((15 * E ^ 2) / 256 + (45 * E ^ 3) / 1024) * Sin(4 * lati) - ((35 * E ^ 3) / 3072) * Sin(6 * lati))
+            Nu = Ra / (1 - E * (Sin(lati)) ^ 2) ^ (1 / 2)
             ' Longitude difference times cos(latitude). The series below are in powers of A.
             A = (lon - arrclong) * Cos(lati)
-            Eta2 = educ * (Cos(lati)) ^ 2 / (1 - educ)
+            Eta2 = E * (Cos(lati)) ^ 2 / (1 - E)
             Tan2 = (Tan(lati)) ^ 2
-            ' N0 (2520000) is added to the easting and E0 to the northing. Example: on the central
+            ' E0 (2520000) is added to the easting and N0 to the northing. Example: on the central
             ' meridian A = 0, so EbH = 2520000 and NbH = 0.9996·Ya.
-            EbH = N0 + Rp * Nu * (A + ((1 - Tan2 + Eta2) * (A ^ 3) / 6) + ((5 - 18 * Tan2 + Tan2 ^ 2 + 72 * Eta2 - 58 * Gradif) * (A ^ 5) / 120))
-            NbH = E0 + Rp * (Ya - Xa + Nu * Tan(lati) * ((((A ^ 2) / 2) + ((5 - Tan2 + 9 * Eta2 + 4 * Eta2 ^ 2) * (A ^ 4) / 24) + ((61 - 58 * Tan2 + Tan2 ^ 2 + 600 * Eta2 - 330 * Gradif) * (A ^ 6) / 720))))
+            EbH = E0 + Rp * Nu * (A + ((1 - Tan2 + Eta2) * (A ^ 3) / 6) + ((5 - 18 * Tan2 + Tan2 ^ 2 + 72 * Eta2 - 58 * Gradif) * (A ^ 5) / 120))
+            NbH = N0 + Rp * (Ya - Xa + Nu * Tan(lati) * ((((A ^ 2) / 2) + ((5 - Tan2 + 9 * Eta2 + 4 * Eta2 ^ 2) * (A ^ 4) / 24) + ((61 - 58 * Tan2 + Tan2 ^ 2 + 600 * Eta2 - 330 * Gradif) * (A ^ 6) / 720))))
 
             arraycoord(0) = EbH
             arraycoord(1) = NbH
@@ -529,9 +527,9 @@ Public Class MetodiTrasformaz
             Nu = Nothing
             Tan2 = Nothing
             Ra = Nothing
-            educ = Nothing
-            N0 = Nothing
+            E = Nothing
             E0 = Nothing
+            N0 = Nothing
             Rp = Nothing
             EbH = Nothing
             NbH = Nothing
@@ -546,7 +544,7 @@ Public Class MetodiTrasformaz
     ''' </summary>
     Private Function trasforma_gradi_radianti(ByVal gradi As Double) As Double
         Dim intero, primi As Integer
-        Dim decimali, minuti, secondi, secondiradianti As Double
+        Dim decimali, minuti, secondi, radianti As Double
 
         Try
             intero = CInt(Fix(gradi))
@@ -554,9 +552,9 @@ Public Class MetodiTrasformaz
             primi = CInt(Fix(minuti))
             secondi = (minuti - primi) * 100
             decimali = intero + (primi / 60) + (secondi / 3600)
-            secondiradianti = decimali * PI / 180
+            radianti = decimali * PI / 180
 
-            Return secondiradianti
+            Return radianti
         Catch ex As Exception
             logger.Error("Errore nel calcolo radianti (funzione trasforma_gradi_radianti): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(filelogcomune, "Errore: nel calcolo dei radianti " & ex.Message)
@@ -568,7 +566,7 @@ Public Class MetodiTrasformaz
             secondi = Nothing
             minuti = Nothing
             decimali = Nothing
-            secondiradianti = Nothing
+            radianti = Nothing
         End Try
 
     End Function
