@@ -262,15 +262,15 @@ Public Class LetturaCXF
 
         Dim strLineaLetta As String
         Dim _scr As String
-        Dim myline As objects.Caratt_bordo
+        Dim myBordo As objects.Caratt_bordo
         Dim myTesto As objects.Caratt_Testo
-        Dim mytestoInt As objects.Caratt_Testo
+        Dim mytestoEst As objects.Caratt_Testo
         Dim mySimbolo As objects.Caratt_Simbolo
-        Dim mySimboloInt As objects.Caratt_Simbolo
+        Dim mySimboloEst As objects.Caratt_Simbolo
         Dim myFiduciale As objects.Caratt_Fiduciale
-        Dim myFiduciale_Int As objects.Caratt_Fiduciale
+        Dim myFiduciale_Est As objects.Caratt_Fiduciale
         Dim myLinea As objects.Caratt_Linea
-        Dim myLineaInt As objects.Caratt_Linea
+        Dim myLineaEst As objects.Caratt_Linea
         Dim myRifRaster As objects.Caratt_Raster
         Dim Mylibretto As objects.Caratt_libretto
 
@@ -303,20 +303,20 @@ Public Class LetturaCXF
                 Select Case _scr
                     'BORDO
                     Case "BORDO"
-                        myline = LetturaBordo()
+                        myBordo = LetturaBordo()
 
-                        If Not IsNothing(myline) Then
-                            ScritturaBORDO(myline)
+                        If Not IsNothing(myBordo) Then
+                            ScritturaBORDO(myBordo)
 
                             'caso particolare solo per i bordi di tipo 1 che sono i confini foglio
                             'se riferimento in uscita è gaussbaoga vado a fare il confronto tra le
                             'aree
-                            If myline.Tipo = 1 And RiferimentoOut = talsatorEnums.TipoSistemaRiferimento.eGaussBoaga Then
+                            If myBordo.Tipo = 1 And RiferimentoOut = talsatorEnums.TipoSistemaRiferimento.eGaussBoaga Then
                                 ' This is set after ScritturaBORDO because that call replaces
                                 ' datiCXF with the writer's object. The ratio is computed only for
                                 ' sheet boundaries and only for Gauss-Boaga output. Each new sheet
                                 ' boundary overwrites the previous value.
-                                datiCXF.rapportoAree = ConfrontoAreeCSGB(myline)
+                                datiCXF.rapportoAree = ConfrontoAreeCSGB(myBordo)
                             End If
 
                         End If
@@ -336,10 +336,10 @@ Public Class LetturaCXF
                         ' The counter feeds the internal count worked out in ScriviReport.
                         Testo_Esterno = True
                         datiCXF.NtestiEsterni = datiCXF.NtestiEsterni + 1
-                        mytestoInt = LetturaTESTO()
+                        mytestoEst = LetturaTESTO()
 
-                        If Not IsNothing(mytestoInt) Then
-                            ScriviTesto(mytestoInt)
+                        If Not IsNothing(mytestoEst) Then
+                            ScriviTesto(mytestoEst)
                         End If
                         'SIMBOLO 
                     Case "SIMBOLO"
@@ -355,10 +355,10 @@ Public Class LetturaCXF
                         ' is bumped before reading.
                         Simbolo_Esterno = True
                         datiCXF.NsimboliEsterni = datiCXF.NsimboliEsterni + 1
-                        mySimboloInt = LetturaSIMBOLO()
+                        mySimboloEst = LetturaSIMBOLO()
 
-                        If Not IsNothing(mySimboloInt) Then
-                            ScriviSimbolo(mySimboloInt)
+                        If Not IsNothing(mySimboloEst) Then
+                            ScriviSimbolo(mySimboloEst)
                         End If
                         'PUNTO FIDUCIALE
                     Case "FIDUCIALE"
@@ -374,10 +374,10 @@ Public Class LetturaCXF
                         ' is bumped before reading.
                         Fiduciale_Esterno = True
                         datiCXF.NfiducialiEsterni = datiCXF.NfiducialiEsterni + 1
-                        myFiduciale_Int = LetturaFIDUCIALE()
+                        myFiduciale_Est = LetturaFIDUCIALE()
 
-                        If Not IsNothing(myFiduciale_Int) Then
-                            ScriviFiduciale(myFiduciale_Int)
+                        If Not IsNothing(myFiduciale_Est) Then
+                            ScriviFiduciale(myFiduciale_Est)
                         End If
                         'LINEA
                     Case "LINEA"
@@ -393,10 +393,10 @@ Public Class LetturaCXF
                         ' is bumped before reading.
                         Linea_Esterno = True
                         datiCXF.NlineeEsterne = datiCXF.NlineeEsterne + 1
-                        myLineaInt = LetturaLINEA()
+                        myLineaEst = LetturaLINEA()
 
-                        If Not IsNothing(myLineaInt) Then
-                            ScriviLinea(myLineaInt)
+                        If Not IsNothing(myLineaEst) Then
+                            ScriviLinea(myLineaEst)
                         End If
 
                         'LINEA RIFERIMENTO_RASTER
@@ -621,7 +621,7 @@ Public Class LetturaCXF
         Dim nverticicont As Long
         Dim contaLineaBordo As Integer
 
-        Dim coordsingXsei(), coordSingYsei() As Double
+        Dim coordVerticiX_CS(), coordVerticiY_CS() As Double
         Dim coordVerticiX() As Double
         Dim coordverticiY() As Double
 
@@ -912,8 +912,8 @@ Public Class LetturaCXF
                 ReDim verticiBordo(CInt(nverticibordo - 1), 1)
                 ReDim coordVerticiX(nverticibordo - 1)
                 ReDim coordverticiY(nverticibordo - 1)
-                ReDim coordsingXsei(nverticibordo - 1) 'dopo CS
-                ReDim coordSingYsei(nverticibordo - 1) 'dopo CS
+                ReDim coordVerticiX_CS(nverticibordo - 1) 'dopo CS
+                ReDim coordVerticiY_CS(nverticibordo - 1) 'dopo CS
                 For contaLineaBordo = 0 To nverticibordo - 1
                     'leggo la x della linea
                     strLineaLetta = LineInput(fileC)
@@ -924,7 +924,7 @@ Public Class LetturaCXF
                         ' The _CS arrays keep the values as read, before any conversion.
                         ' ConfrontoAreeCSGB can therefore compare the input geometry with the
                         ' converted one.
-                        coordsingXsei(iii) = strLineaLetta.Trim ' CS
+                        coordVerticiX_CS(iii) = strLineaLetta.Trim ' CS
                     Else
                         verticiBordo(contaLineaBordo, 0) = 0.0
                         PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
@@ -941,7 +941,7 @@ Public Class LetturaCXF
 
                     If Not strLineaLetta.Trim = "" Then
                         verticiBordo(contaLineaBordo, 1) = strLineaLetta.Trim
-                        coordSingYsei(iii) = strLineaLetta.Trim ' CS
+                        coordVerticiY_CS(iii) = strLineaLetta.Trim ' CS
                     Else
                         verticiBordo(contaLineaBordo, 1) = 0.0
                         PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
@@ -1011,8 +1011,8 @@ Public Class LetturaCXF
                 ReDim verticiBordo(CInt(nverticibordo - nvertIsoaSing - 1), 1)
                 ReDim coordVerticiX(nverticibordo - 1)
                 ReDim coordverticiY(nverticibordo - 1)
-                ReDim coordsingXsei(nverticibordo - 1)
-                ReDim coordSingYsei(nverticibordo - 1)
+                ReDim coordVerticiX_CS(nverticibordo - 1)
+                ReDim coordVerticiY_CS(nverticibordo - 1)
 
                 For contaLineaBordo = 0 To nverticibordo - nvertIsoaSing - 1
                     'leggo la x della linea
@@ -1021,7 +1021,7 @@ Public Class LetturaCXF
 
                     If Not strLineaLetta.Trim = "" Then
                         verticiBordo(contaLineaBordo, 0) = strLineaLetta.Trim
-                        coordsingXsei(yyy) = strLineaLetta.Trim
+                        coordVerticiX_CS(yyy) = strLineaLetta.Trim
                     Else
                         verticiBordo(contaLineaBordo, 0) = 0.0#
                         PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
@@ -1039,7 +1039,7 @@ Public Class LetturaCXF
 
                     If Not strLineaLetta.Trim = "" Then
                         verticiBordo(contaLineaBordo, 1) = strLineaLetta.Trim
-                        coordSingYsei(yyy) = strLineaLetta.Trim
+                        coordVerticiY_CS(yyy) = strLineaLetta.Trim
                     Else
                         verticiBordo(contaLineaBordo, 1) = 0.0#
                         PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
@@ -1090,7 +1090,7 @@ Public Class LetturaCXF
 
                     If Not strLineaLetta.Trim = "" Then
                         myIsola(contaLineaBordo, 0) = strLineaLetta.Trim
-                        coordsingXsei(yyy) = strLineaLetta.Trim
+                        coordVerticiX_CS(yyy) = strLineaLetta.Trim
                     Else
                         myIsola(contaLineaBordo, 0) = 0.0#
                         PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
@@ -1108,7 +1108,7 @@ Public Class LetturaCXF
 
                     If Not strLineaLetta.Trim = "" Then
                         myIsola(contaLineaBordo, 1) = strLineaLetta.Trim
-                        coordSingYsei(yyy) = strLineaLetta.Trim
+                        coordVerticiY_CS(yyy) = strLineaLetta.Trim
                     Else
                         myIsola(contaLineaBordo, 1) = 0.0#
 
@@ -1185,8 +1185,8 @@ Public Class LetturaCXF
 
                 Dim zzz As Integer = 0
                 ReDim verticiBordo(CInt(nverticibordo - nvertIsoletot - 1), 1)
-                ReDim coordsingXsei(nverticibordo - 1)
-                ReDim coordSingYsei(nverticibordo - 1)
+                ReDim coordVerticiX_CS(nverticibordo - 1)
+                ReDim coordVerticiY_CS(nverticibordo - 1)
                 ReDim coordVerticiX(nverticibordo - 1)
                 ReDim coordverticiY(nverticibordo - 1)
 
@@ -1199,7 +1199,7 @@ Public Class LetturaCXF
 
                         verticiBordo(contaLineaBordo, 0) = strLineaLetta.Trim
 
-                        coordsingXsei(zzz) = strLineaLetta.Trim
+                        coordVerticiX_CS(zzz) = strLineaLetta.Trim
 
                     Else
                         verticiBordo(contaLineaBordo, 0) = 0.0#
@@ -1219,7 +1219,7 @@ Public Class LetturaCXF
 
                         verticiBordo(contaLineaBordo, 1) = strLineaLetta.Trim
 
-                        coordSingYsei(zzz) = strLineaLetta.Trim
+                        coordVerticiY_CS(zzz) = strLineaLetta.Trim
 
                     Else
                         verticiBordo(contaLineaBordo, 1) = 0.0#
@@ -1279,7 +1279,7 @@ Public Class LetturaCXF
 
                             myIsola(contaLineaBordo, 0) = strLineaLetta.Trim
 
-                            coordsingXsei(zzz) = strLineaLetta.Trim
+                            coordVerticiX_CS(zzz) = strLineaLetta.Trim
                         Else
                             myIsola(contaLineaBordo, 0) = 0.0#
                             PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
@@ -1299,7 +1299,7 @@ Public Class LetturaCXF
 
                             myIsola(contaLineaBordo, 1) = strLineaLetta.Trim
 
-                            coordSingYsei(zzz) = strLineaLetta.Trim
+                            coordVerticiY_CS(zzz) = strLineaLetta.Trim
                         Else
                             myIsola(contaLineaBordo, 1) = 0.0#
 
@@ -1362,9 +1362,9 @@ Public Class LetturaCXF
             mybordo.Scrivere = statofunzione
             mybordo.ScrivereText = scriviTestoEst
             mybordo.CoordVerticiX = coordVerticiX
-            mybordo.CoordVerticiX_CS = coordsingXsei
+            mybordo.CoordVerticiX_CS = coordVerticiX_CS
             mybordo.CoordVerticiY = coordverticiY
-            mybordo.CoordVerticiY_CS = coordSingYsei
+            mybordo.CoordVerticiY_CS = coordVerticiY_CS
             ' NverticiBordo is the outer ring count and NverticiTot the total. The area helpers
             ' depend on that split.
             mybordo.NverticiBordo = nverticicont
@@ -1406,8 +1406,8 @@ Public Class LetturaCXF
             LunghezzaID = 0
             statofunzione = False
 
-            coordsingXsei = Nothing
-            coordSingYsei = Nothing
+            coordVerticiX_CS = Nothing
+            coordVerticiY_CS = Nothing
             coordVerticiX = Nothing
             coordverticiY = Nothing
 
@@ -1511,13 +1511,13 @@ Public Class LetturaCXF
         ' Layout after the keyword: content, size, angle, x, y. A blank size or position makes the
         ' text not writable, while a blank angle only defaults to 0.
         Dim angolot As Double
-        Dim stileT As Integer
+        Dim dimensioneT As Integer
         Dim PosT(1) As Double
         Dim contenuto, first_c, last_c As String
         Dim strLineaLetta As String
         Dim leng As Long
         Dim statoFunzione As Boolean = True
-        Dim mybordo As New objects.Caratt_Testo
+        Dim myTesto As New objects.Caratt_Testo
         Dim DirittiSuperficie As Boolean
 
         'ciclo per rimandare gli errori
@@ -1562,9 +1562,9 @@ Public Class LetturaCXF
             contalinee = contalinee + 1
 
             If Not strLineaLetta.Trim = "" Then
-                stileT = strLineaLetta.Trim
+                dimensioneT = strLineaLetta.Trim
             Else
-                stileT = 0
+                dimensioneT = 0
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
                              "; Dimensione testo non presente: " & contenuto)
                 If logger.IsInfoEnabled = True Then
@@ -1644,14 +1644,14 @@ Public Class LetturaCXF
             End If
 
             ' interno receives Testo_Esterno as the caller set it, so it is True for TESTO\.
-            mybordo.Dir_sup = DirittiSuperficie
-            mybordo.angolo = angolot
-            mybordo.contenuto = contenuto
-            mybordo.coord_testo = PosT
-            mybordo.dimensione = stileT
-            mybordo.interno = Testo_Esterno
-            mybordo.Scrivere = statoFunzione
-            Return mybordo
+            myTesto.Dir_sup = DirittiSuperficie
+            myTesto.angolo = angolot
+            myTesto.contenuto = contenuto
+            myTesto.coord_testo = PosT
+            myTesto.dimensione = dimensioneT
+            myTesto.interno = Testo_Esterno
+            myTesto.Scrivere = statoFunzione
+            Return myTesto
 
             'gestione dell'errore 
         Catch ex As Exception
@@ -1664,7 +1664,7 @@ Public Class LetturaCXF
             contenuto = Nothing
             last_c = Nothing
             first_c = Nothing
-            stileT = 0
+            dimensioneT = 0
             angolot = 0.0
             PosT = Nothing
             DirittiSuperficie = False
@@ -1877,7 +1877,7 @@ Public Class LetturaCXF
         ' Layout after the keyword: code, a value stored as CodiceSim, point x and y, label x and
         ' y. statofunzione follows the point and sets Scrivere. statoFunzioneTesto follows the
         ' code and the label position and sets ScrivereText.
-        Dim AngoloSimboloFid As Integer
+        Dim CodiceSimboloFid As Integer
         Dim CodPuntoFid As String
         Dim strLineaLetta As String
         Dim PuntoFid(1) As Double
@@ -1910,14 +1910,14 @@ Public Class LetturaCXF
                 PrintLine(fileC_GB, strLineaLetta)
             End If
 
-            'memorizzo l'angolo del simbolo disegnato sulla carta
+            'memorizzo il codice del simbolo disegnato sulla carta
             strLineaLetta = LineInput(fileC)
             contalinee = contalinee + 1
 
             If Not strLineaLetta.Trim = "" Then
-                AngoloSimboloFid = strLineaLetta.Trim
+                CodiceSimboloFid = strLineaLetta.Trim
             Else
-                AngoloSimboloFid = 0
+                CodiceSimboloFid = 0
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
                              "; Codice Punto Fiduciale non presente")
                 If logger.IsInfoEnabled = True Then
@@ -1938,10 +1938,10 @@ Public Class LetturaCXF
             Else
                 PuntoFid(0) = 0.0#
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
-                             "; Coordinata posizione Fiduciale non presente: " & AngoloSimboloFid)
+                             "; Coordinata posizione Fiduciale non presente: " & CodiceSimboloFid)
                 If logger.IsInfoEnabled = True Then
                     logger.Info(Nomefile & " Linea: " & contalinee & _
-                                "; Coordinata posizione Fiduciale non presente: " & AngoloSimboloFid)
+                                "; Coordinata posizione Fiduciale non presente: " & CodiceSimboloFid)
                 End If
                 statoFunzione = False
             End If
@@ -1953,10 +1953,10 @@ Public Class LetturaCXF
             Else
                 PuntoFid(1) = 0.0#
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
-                             "; Coordinata posizione Fiduciale non presente: " & AngoloSimboloFid)
+                             "; Coordinata posizione Fiduciale non presente: " & CodiceSimboloFid)
                 If logger.IsInfoEnabled = True Then
                     logger.Info(Nomefile & " Linea: " & contalinee & _
-                                "; Coordinata posizione Fiduciale non presente: " & AngoloSimboloFid)
+                                "; Coordinata posizione Fiduciale non presente: " & CodiceSimboloFid)
                 End If
                 statoFunzione = False
             End If
@@ -1986,10 +1986,10 @@ Public Class LetturaCXF
             Else
                 TestoFid(0) = 0.0#
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
-                             "; Coordinata posizione Numero del Fiduciale non presente: " & AngoloSimboloFid)
+                             "; Coordinata posizione Numero del Fiduciale non presente: " & CodiceSimboloFid)
                 If logger.IsInfoEnabled = True Then
                     logger.Info(Nomefile & " Linea: " & contalinee & "; Coordinata posizione numero Fiduciale non presente: " & _
-                                AngoloSimboloFid)
+                                CodiceSimboloFid)
                 End If
                 statoFunzioneTesto = False
             End If
@@ -2001,10 +2001,10 @@ Public Class LetturaCXF
             Else
                 TestoFid(1) = 0.0#
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
-                             ";Coordinata posizione Numero del Fiduciale non presente: " & AngoloSimboloFid)
+                             ";Coordinata posizione Numero del Fiduciale non presente: " & CodiceSimboloFid)
                 If logger.IsInfoEnabled = True Then
                     logger.Info(Nomefile & " Linea: " & contalinee & "; Coordinata posizione numero Fiduciale non presente: " & _
-                                AngoloSimboloFid)
+                                CodiceSimboloFid)
                 End If
 
                 statoFunzioneTesto = False
@@ -2030,7 +2030,7 @@ Public Class LetturaCXF
             End If
 
 
-            myFid.CodiceSim = AngoloSimboloFid
+            myFid.CodiceSim = CodiceSimboloFid
             myFid.valore = CodPuntoFid
             myFid.interno = Fiduciale_Esterno
             myFid.Coord_FIduciale = PuntoFid
@@ -2049,7 +2049,7 @@ Public Class LetturaCXF
 
         Finally
             CodPuntoFid = Nothing
-            AngoloSimboloFid = 0
+            CodiceSimboloFid = 0
             PuntoFid = Nothing
             TestoFid = Nothing
             statoFunzione = False
@@ -2469,7 +2469,7 @@ Public Class LetturaCXF
         Dim numVertLib As Long
         Dim TrattoLib As Integer
         Dim Cordinate(,) As Double
-        Dim strLineaLetta, cont As String
+        Dim strLineaLetta, protocollo As String
         Dim statoFunzione As Boolean = True
         Dim libretto As New objects.Caratt_libretto
         Dim i As Integer
@@ -2481,11 +2481,11 @@ Public Class LetturaCXF
             strLineaLetta = LineInput(fileC)
             contalinee = contalinee + 1
 
-            cont = strLineaLetta.Trim
-            If cont = Nothing Then
+            protocollo = strLineaLetta.Trim
+            If protocollo = Nothing Then
 
                 inull = inull + 1
-                cont = NomeMappa & "NLL" & inull
+                protocollo = NomeMappa & "NLL" & inull
 
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
                               "; Numero di Protocollo per Libretto non presente")
@@ -2505,9 +2505,9 @@ Public Class LetturaCXF
             Else
                 TrattoLib = 0
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
-                             "; Tipo tratto dell'elemento Libretto non presente: " & cont)
+                             "; Tipo tratto dell'elemento Libretto non presente: " & protocollo)
                 If logger.IsInfoEnabled = True Then
-                    logger.Info(Nomefile & " Linea: " & contalinee & "; Tipo tratto dell'elemento Libretto non presente: " & cont)
+                    logger.Info(Nomefile & " Linea: " & contalinee & "; Tipo tratto dell'elemento Libretto non presente: " & protocollo)
                 End If
             End If
 
@@ -2526,10 +2526,10 @@ Public Class LetturaCXF
                 numVertLib = 0
 
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
-                             "; Numero vertici linea dell'elemento Libretto non presente: " & cont)
+                             "; Numero vertici linea dell'elemento Libretto non presente: " & protocollo)
                 If logger.IsInfoEnabled = True Then
                     logger.Info(Nomefile & " Linea: " & contalinee & "; Numero vertici linea dell'elemento Libretto non presente: " & _
-                                cont)
+                                protocollo)
                 End If
                 statoFunzione = False
             End If
@@ -2549,10 +2549,10 @@ Public Class LetturaCXF
                 Else
                     Cordinate(i, 0) = 0.0#
                     PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
-                       "; Coordinata vertici linea dell'elemento Libretto non presente: " & cont)
+                       "; Coordinata vertici linea dell'elemento Libretto non presente: " & protocollo)
                     If logger.IsInfoEnabled = True Then
                         logger.Info(Nomefile & " Linea: " & contalinee & "; Coordinata vertici linea dell'elemento Libretto non presente: " & _
-                                     cont)
+                                     protocollo)
                     End If
                     statoFunzione = False
                 End If
@@ -2566,10 +2566,10 @@ Public Class LetturaCXF
                 Else
                     Cordinate(i, 1) = 0.0#
                     PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
-                          "; Coordinata vertici linea dell'elemento Libretto non presente: " & cont)
+                          "; Coordinata vertici linea dell'elemento Libretto non presente: " & protocollo)
                     If logger.IsInfoEnabled = True Then
                         logger.Info(Nomefile & " Linea: " & contalinee & "; Coordinata vertici linea dell'elemento Libretto non presente: " & _
-                                     cont)
+                                     protocollo)
                     End If
                     statoFunzione = False
                 End If
@@ -2602,7 +2602,7 @@ Public Class LetturaCXF
                 End If
 
             Next
-            libretto.Prot = cont
+            libretto.Prot = protocollo
             libretto.Tratto = TrattoLib
             libretto.N_VerticiLib = numVertLib
             libretto.CoordVerticiLib = Cordinate
@@ -2616,7 +2616,7 @@ Public Class LetturaCXF
                 ex.Message & "; " & ex.StackTrace)
             Return Nothing
         Finally
-            cont = Nothing
+            protocollo = Nothing
             TrattoLib = 0
             numVertLib = 0
             Cordinate = Nothing
@@ -2666,8 +2666,8 @@ Public Class LetturaCXF
         Dim rigacomp As String = vbNewLine
         Dim key As String
         Dim keyprin As String
-        Dim tipoSostituzione, Fondiario, QuadroUnione As String
-        Dim spostamMetric_min, spostamMetric_mass As Double
+        Dim tipoTrasformazione, Fondiario, QuadroUnione As String
+        Dim spostamMetric_X, spostamMetric_Y As Double
         Try
             'costruisco il report finale
             keyprin = datiCXF.NomeFile.Substring(0, 4)
@@ -2693,19 +2693,19 @@ Public Class LetturaCXF
 
             ' Without an origin, the transformation field is empty and both deviations are 0.
             If datiCXF.Origine Is Nothing Then
-                tipoSostituzione = Nothing
-                spostamMetric_min = 0.0
-                spostamMetric_mass = 0.0
+                tipoTrasformazione = Nothing
+                spostamMetric_X = 0.0
+                spostamMetric_Y = 0.0
             Else
-                tipoSostituzione = datiCXF.Origine.nomeTrasformazione
+                tipoTrasformazione = datiCXF.Origine.nomeTrasformazione
                 ' Only the affine transformation reports scale deviations, as percentages: SeX
                 ' 1.0002 gives about 0.02.
-                If tipoSostituzione = "Ricomposizione-affine" Then
-                    spostamMetric_min = (datiCXF.Origine.SeX - 1) * 100
-                    spostamMetric_mass = (datiCXF.Origine.SeY - 1) * 100
+                If tipoTrasformazione = "Ricomposizione-affine" Then
+                    spostamMetric_X = (datiCXF.Origine.SeX - 1) * 100
+                    spostamMetric_Y = (datiCXF.Origine.SeY - 1) * 100
                 Else
-                    spostamMetric_min = 0.0
-                    spostamMetric_mass = 0.0
+                    spostamMetric_X = 0.0
+                    spostamMetric_Y = 0.0
                 End If
             End If
 
@@ -2733,9 +2733,9 @@ Public Class LetturaCXF
             datiCXF.NdirittiSuperficie & "," & _
             Fondiario & "," & _
             QuadroUnione & "," & _
-            tipoSostituzione & "," & _
-            spostamMetric_min & "," & _
-            spostamMetric_mass & "," & _
+            tipoTrasformazione & "," & _
+            spostamMetric_X & "," & _
+            spostamMetric_Y & "," & _
             datiCXF.rapportoAree & ","
 
 
@@ -2749,9 +2749,9 @@ Public Class LetturaCXF
             QuadroUnione = Nothing
             stringaReport = Nothing
             rigacomp = Nothing
-            tipoSostituzione = Nothing
-            spostamMetric_min = 0.0
-            spostamMetric_mass = 0.0
+            tipoTrasformazione = Nothing
+            spostamMetric_X = 0.0
+            spostamMetric_Y = 0.0
         End Try
     End Function
 
@@ -2767,7 +2767,7 @@ Public Class LetturaCXF
         Dim o As Object
 
         For Each o In hashMetadata.Values
-            If o.scala = Nothing Or o.scala = Nothing Then
+            If o.scala = Nothing Then
                 o.scala = scala
             ElseIf Array.IndexOf(CStr(o.scala).Split(","c), scala.Trim) = -1 Then
                 o.scala = o.scala & "," & scala
@@ -2788,36 +2788,36 @@ Public Class LetturaCXF
         ' 5040000. Every key of nuoveCoord must exist in hashMetadata. A missing one throws on the
         ' late-bound access, and the remaining keys are skipped.
         Try
-            Dim nomeFno As String
+            Dim nomeTab As String
             Dim Y_max, Y_min As Double
             Dim X_max, X_min As Double
 
-            For Each nomeFno In nuoveCoord.Keys
-                Y_max = hashMetadata.Item(nomeFno).Nord
-                Y_min = hashMetadata.Item(nomeFno).Sud
-                X_max = hashMetadata.Item(nomeFno).Est
-                X_min = hashMetadata.Item(nomeFno).Ovest
+            For Each nomeTab In nuoveCoord.Keys
+                Y_max = hashMetadata.Item(nomeTab).Nord
+                Y_min = hashMetadata.Item(nomeTab).Sud
+                X_max = hashMetadata.Item(nomeTab).Est
+                X_min = hashMetadata.Item(nomeTab).Ovest
 
                 ' Members are reached by late binding, which resolves names regardless of case, so
                 ' Xmax and xmax reach the same member.
-                If Y_max = 0 Or nuoveCoord(nomeFno).ymax > Y_max Then
-                    hashMetadata.Item(nomeFno).Nord = nuoveCoord(nomeFno).ymax
+                If Y_max = 0 Or nuoveCoord(nomeTab).ymax > Y_max Then
+                    hashMetadata.Item(nomeTab).Nord = nuoveCoord(nomeTab).ymax
                 End If
 
-                If Y_min = 0 Or nuoveCoord(nomeFno).ymin < Y_min Then
-                    hashMetadata.Item(nomeFno).Sud = nuoveCoord(nomeFno).ymin
+                If Y_min = 0 Or nuoveCoord(nomeTab).ymin < Y_min Then
+                    hashMetadata.Item(nomeTab).Sud = nuoveCoord(nomeTab).ymin
                 End If
 
-                If X_max = 0 Or nuoveCoord(nomeFno).Xmax > X_max Then
-                    hashMetadata.Item(nomeFno).Est = nuoveCoord(nomeFno).xmax
+                If X_max = 0 Or nuoveCoord(nomeTab).Xmax > X_max Then
+                    hashMetadata.Item(nomeTab).Est = nuoveCoord(nomeTab).xmax
                 End If
 
-                If X_min = 0 Or nuoveCoord(nomeFno).xmin < X_min Then
-                    hashMetadata.Item(nomeFno).Ovest = nuoveCoord(nomeFno).xmin
+                If X_min = 0 Or nuoveCoord(nomeTab).xmin < X_min Then
+                    hashMetadata.Item(nomeTab).Ovest = nuoveCoord(nomeTab).xmin
                 End If
 
                 ' The record count is replaced, not added to.
-                hashMetadata.Item(nomeFno).numrecord = nuoveCoord(nomeFno).NumRecord
+                hashMetadata.Item(nomeTab).numrecord = nuoveCoord(nomeTab).NumRecord
             Next
 
         Catch ex As Exception
@@ -2874,7 +2874,7 @@ Public Class LetturaCXF
         ' outer ring of 11 and islands of 5 and 4, the outer ring is indexes 0 to 10 and the
         ' islands are 11 to 15 and 16 to 19.
         Dim AreaBordoEst, AreaIsola, AreaTotBordo As Double
-        Dim difference As Integer = 0
+        Dim indice As Integer = 0
 
         Dim xesterni() As Double = New Double(numBordoEsterno - 1) {}
         Dim xIsola() As Double
@@ -2913,11 +2913,11 @@ Public Class LetturaCXF
 
                 'fase 1 calcolo dell'area del bordo 
                 For k = 0 To numBordoEsterno - 1
-                    xesterni(k) = x(difference)
+                    xesterni(k) = x(indice)
 
-                    yesterni(k) = y(difference)
+                    yesterni(k) = y(indice)
 
-                    difference = difference + 1
+                    indice = indice + 1
                 Next
 
                 AreaBordoEst = CalcoloArea(xesterni, yesterni)
@@ -2931,11 +2931,11 @@ Public Class LetturaCXF
 
                     For h = 0 To (NumVertIsole(i) - 1)
 
-                        xIsola(h) = x(difference)
+                        xIsola(h) = x(indice)
 
-                        yIsola(h) = y(difference)
+                        yIsola(h) = y(indice)
 
-                        difference = difference + 1
+                        indice = indice + 1
                     Next
 
                     AreaIsola = CalcoloArea(xIsola, yIsola)
