@@ -340,9 +340,9 @@ Namespace business
                     ' An area whose ListaCXF names this file is tried first. Only if none matches
                     ' does the second pass take an area with no list, as a catch-all for the code.
                     If DatiAreeOmogenee.Contains(cod) Then
-                        For Each testF As InfoAreaOmogeneaCS In DatiAreeOmogenee(cod)
-                            If Not testF.ListaCXF Is Nothing Then
-                                For Each nome As String In testF.ListaCXF
+                        For Each infoAreaOmogenea As InfoAreaOmogeneaCS In DatiAreeOmogenee(cod)
+                            If Not infoAreaOmogenea.ListaCXF Is Nothing Then
+                                For Each nome As String In infoAreaOmogenea.ListaCXF
                                     ' Only the upper-case ".CXF" is removed before comparing with
                                     ' the list entries.
                                     If nome = nomeCxf.Replace(".CXF", "") Then
@@ -350,7 +350,7 @@ Namespace business
                                             ' InStr returns a non-zero position when found. The
                                             ' underscore and extension anchor the area name, so
                                             ' area "A" matches "..._A.mdb" but not "..._BA.mdb".
-                                            If InStr(mdb.PathMdb, "_" + testF.NomeArea + ".mdb") Then
+                                            If InStr(mdb.PathMdb, "_" + infoAreaOmogenea.NomeArea + ".mdb") Then
                                                 If logger.IsInfoEnabled() Then logger.Info("Scelto " + mdb.PathMdb + "; " + Now)
                                                 Return mdb
                                             End If
@@ -358,18 +358,18 @@ Namespace business
                                     End If
                                 Next nome
                             End If
-                        Next testF
+                        Next infoAreaOmogenea
 
-                        For Each testF As InfoAreaOmogeneaCS In DatiAreeOmogenee(cod)
-                            If testF.ListaCXF Is Nothing Then
+                        For Each infoAreaOmogenea As InfoAreaOmogeneaCS In DatiAreeOmogenee(cod)
+                            If infoAreaOmogenea.ListaCXF Is Nothing Then
                                 For Each mdb As InfoMDB In datiInput.MDb
-                                    If InStr(mdb.PathMdb, "_" + testF.NomeArea + ".mdb") Then
+                                    If InStr(mdb.PathMdb, "_" + infoAreaOmogenea.NomeArea + ".mdb") Then
                                         If logger.IsInfoEnabled() Then logger.Info("Scelto " + mdb.PathMdb + "; " + Now)
                                         Return mdb
                                     End If
                                 Next
                             End If
-                        Next testF
+                        Next infoAreaOmogenea
                     Else
                         If logger.IsInfoEnabled() Then logger.Info("Scelto " + datiInput.MDb(0).PathMdb + "; " + Now)
                         Return datiInput.MDb(0)

@@ -7,16 +7,16 @@ Public Class CreazioneCXFconvertito
         ' File cxf vuoto da convertire
         Dim file As Integer
         Dim pathFileCXFVuoto As String
-        file = FileSystem.FreeFile
+        file = FreeFile()
         pathFileCXFVuoto = pathCrtella & "\" & nome
         Try
             If logger.IsInfoEnabled Then logger.Info("Creazione file cxf : " & pathCrtella & "\" & nome & " " & Now)
             ' Output mode creates the file, or empties it if it already exists.
-            FileSystem.FileOpen(file, pathFileCXFVuoto, OpenMode.Output)
+            FileOpen(file, pathFileCXFVuoto, OpenMode.Output)
 
         Catch ex As Exception
             logger.Error("Errore creazione file cxf : " & pathCrtella & "\" & nome & " (funzione CreoCXFVuoto): " & ex.Message & "; " & ex.StackTrace)
-            PrintLine(log, New Object() {"Errore: creazione file cxf : " & pathCrtella & "\" & nome & " " & ex.Message})
+            PrintLine(log, "Errore: creazione file cxf : " & pathCrtella & "\" & nome & " " & ex.Message)
             file = 0
         End Try
 
@@ -29,11 +29,11 @@ Public Class CreazioneCXFconvertito
 
         Try
 
-            PrintLine(file, New Object() {testo})
+            PrintLine(file, testo)
         Catch ex As Exception
             ' Write errors are logged and not rethrown, so the caller carries on with the next
             ' line.
-            PrintLine(log, New Object() {"Errore: scrittura file cxf: " & ex.Message})
+            PrintLine(log, "Errore: scrittura file cxf: " & ex.Message)
 
             logger.Error("Errore creazione file cxf : " & testo & " (funzione ScrivoTesto): " & ex.Message & "; " & ex.StackTrace)
 

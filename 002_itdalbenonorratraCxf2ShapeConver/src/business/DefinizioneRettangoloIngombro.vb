@@ -57,7 +57,7 @@ Public filelogcomune As Integer
 
         Catch ex As Exception
             Logger.Error("Errore calcolo del rettangolo d'ingombro (funzione DefiniscoRettangoloIngombro): " & ex.Message & "; " & ex.StackTrace)
-            PrintLine(filelogcomune, New Object() {"Errore: nel calcolo del rettangolo d'ingombro della geometria: " & ex.Message})
+            PrintLine(filelogcomune, "Errore: nel calcolo del rettangolo d'ingombro della geometria: " & ex.Message)
             Return Nothing
 
         Finally

@@ -114,8 +114,8 @@ Namespace business
 
             Dim Ident As String
 
-            Dim QUconvers As New utilities.Conversione
-            QUconvers.filelog = log
+            Dim oConv As New utilities.Conversione
+            oConv.filelog = log
             If logger.IsInfoEnabled Then logger.Info("Ricerca Origine per  " + NomeFileCXF + "; " + Now)
 
             Try
@@ -135,9 +135,9 @@ Namespace business
                     DatiCXF.QuadroUnione = False
 
                     ' The origin is looked up only for maps not already listed in XmlFogliGB.
-                    DatiCXF.MappaGiàGB = QUconvers.ControllaMappaGB(Ident, datiInput.XmlFogliGB)
+                    DatiCXF.MappaGiàGB = oConv.ControllaMappaGB(Ident, datiInput.XmlFogliGB)
                     If DatiCXF.MappaGiàGB = False Then
-                        DatiCXF.Origine = QUconvers.RecuperaParametriOrigini(Ident, datiInput.XmlOriginiComune, sistRif)
+                        DatiCXF.Origine = oConv.RecuperaParametriOrigini(Ident, datiInput.XmlOriginiComune, sistRif)
                         If DatiCXF.Origine Is Nothing Then
                             logger.Warn("Non è stata tovata l'Origine per la conversione " + Ident + " (funzione OriginePerConversione) ")
                             PrintLine(log, "Attenzione1: " + Ident + " non è stata tovata l'Origine per la conversione")
@@ -152,7 +152,7 @@ Namespace business
                 PrintLine(log, "Errore: ricerca origine per conversione: " + NomeFileCXF + "; " + ex.Message)
                 Exit Sub
             Finally
-                QUconvers = Nothing
+                oConv = Nothing
             End Try
 
 
@@ -190,12 +190,12 @@ Namespace business
         ''' Returns the VB file number, or 0 if the file cannot be opened.
         ''' </summary>
         Private Function apriFile(ByVal path As String) As Integer
-            Dim fnCombine As Integer = FreeFile()
+            Dim numFile As Integer = FreeFile()
             Try
 
                 If logger.IsInfoEnabled Then logger.Info("Apertura file: " + path + "; " + Now)
-                FileOpen(fnCombine, path, OpenMode.Input)
-                Return fnCombine
+                FileOpen(numFile, path, OpenMode.Input)
+                Return numFile
 
             Catch ex As Exception
                 logger.Error("Errore apertura: " + path + " (funzione apriFile): " + ex.Message + "; " + ex.StackTrace)
@@ -203,9 +203,9 @@ Namespace business
                 Return 0
 
             Finally
-                ' Return evaluates fnCombine before Finally runs, so clearing it here does not
+                ' Return evaluates numFile before Finally runs, so clearing it here does not
                 ' change the value returned.
-                fnCombine = 0
+                numFile = 0
             End Try
 
         End Function
@@ -233,7 +233,7 @@ Namespace business
         Private Sub LetturaConversioneScrittura(ByVal CreaCXF_GB As Boolean, ByVal sistRif As talsatorEnums.TipoSistemaRiferimento, ByVal NomeArea As String)
 
             Dim Lettura As LetturaCXF
-            Dim dsh As String
+            Dim repocsv As String
             Try
                 Lettura = New LetturaCXF(fileC_GB, fileC, DatiCXF.NomeFile, sistRif)
                 Lettura.filelogcomune = log
@@ -252,15 +252,15 @@ Namespace business
 
                     datiInput.ListMetadata.Item(NomeArea) = Lettura.getHash()
 
-                    dsh = Lettura.returnReport
+                    repocsv = Lettura.returnReport
                     ' The per-file CSV is written even when the report is Nothing. The overall CSV
                     ' and ListaReportCsv get only non-empty reports.
-                    ScriviCSV(datiInput.PathCsv, dsh)
-                    If dsh IsNot Nothing Then
-                        ScriviCSV(datiInput.pathcsvCompless, dsh)
+                    ScriviCSV(datiInput.PathCsv, repocsv)
+                    If repocsv IsNot Nothing Then
+                        ScriviCSV(datiInput.pathcsvCompless, repocsv)
                         ' The report line ends with the survey date. A Nothing date appends
                         ' nothing.
-                        datiInput.ListaReportCsv.Add(DatiCXF.NomeFile, dsh + DatiCXF.dataGeneraz)
+                        datiInput.ListaReportCsv.Add(DatiCXF.NomeFile, repocsv + DatiCXF.dataGeneraz)
                     End If
 
                 Else
@@ -274,7 +274,7 @@ Namespace business
                 Throw
             Finally
                 Lettura = Nothing
-                dsh = Nothing
+                repocsv = Nothing
             End Try
         End Sub
 
@@ -322,9 +322,9 @@ Namespace business
                     If DatiAreeOmogenee.Contains(chiave) Then
                         ' First pass: an area whose list names this file, with the upper-case
                         ' ".CXF" removed.
-                        For Each objCoppiaComChiave As InfoAreaOmogeneaCS In DatiAreeOmogenee(chiave)
-                            If objCoppiaComChiave.ListaCXF IsNot Nothing AndAlso objCoppiaComChiave.ListaCXF.Contains(nomeCxf.Replace(".CXF", "")) Then
-                                Return objCoppiaComChiave.NomeArea
+                        For Each infoAreaOmogenea As InfoAreaOmogeneaCS In DatiAreeOmogenee(chiave)
+                            If infoAreaOmogenea.ListaCXF IsNot Nothing AndAlso infoAreaOmogenea.ListaCXF.Contains(nomeCxf.Replace(".CXF", "")) Then
+                                Return infoAreaOmogenea.NomeArea
                             End If
                         Next
 
@@ -332,15 +332,15 @@ Namespace business
                         'Cerco il cxf di qualsiasi area omogenea in cui c'è lo stesso comune
                         'senza considerare l'elenco dei cxf
 
-                        For Each objCoppiaComChiave As InfoAreaOmogeneaCS In DatiAreeOmogenee(chiave)
+                        For Each infoAreaOmogenea As InfoAreaOmogeneaCS In DatiAreeOmogenee(chiave)
                             ' Second pass: an area with no list or an empty list covers every file
                             ' of the municipality. If neither pass matches, the function returns
                             ' Nothing.
-                            If objCoppiaComChiave.ListaCXF Is Nothing Then
-                                Return objCoppiaComChiave.NomeArea
+                            If infoAreaOmogenea.ListaCXF Is Nothing Then
+                                Return infoAreaOmogenea.NomeArea
                             Else
-                                If objCoppiaComChiave.ListaCXF.Count = 0 Then
-                                    Return objCoppiaComChiave.NomeArea
+                                If infoAreaOmogenea.ListaCXF.Count = 0 Then
+                                    Return infoAreaOmogenea.NomeArea
                                 End If
                             End If
                         Next

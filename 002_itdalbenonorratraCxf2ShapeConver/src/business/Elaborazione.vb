@@ -30,9 +30,9 @@ Namespace business
                 ' returns True; False means an exception was thrown.
                 If Not ConfigurazioniOut Is Nothing Then
 
-                    ' Homogeneous areas are loaded only when SistemiRif contains 1. Otherwise
+                    ' Homogeneous areas are loaded only when SistemiRif contains Cassini. Otherwise
                     ' Nothing is passed and every file gets area "U".
-                    If My.Settings.SistemiRif.Contains(1) Then
+                    If My.Settings.SistemiRif.Contains(CInt(talsatorEnums.TipoSistemaRiferimento.eCassini)) Then
                         DatiCassini = RicavaInfoMoltiDbCassini()
                     Else
                         DatiCassini = Nothing

@@ -24,7 +24,7 @@ Public Class ElaborazioneComune
     Public Function ElaboraSingoloComune(ByVal codice As String, ByVal ElencoFileCXF As IEnumerable, ByVal pathsOut As objects.PathOut, ByVal DatiAreeOmogenee As Specialized.ListDictionary, ByVal CreaCxfNew As Boolean) As Boolean
 
         ' Position of the current entry in SistemiRif, counted from 1.
-        Dim punatorescalematri As Integer
+        Dim numsisRif As Integer
 
         Try
 
@@ -40,27 +40,26 @@ Public Class ElaborazioneComune
             ' in output paths.
             Call C_gestoreForm.CaricaLineaRich(nomeFile.Replace("_", " "), "", False, True, True)
 
-            'punatore per la scala delle matrici
-            punatorescalematri = 0
+            numsisRif = 0
 
             For Each sisRif As Integer In My.Settings.SistemiRif
                 ' Counts every entry, including values other than 1, 2 and 3. The CXF counter in
                 ' ElaborazioneParteCXF advances only on position 1, so each file is counted once
                 ' over all systems.
-                punatorescalematri += 1
-                If sisRif = 1 Then
+                numsisRif += 1
+                If sisRif = talsatorEnums.TipoSistemaRiferimento.eCassini Then
 
                     ' The result is ignored. A failed system does not stop the next one, and the
                     ' method still returns True.
-                    ElaboraComune_SistemaRif(codice, ElencoFileCXF, pathsOut.PathDirCS, talsatorEnums.TipoSistemaRiferimento.eCassini, nomeFile, pathsOut.PathDirCS & "\INFO\Complessivo", punatorescalematri, DatiAreeOmogenee, CreaCxfNew)
+                    ElaboraComune_SistemaRif(codice, ElencoFileCXF, pathsOut.PathDirCS, talsatorEnums.TipoSistemaRiferimento.eCassini, nomeFile, pathsOut.PathDirCS & "\INFO\Complessivo", numsisRif, DatiAreeOmogenee, CreaCxfNew)
 
-                ElseIf sisRif = 2 Then
+                ElseIf sisRif = talsatorEnums.TipoSistemaRiferimento.eGaussBoaga Then
 
-                    ElaboraComune_SistemaRif(codice, ElencoFileCXF, pathsOut.PathDirGB, talsatorEnums.TipoSistemaRiferimento.eGaussBoaga, nomeFile, pathsOut.PathDirGB & "\INFO\Complessivo", punatorescalematri, DatiAreeOmogenee, CreaCxfNew)
+                    ElaboraComune_SistemaRif(codice, ElencoFileCXF, pathsOut.PathDirGB, talsatorEnums.TipoSistemaRiferimento.eGaussBoaga, nomeFile, pathsOut.PathDirGB & "\INFO\Complessivo", numsisRif, DatiAreeOmogenee, CreaCxfNew)
 
-                ElseIf sisRif = 3 Then
+                ElseIf sisRif = talsatorEnums.TipoSistemaRiferimento.eWGS84 Then
 
-                    ElaboraComune_SistemaRif(codice, ElencoFileCXF, pathsOut.PathDirWG, talsatorEnums.TipoSistemaRiferimento.eWGS84, nomeFile, pathsOut.PathDirWG & "\INFO\Complessivo", punatorescalematri, DatiAreeOmogenee, CreaCxfNew)
+                    ElaboraComune_SistemaRif(codice, ElencoFileCXF, pathsOut.PathDirWG, talsatorEnums.TipoSistemaRiferimento.eWGS84, nomeFile, pathsOut.PathDirWG & "\INFO\Complessivo", numsisRif, DatiAreeOmogenee, CreaCxfNew)
 
                 End If
             Next
@@ -149,7 +148,6 @@ Public Class ElaborazioneComune
     Private Sub ChiudoShape(ByVal shapefile As Hashtable)
 
         Dim infoShape As objects.InfoShape
-        Dim num As IntPtr
         Try
 
 
@@ -157,7 +155,6 @@ Public Class ElaborazioneComune
             ' the closing of the remaining entries.
             For Each infoShape In shapefile.Values
 
-                num = infoShape.FileShp
                 ShapeLib.SHPClose(infoShape.FileShp)
                 ShapeLib.DBFClose(infoShape.FilDbf)
             Next
@@ -267,7 +264,7 @@ Public Class ElaborazioneComune
         Dim file As System.IO.FileInfo
         Dim nomecxf As String
         Dim InfoCxf As objects.InfoCXF = Nothing
-        Dim ListaCXF As New List(Of objects.DatiOrigini)
+        Dim listaOrigini As New List(Of objects.DatiOrigini)
         Dim dataMassima As String
         Dim DatoCodFeature As Object
         Dim Chiave2 As String
@@ -288,7 +285,7 @@ Public Class ElaborazioneComune
 
                 If InfoCxf IsNot Nothing Then
 
-                    If InfoCxf.Origine IsNot Nothing Then ListaCXF.Add(InfoCxf.Origine)
+                    If InfoCxf.Origine IsNot Nothing Then listaOrigini.Add(InfoCxf.Origine)
 
                     ' Keeps the highest generation date, compared numerically. For "950" and
                     ' "1200" a string comparison picks "950", CLng picks "1200". A non-numeric
@@ -379,17 +376,15 @@ Public Class ElaborazioneComune
 
         Dim pathFileMetadata As String
         Dim CommonAppData As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-        ' Go by the file names: pathfeature2 is CampiFeature.xml and feeds pathXmlCampi, while
-        ' pathcampi2 is Feature.xml and feeds pathXmlfeature.
-        Dim pathfeature2 As String = CommonAppData & "\Dalbeno\Cxf2ShapeConverter\CampiFeature.xml"
-        Dim pathcampi2 As String = CommonAppData & "\Dalbeno\Cxf2ShapeConverter\Feature.xml"
+        Dim pathcampi2 As String = CommonAppData & "\Dalbeno\Cxf2ShapeConverter\CampiFeature.xml"
+        Dim pathfeature2 As String = CommonAppData & "\Dalbeno\Cxf2ShapeConverter\Feature.xml"
         Dim chiave As String
 
         Try
 
             generatoreMetadata.log = log
-            generatoreMetadata.pathXmlCampi = pathfeature2
-            generatoreMetadata.pathXmlfeature = pathcampi2
+            generatoreMetadata.pathXmlCampi = pathcampi2
+            generatoreMetadata.pathXmlfeature = pathfeature2
 
 
             For Each chiave In DatiPerAgg.ListMetadata.Keys

@@ -24,16 +24,15 @@ Public Class GestioneCSVcomplessivo
 
             'verifico quali sistemi sono definiti in configurazione principale
             'creo i CSV
-            If My.Settings.SistemiRif.Contains(1) Then
-                ' Codes 1, 2 and 3 in SistemiRif select Cassini, Gauss-Boaga and WGS84. The key is
-                ' the enum and the value is the file number from apriCsv. The file is
+            If My.Settings.SistemiRif.Contains(CInt(TipoSistemaRiferimento.eCassini)) Then
+                ' The key is the enum and the value is the file number from apriCsv. The file is
                 ' INFO\Complessivo.csv under that system's output directory.
                 TabellaCSVcomplessivo.Add(TipoSistemaRiferimento.eCassini, CreaCSVComplessivo(ConfigurazioniOut.PathDirCS & "\INFO\Complessivo"))
             End If
-            If My.Settings.SistemiRif.Contains(2) Then
+            If My.Settings.SistemiRif.Contains(CInt(TipoSistemaRiferimento.eGaussBoaga)) Then
                 TabellaCSVcomplessivo.Add(TipoSistemaRiferimento.eGaussBoaga, CreaCSVComplessivo(ConfigurazioniOut.PathDirGB & "\INFO\Complessivo"))
             End If
-            If My.Settings.SistemiRif.Contains(3) Then
+            If My.Settings.SistemiRif.Contains(CInt(TipoSistemaRiferimento.eWGS84)) Then
                 TabellaCSVcomplessivo.Add(TipoSistemaRiferimento.eWGS84, CreaCSVComplessivo(ConfigurazioniOut.PathDirWG & "\INFO\Complessivo"))
             End If
 

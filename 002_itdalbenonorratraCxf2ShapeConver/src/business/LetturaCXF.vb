@@ -804,8 +804,8 @@ Public Class LetturaCXF
                 Pinterno(0) = strLineaLetta.Trim
             Else
                 Pinterno(0) = 0.0#
-                If Module1.logger.IsInfoEnabled = True Then
-                    Module1.logger.Info(Nomefile & " Linea: " & contalinee & ";  posizione interna del testo non presente nel Bordo: " & _
+                If logger.IsInfoEnabled = True Then
+                    logger.Info(Nomefile & " Linea: " & contalinee & ";  posizione interna del testo non presente nel Bordo: " & _
                                 codice_Bordo & "; " & Now)
                 End If
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
@@ -822,8 +822,8 @@ Public Class LetturaCXF
                 Pinterno(1) = strLineaLetta.Trim
             Else
                 Pinterno(1) = 0.0#
-                If Module1.logger.IsInfoEnabled = True Then
-                    Module1.logger.Info(Nomefile & " Linea: " & contalinee & ";  posizione interna del testo non presente nel Bordo: " & _
+                If logger.IsInfoEnabled = True Then
+                    logger.Info(Nomefile & " Linea: " & contalinee & ";  posizione interna del testo non presente nel Bordo: " & _
                                 codice_Bordo & "; " & Now)
                 End If
                 PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
@@ -929,8 +929,8 @@ Public Class LetturaCXF
                         verticiBordo(contaLineaBordo, 0) = 0.0
                         PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
                                       "; Coordinata vertice non presente nel Bordo: " & codice_Bordo)
-                        If Module1.logger.IsInfoEnabled = True Then
-                            Module1.logger.Info(Nomefile & " Linea: " & contalinee & ";  coordinata vertice non presente nel Bordo: " & _
+                        If logger.IsInfoEnabled = True Then
+                            logger.Info(Nomefile & " Linea: " & contalinee & ";  coordinata vertice non presente nel Bordo: " & _
                                         codice_Bordo & "; " & Now)
                         End If
                         statofunzione = False
@@ -946,8 +946,8 @@ Public Class LetturaCXF
                         verticiBordo(contaLineaBordo, 1) = 0.0
                         PrintLine(filelogcomune, "Attenzione: " & Nomefile & " Linea: " & contalinee & _
                                       "; Coordinata vertice non presente nel Bordo: " & codice_Bordo)
-                        If Module1.logger.IsInfoEnabled = True Then
-                            Module1.logger.Info(Nomefile & " Linea: " & contalinee & ";  coordinata vertice non presente nel Bordo: " & _
+                        If logger.IsInfoEnabled = True Then
+                            logger.Info(Nomefile & " Linea: " & contalinee & ";  coordinata vertice non presente nel Bordo: " & _
                                         codice_Bordo & "; " & Now)
                         End If
                         statofunzione = False

@@ -44,7 +44,7 @@ Public Class ScritturaFiduciale
             ArchiviaFiduciale(Pf)
 
         Catch ex As Exception
-            Module1.logger.Error("Errore nella scrittura punto fiduciale " & Pf.valore & " del file: " & datiCXF.NomeFile & " (funzione ScriviElementoFiduciale): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nella scrittura punto fiduciale " & Pf.valore & " del file: " & datiCXF.NomeFile & " (funzione ScriviElementoFiduciale): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: scrittura fiduciale " & Pf.valore & "; " & ex.Message)
         End Try
 
@@ -73,7 +73,7 @@ Public Class ScritturaFiduciale
             End If
 
         Catch ex As Exception
-            Module1.logger.Error("Errore nel calcolo rettangolo d'ingombro del punto fiduciale " & PF.valore & " del file: " & datiCXF.NomeFile & " (funzione CalcolaRettangoliIngombro): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nel calcolo rettangolo d'ingombro del punto fiduciale " & PF.valore & " del file: " & datiCXF.NomeFile & " (funzione CalcolaRettangoliIngombro): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nel calcolo rettangolo ingombro del fiduciale " & PF.valore & " ;" & ex.Message)
         Finally
 
@@ -117,7 +117,7 @@ Public Class ScritturaFiduciale
 
         Catch ex As Exception
 
-            Module1.logger.Error("Errore nella scrittura del punto fiduciale " & PF.valore & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaFiduciale): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nella scrittura del punto fiduciale " & PF.valore & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaFiduciale): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nella scrittura dell'elemento Punto Fiduciale " & PF.CodiceSim & " del file: " & datiCXF.NomeFile & " " & ex.Message)
 
         Finally
@@ -156,7 +156,7 @@ Public Class ScritturaFiduciale
             listRett.Add("GC_PUNTOFIDUCIALE", rett_PTO)
 
         Catch ex As Exception
-            Module1.logger.Error("Errore nella scrittura dbf del punto fiduciale " & pf.valore & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaFiduciale): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nella scrittura dbf del punto fiduciale " & pf.valore & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaFiduciale): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nella scrittura dbf dell'elemento Punto Fiduciale " & pf.CodiceSim & " del file: " & datiCXF.NomeFile & " " & ex.Message)
         End Try
     End Sub
@@ -181,7 +181,7 @@ Public Class ScritturaFiduciale
             listRett.Add("GC_TESTOPUNTOFIDUCIALE", rett_txt)
 
         Catch ex As Exception
-            Module1.logger.Error("Errore nella scrittura dbf del testo punto fiduciale " & pf.valore & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaFiduciale): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nella scrittura dbf del testo punto fiduciale " & pf.valore & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaFiduciale): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nella scrittura dbf dell'elemento testo Punto Fiduciale " & pf.CodiceSim & " del file: " & datiCXF.NomeFile & " " & ex.Message)
         End Try
     End Sub

@@ -41,7 +41,7 @@ Public Class ScritturaLibretto
 
         Catch ex As Exception
             PrintLine(log, "Errore: scrittura libretto " & libr.Prot & "; " & ex.Message)
-            Module1.logger.Error("Errore nella scrittura del libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione ScriviElementoLibretto): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nella scrittura del libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione ScriviElementoLibretto): " & ex.Message & "; " & ex.StackTrace)
         End Try
     End Sub
     Private Sub CalcolaRettangoliIngombro(ByVal libr As Caratt_libretto)
@@ -55,7 +55,7 @@ Public Class ScritturaLibretto
             ' rectangle created above and is still recorded after the DBF write.
             rett_geom = DefRing.DefiniscoRettangoloIngombro(libr.CoordVerticiLib)
         Catch ex As Exception
-            Module1.logger.Error("Errore nel calcolo rettangolo ingombro del libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione CalcolaRettangoliIngombro): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nel calcolo rettangolo ingombro del libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione CalcolaRettangoliIngombro): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nel calcolo rettangolo ingombro del libretto " & libr.Prot & " ;" & ex.Message)
         Finally
             DefRing = Nothing
@@ -79,7 +79,7 @@ Public Class ScritturaLibretto
 
         Catch ex As Exception
             PrintLine(log, "Errore: nella scrittura dell'elemento Libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " " & ex.Message)
-            Module1.logger.Error("Errore nella scrittura dell'elemento libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaLibretto): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nella scrittura dell'elemento libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaLibretto): " & ex.Message & "; " & ex.StackTrace)
 
         Finally
             tabGeom = Nothing
@@ -117,7 +117,7 @@ Public Class ScritturaLibretto
 
         Catch ex As Exception
             PrintLine(log, "Errore: nella scrittura dbf dell'elemento Libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " " & ex.Message)
-            Module1.logger.Error("Errore nella scrittura dbf dell'elemento libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaLibretto): " & ex.Message & "; " & ex.StackTrace)
+            logger.Error("Errore nella scrittura dbf dell'elemento libretto " & libr.Prot & " del file: " & datiCXF.NomeFile & " (funzione ArchiviaLibretto): " & ex.Message & "; " & ex.StackTrace)
         End Try
     End Sub
 End Class

@@ -32,8 +32,7 @@ Public Class ScritturaTesto
             ArchiviaTesto(testo)
         Catch ex As Exception
             PrintLine(log, "Errore: scrittura Testo " & testo.contenuto & "; " & ex.Message)
-            Dim msg As String = "Errore nella scrittura  dell'elemento testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " (funzione ScriviElementoTesto): " & ex.Message & "; " & ex.StackTrace
-            logger.Error(msg)
+            logger.Error("Errore nella scrittura  dell'elemento testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " (funzione ScriviElementoTesto): " & ex.Message & "; " & ex.StackTrace)
         End Try
 
 
@@ -54,8 +53,7 @@ Public Class ScritturaTesto
             rett_txt.Ymax = testo.coord_testo(1)
             rett_txt.Ymin = testo.coord_testo(1)
         Catch ex As Exception
-            Dim msg As String = "Errore nel predisporre la geometria dell'elemento testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " (funzione CalcolaRettangoliIngombro): " & ex.Message & "; " & ex.StackTrace
-            logger.Error(msg)
+            logger.Error("Errore nel predisporre la geometria dell'elemento testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " (funzione CalcolaRettangoliIngombro): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nel calcolo rettangolo ingombro del testo " & testo.contenuto & " ;" & ex.Message)
         Finally
         End Try
@@ -104,8 +102,7 @@ Public Class ScritturaTesto
 
         Catch ex As Exception
             PrintLine(log, "Errore: nella scrittura dell'elemento Testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " Errore: " & ex.Message)
-            Dim msg As String = "Errore nella scrittura dell'elemento Testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " (funzione ArchiviTesto): " & ex.Message & "; " & ex.StackTrace
-            logger.Error(msg)
+            logger.Error("Errore nella scrittura dell'elemento Testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " (funzione ArchiviTesto): " & ex.Message & "; " & ex.StackTrace)
         Finally
             ' listRett still holds its own reference to the box, so clearing the field does not
             ' drop the stored entry.
@@ -141,8 +138,7 @@ Public Class ScritturaTesto
             listRett.Add("GC_DIRITTODISUPERFICIE", rett_txt)
         Catch ex As Exception
             PrintLine(log, "Errore: nella scrittura DBF dell'elemento diritto di superficie " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " Errore: " & ex.Message)
-            Dim msg As String = "Errore nella scrittura DBF dell'elemento diritto di superficie " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " (funzione ArchiviTesto): " & ex.Message & "; " & ex.StackTrace
-            logger.Error(msg)
+            logger.Error("Errore nella scrittura DBF dell'elemento diritto di superficie " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " (funzione ArchiviTesto): " & ex.Message & "; " & ex.StackTrace)
         End Try
     End Sub
     Private Sub DbfTesto(ByVal tabGeom As InfoShape, ByVal testo As Caratt_Testo)
@@ -163,8 +159,7 @@ Public Class ScritturaTesto
             listRett.Add("GC_TESTO", rett_txt)
         Catch ex As Exception
             PrintLine(log, "Errore: nella scrittura DBF dell'elemento testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " Errore: " & ex.Message)
-            Dim msg As String = "Errore nella scrittura DBF dell'elemento testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " (funzione ArchiviTesto): " & ex.Message & "; " & ex.StackTrace
-            logger.Error(msg)
+            logger.Error("Errore nella scrittura DBF dell'elemento testo " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " (funzione ArchiviTesto): " & ex.Message & "; " & ex.StackTrace)
         End Try
     End Sub
 
@@ -189,8 +184,7 @@ Public Class ScritturaTesto
             listRett.Add("GC_CENTPARTRASTER", rett_txt)
         Catch ex As Exception
             PrintLine(log, "Errore: nella scrittura DBF dell'elemento centroide particella raster " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " Errore: " & ex.Message)
-            Dim msg As String = "Errore nella scrittura DBF dell'elemento centroide particella raster " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " (funzione ArchiviTesto): " & ex.Message & "; " & ex.StackTrace
-            logger.Error(msg)
+            logger.Error("Errore nella scrittura DBF dell'elemento centroide particella raster " & testo.contenuto & " del file: " & datiCXF.NomeFile & " coord= " & testo.coord_testo(0) & " (funzione ArchiviTesto): " & ex.Message & "; " & ex.StackTrace)
         End Try
     End Sub
 
