@@ -297,17 +297,17 @@ Public Class GestioneFormElaboraz
     Public Sub AggiornoTempo()
         Try
             Dim oraInizioElab As Date
-            Dim TempoImpiegato As String
+            Dim numCxfTot As String
             Dim numcxf As Integer
 
             oraInizioElab = CDate(frm.Lbl_inizioElab.Text.Replace("Inizio elaborazione:", ""))
             ' The value after the colon of item 1, the total CXF count, is passed to Calcolatempi
             ' as numeroTotFile.
-            TempoImpiegato = frm.ListViewConteggi.Items(1).Text.Trim.Substring(frm.ListViewConteggi.Items(1).Text.IndexOf(":") + 1)
+            numCxfTot = frm.ListViewConteggi.Items(1).Text.Trim.Substring(frm.ListViewConteggi.Items(1).Text.IndexOf(":") + 1)
             numcxf = CInt(frm.ListViewConteggi.Items(0).Text.Trim.Substring(frm.ListViewConteggi.Items(0).Text.IndexOf(":") + 1))
 
-            If TempoImpiegato = "" Or oraInizioElab = Nothing Then Exit Sub
-            Calcolatempi(numcxf, oraInizioElab, CLng(TempoImpiegato), DatiInput.SistemiRif.Count)
+            If numCxfTot = "" Or oraInizioElab = Nothing Then Exit Sub
+            Calcolatempi(numcxf, oraInizioElab, CLng(numCxfTot), DatiInput.SistemiRif.Count)
             frm.LblTempoTot.Text = "Durata totale: " & MinTotali
             frm.LblTempoTot.Visible = True
             frm.Update()
@@ -355,13 +355,13 @@ Public Class GestioneFormElaboraz
         Dim TotSecTot As Long
         Dim OraAttuale As String = TimeString
 
-        Dim ss As Integer
-        Dim tt As Integer
+        Dim secOraIn As Integer
+        Dim secOrafin As Integer
 
-        ss = calcoloSecondi(OraInizioElab)
-        tt = calcoloSecondi(OraAttuale)
+        secOraIn = calcoloSecondi(OraInizioElab)
+        secOrafin = calcoloSecondi(OraAttuale)
 
-        TotSecnec = CLng(((tt - ss) / numcxf) * numeroTotFile)
+        TotSecnec = CLng(((secOrafin - secOraIn) / numcxf) * numeroTotFile)
         TempoOre = TotSecnec \ 3600
         TempoMin = (TotSecnec - TempoOre * 3600) \ 60
         TempoSecTot = TotSecnec Mod 60
@@ -370,7 +370,7 @@ Public Class GestioneFormElaboraz
         Else
             MinTotali = TempoOre & " ore, " & TempoMin & " min e " & TempoSecTot & " sec"
         End If
-        TotSecTot = CLng(((tt - ss) / numcxf) * (numeroTotFile - numcxf))
+        TotSecTot = CLng(((secOrafin - secOraIn) / numcxf) * (numeroTotFile - numcxf))
         TempoOre = TotSecTot \ 3600
         TempoMin = (TotSecTot - TempoOre * 3600) \ 60
         TempoSec = TotSecTot Mod 60

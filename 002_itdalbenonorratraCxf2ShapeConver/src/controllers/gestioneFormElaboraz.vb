@@ -246,18 +246,18 @@ Public Class GestioneFormElaboraz
     Public Sub AggiornoTempo()
         Try
             Dim OraInizioElab As Date
-            Dim ElabPrec As String
+            Dim numCxfTot As String
             Dim numCxfElab As Integer
             OraInizioElab = CType(frm.Lbl_inizioElab.Text.Replace("Inizio elaborazione:", ""), Date)
-            ElabPrec = frm.ListViewConteggi.Items(1).Text.Trim.Substring(frm.ListViewConteggi.Items(1).Text.IndexOf(":") + 1)
+            numCxfTot = frm.ListViewConteggi.Items(1).Text.Trim.Substring(frm.ListViewConteggi.Items(1).Text.IndexOf(":") + 1)
             numCxfElab = CType(frm.ListViewConteggi.Items(0).Text.Trim.Substring(frm.ListViewConteggi.Items(0).Text.IndexOf(":") + 1), Integer)
 
             ' OraInizioElab = Nothing compares against Date.MinValue.
-            If ElabPrec = "" Or OraInizioElab = Nothing Then Exit Sub
+            If numCxfTot = "" Or OraInizioElab = Nothing Then Exit Sub
 
-            ' ElabPrec is the "CXF totali" count. With zero processed files the division gives
-            ' Infinity or NaN, and the conversion in Calcolatempi throws and is logged.
-            Calcolatempi(numCxfElab, OraInizioElab, CType(ElabPrec, Long), My.Settings.SistemiRif.Count)
+            ' With zero processed files the division gives Infinity or NaN, and the conversion in
+            ' Calcolatempi throws and is logged.
+            Calcolatempi(numCxfElab, OraInizioElab, CType(numCxfTot, Long), My.Settings.SistemiRif.Count)
             frm.LblTempoTot.Text = "Durata totale: " & MinTotali
             frm.LblTempoTot.Visible = True
             frm.Update()
@@ -316,9 +316,9 @@ Public Class GestioneFormElaboraz
         secondiTotali = (secTot Mod 60)
 
         If oreTotali = 0 Then
-            Me.MinTotali = CType(minutiTotali, String) & " min e " & CType(secondiTotali, String) & " sec"
+            Me.MinTotali = minutiTotali & " min e " & secondiTotali & " sec"
         Else
-            MinTotali = CType(oreTotali, String) & " ore, " & CType(minutiTotali, String) & " min e " & CType(secondiTotali, String) & " sec"
+            MinTotali = oreTotali & " ore, " & minutiTotali & " min e " & secondiTotali & " sec"
         End If
 
         secTotFile = CLng(((secOrafin - secOraIn) / numcxf) * (numeroTotFile - numcxf))
@@ -328,9 +328,9 @@ Public Class GestioneFormElaboraz
         secondiResidui = (secTotFile Mod 60)
 
         If oreResidue = 0 Then
-            Me.MinResidui = CType(minutiResidui, String) & " min e " & CType(secondiResidui, String) & " sec"
+            Me.MinResidui = minutiResidui & " min e " & secondiResidui & " sec"
         Else
-            MinResidui = CType(oreResidue, String) & " ore, " & CType(minutiResidui, String) & " min e " & CType(secondiResidui, String) & " sec"
+            MinResidui = oreResidue & " ore, " & minutiResidui & " min e " & secondiResidui & " sec"
         End If
     End Sub
 
@@ -341,7 +341,7 @@ Public Class GestioneFormElaboraz
 
         Dim secondi As Integer = (ore * 3600) + (minuti * 60) + sec
 
-        Return CInt(secondi)
+        Return secondi
     End Function
 
     Private Sub Calcolatempi(ByVal numcxf As Integer, ByVal OraInizioElab As Date, ByVal numeroTotFile As Long, ByVal NumSistemi As Integer)

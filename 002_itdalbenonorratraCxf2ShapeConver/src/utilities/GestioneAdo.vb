@@ -119,7 +119,7 @@ Namespace utilities
             Dim dizio As ListDictionary = New ListDictionary()
             Dim dr As OleDbDataReader
             Dim cmdSelect As String
-            Dim cmdSkeleton As String
+            Dim OkDup As String
             Dim chiave As Object
             Dim ex As System.Exception
 
@@ -147,7 +147,7 @@ Namespace utilities
                 End If
                 dr.Close()
 
-                cmdSkeleton = "S"
+                OkDup = "S"
 
 
                 ' One update runs per row read, so a code on three rows is written three times
@@ -155,7 +155,7 @@ Namespace utilities
                 For Each chiave In dizio.Keys
                     cmd.CommandText = "update GC_PARTICELLA set DUPLICATI = ? WHERE GC_PARTICELLA.CODPARTICELLA= ?"
                     cmd.Parameters.Clear()
-                    cmd.Parameters.AddWithValue("?", cmdSkeleton)
+                    cmd.Parameters.AddWithValue("?", OkDup)
                     cmd.Parameters.AddWithValue("?", Convert.ToString(dizio(chiave)))
                     cmd.ExecuteNonQuery()
                 Next
