@@ -17,7 +17,7 @@ Partial Class FormLog
     'Richiesto da Progettazione Windows Form
     Private components As System.ComponentModel.IContainer
 
-    'NOTA: la procedura che/che segue è richiesta da Progettazione Windows Form
+    'NOTA: la procedura che segue è richiesta da Progettazione Windows Form
     'Può essere modificata in Progettazione Windows Form.  
     'Non modificarla nell'editor del codice.
     <System.Diagnostics.DebuggerStepThrough()> _

@@ -206,11 +206,11 @@ Public Class PredisposizioneFileComune
   End Function
 
   Private Function CreaFileDBF(Datifeature As DatiXmlMetadato, path As String) As IntPtr
-    Dim primaryDataBase As IntPtr
+    Dim fileDbf As IntPtr
     Try
       Dim dBFTypeAss As ShapeLib.DBFFieldType
       Dim dBFWidth As Integer
-      primaryDataBase = ShapeLib.DBFCreate(path & "\" & Datifeature.NomeFeature)
+      fileDbf = ShapeLib.DBFCreate(path & "\" & Datifeature.NomeFeature)
       Dim dDecimal As Integer
 
       ' Campi and TipoDatoCampi are read by the same index, so they must be the same length.
@@ -232,16 +232,16 @@ Public Class PredisposizioneFileComune
           dBFWidth = 255
           dDecimal = 0
         End If
-        ShapeLib.DBFAddField(primaryDataBase, CStr(Datifeature.Campi(ii)), dBFTypeAss, dBFWidth, dDecimal)
+        ShapeLib.DBFAddField(fileDbf, Datifeature.Campi(ii), dBFTypeAss, dBFWidth, dDecimal)
       Next
 
-      Return primaryDataBase
+      Return fileDbf
     Catch ex As Exception
       logger.Error("Errore creazione dbf " & Datifeature.NomeFeature & " (funzione CreaFileDbf): " & ex.Message & "; " & ex.StackTrace)
     Finally
       ' The handle has already been taken as the return value, so clearing it does not close the
       ' file; on an exception IntPtr.Zero is returned.
-      primaryDataBase = IntPtr.Zero
+      fileDbf = IntPtr.Zero
     End Try
   End Function
 

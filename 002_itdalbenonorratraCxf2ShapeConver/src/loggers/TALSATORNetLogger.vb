@@ -121,7 +121,7 @@ Public Class TALSATORNetLogger
         Dim h As Hierarchy = LogManager.GetRepository
         ' livello must be a name present in the repository LevelMap, such as one returned by
         ' getLivelloDiLog.
-        h.Root.Level = DirectCast(h.LevelMap.Item(livello), log4net.Core.Level)
+        h.Root.Level = h.LevelMap(livello)
 
     End Sub
 End Class

@@ -82,11 +82,11 @@ Public Class Generazione_File_Cartelle
         ' These lines run before Try, so a missing pathInput throws to the caller instead of being
         ' logged.
         Dim di As New DirectoryInfo(pathInput)
-        Dim fiArr As DirectoryInfo() = di.GetDirectories()
+        Dim dirArr As DirectoryInfo() = di.GetDirectories()
         Dim num As Integer = 0
         Try
             ' Only the immediate subfolders are counted, not pathInput itself or deeper levels.
-            For Each di In fiArr
+            For Each di In dirArr
                 Dim files As FileInfo() = di.GetFiles("*." & formatoFile)
                 ' The pattern "*.ext*" also matches longer extensions that begin with formatoFile.
                 num = num + di.GetFiles("*." & formatoFile & "*").Length
@@ -100,7 +100,7 @@ Public Class Generazione_File_Cartelle
         Finally
             di = Nothing
             num = Nothing
-            fiArr = Nothing
+            dirArr = Nothing
         End Try
     End Function
 

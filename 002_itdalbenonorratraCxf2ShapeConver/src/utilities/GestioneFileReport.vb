@@ -34,16 +34,16 @@ Public Class GestioneFileReport
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function apriCsv(ByVal pathCsv As String) As Integer
-        Dim filelogcomune As Integer
-        filelogcomune = FreeFile()
+        Dim fileCsv As Integer
+        fileCsv = FreeFile()
         Try
-            FileOpen(filelogcomune, pathCsv, OpenMode.Output, OpenAccess.Default, OpenShare.Default)
-            Return filelogcomune
+            FileOpen(fileCsv, pathCsv, OpenMode.Output, OpenAccess.Default, OpenShare.Default)
+            Return fileCsv
         Catch ex As Exception
             ' After logging, execution reaches End Function, which returns 0, the Integer default.
             logger.Error("Problema apertura del file csv " & pathCsv & " (funzione apriCsv)" & " errore=" & ex.Message)
         Finally
-            filelogcomune = 0
+            fileCsv = 0
         End Try
     End Function
 
@@ -53,11 +53,11 @@ Public Class GestioneFileReport
     ''' <param name="FileCsvComune"></param>
     ''' <remarks></remarks>
     Public Sub preparoCsv(ByVal FileCsvComune As Integer)
-        Dim NomeCampo As String
+        Dim intestazione As String
         ' There are 27 columns. Each data row must supply its values in this same order to line
         ' up.
-        NomeCampo = "NOME_FILE,SCALA,RECORD_LETTI,BORDO,BORDO_MAPPA,BORDO_STRADA,BORDO_ACQUA,BORDO_EDIFICIO,BORDO_PARTICELLA,TESTO_INTERNO,TESTO_ESTERNO,SIMBOLO_INTERNO,SIMBOLO_ESTERNO,FIDUCIALE_INTERNO,FIDUCIALE_ESTERNO,LINEA_INTERNA,LINEA_ESTERNA,RIFERIMENTO_RASTER,LIBRETTO,DIRITTI_SUPERFICIE,FONDIARIO,QUADRO_UNIONE,TRASFORMAZIONE,DEF_PERC_X, DEF_PERC_Y,DEF_AREA,DATA_GENERAZIONE"
-        PrintLine(FileCsvComune, NomeCampo)
+        intestazione = "NOME_FILE,SCALA,RECORD_LETTI,BORDO,BORDO_MAPPA,BORDO_STRADA,BORDO_ACQUA,BORDO_EDIFICIO,BORDO_PARTICELLA,TESTO_INTERNO,TESTO_ESTERNO,SIMBOLO_INTERNO,SIMBOLO_ESTERNO,FIDUCIALE_INTERNO,FIDUCIALE_ESTERNO,LINEA_INTERNA,LINEA_ESTERNA,RIFERIMENTO_RASTER,LIBRETTO,DIRITTI_SUPERFICIE,FONDIARIO,QUADRO_UNIONE,TRASFORMAZIONE,DEF_PERC_X, DEF_PERC_Y,DEF_AREA,DATA_GENERAZIONE"
+        PrintLine(FileCsvComune, intestazione)
     End Sub
 
 End Class
