@@ -7,18 +7,18 @@ Public Class CreazioneCXFconvertito
     ''' created; log must already hold an open file number, since failures are written there.
     ''' </summary>
     Public Function CreoCXFVuoto(ByVal pathCrtella As String, ByVal nome As String) As Integer
-        Dim i As Integer = FreeFile()
+        Dim file As Integer = FreeFile()
         Dim nomeCamplesso As String = pathCrtella & "\" & nome
         Try
             If logger.IsInfoEnabled Then logger.Info("Creazione file cxf : " & pathCrtella & "\" & nome & " " & Now)
             ' OpenMode.Output creates the file, or empties it if it already exists.
-            FileOpen(i, nomeCamplesso, OpenMode.Output)
+            FileOpen(file, nomeCamplesso, OpenMode.Output)
         Catch ex As Exception
             logger.Error("Errore creazione file cxf : " & pathCrtella & "\" & nome & " (funzione CreoCXFVuoto): " + ex.Message + "; " + ex.StackTrace)
             PrintLine(log, "Errore: creazione file cxf : " & pathCrtella & "\" & nome & " " + ex.Message)
-            i = 0
+            file = 0
         End Try
-        Return i
+        Return file
     End Function
     Public Sub ScrivoTesto(ByVal file As Integer, ByVal testo As String)
         Try

@@ -8,8 +8,8 @@ Public Class DefinizioneRettangoloIngombro
     ''' </summary>
     Public Function DefiniscoRettangoloIngombro(ByVal Vert_Geom(,) As Double) As objects.DatiRettangoloIngombro
         Dim DatiCornice As New objects.DatiRettangoloIngombro
-        Dim i As Double
-        Dim j As Double
+        Dim x As Double
+        Dim y As Double
         Try
             For indice As Integer = 0 To UBound(Vert_Geom)
                 ' The first vertex seeds both bounds, so min never exceeds max and a value below
@@ -20,17 +20,17 @@ Public Class DefinizioneRettangoloIngombro
                     DatiCornice.Xmax = Vert_Geom(indice, 0)
                     DatiCornice.Ymax = Vert_Geom(indice, 1)
                 Else
-                    i = Vert_Geom(indice, 0)
-                    j = Vert_Geom(indice, 1)
-                    If (i < DatiCornice.Xmin) Then
-                        DatiCornice.Xmin = i
-                    ElseIf i > DatiCornice.Xmax Then
-                        DatiCornice.Xmax = i
+                    x = Vert_Geom(indice, 0)
+                    y = Vert_Geom(indice, 1)
+                    If (x < DatiCornice.Xmin) Then
+                        DatiCornice.Xmin = x
+                    ElseIf x > DatiCornice.Xmax Then
+                        DatiCornice.Xmax = x
                     End If
-                    If (j < DatiCornice.Ymin) Then
-                        DatiCornice.Ymin = j
-                    ElseIf j > DatiCornice.Ymax Then
-                        DatiCornice.Ymax = j
+                    If (y < DatiCornice.Ymin) Then
+                        DatiCornice.Ymin = y
+                    ElseIf y > DatiCornice.Ymax Then
+                        DatiCornice.Ymax = y
                     End If
                 End If
             Next indice
@@ -41,8 +41,8 @@ Public Class DefinizioneRettangoloIngombro
             Return Nothing
         Finally
             DatiCornice = Nothing
-            i = Nothing
-            j = Nothing
+            x = Nothing
+            y = Nothing
         End Try
     End Function
 End Class

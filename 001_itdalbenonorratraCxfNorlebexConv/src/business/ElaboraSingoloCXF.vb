@@ -189,15 +189,12 @@ Namespace business
 
         Private Function LetturaSup(ByVal pathcxf As String) As String
             Dim sup As New GestioneSUP
-            Dim risult As String
             sup.fileLogComune = log
             Try
                 If logger.IsInfoEnabled() Then logger.Info("Lettura file SUP: " + pathcxf + "; " + Now)
                 sup.fileLogComune = datiInput.FileLOG
 
-                risult = sup.AnalisiSup(pathcxf)
-
-                Return risult
+                Return sup.AnalisiSup(pathcxf)
             Catch oExc As Exception
                 logger.Error("Errore lettura file SUP: " + pathcxf + " (funzione LetturaSup): " + oExc.Message + "; " + oExc.StackTrace)
                 Return Nothing

@@ -81,7 +81,7 @@ Public Class Elaborazione
     Public Function CreaCSVComplessivo(pathFile As String) As Integer
 
         Dim GestCsv As New utilities.GestioneFileReport
-        Dim strHandleCsv As Integer
+        Dim fileCsv As Integer
 
         Try
 
@@ -93,12 +93,12 @@ Public Class Elaborazione
             Dim pathCSV As String = pathFile & ".csv"
 
             'apre file csv
-            strHandleCsv = GestCsv.apriCsv(pathCSV)
+            fileCsv = GestCsv.apriCsv(pathCSV)
 
             'inserisce header record csv
-            GestCsv.preparoCsv(strHandleCsv)
+            GestCsv.preparoCsv(fileCsv)
 
-            Return strHandleCsv
+            Return fileCsv
 
         Catch ex As Exception
             logger.Error("Errore creazione csv complessivo " & pathFile & "  (funzione CreaCSVComplessivo): " & ex.Message & "; " & ex.StackTrace)
@@ -108,7 +108,7 @@ Public Class Elaborazione
 
         Finally
             GestCsv = Nothing
-            strHandleCsv = 0
+            fileCsv = 0
         End Try
 
     End Function

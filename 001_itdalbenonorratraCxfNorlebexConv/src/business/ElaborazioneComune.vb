@@ -122,11 +122,9 @@ Namespace business
         Private Function RicavaNomeFile(ByVal CodComune As String) As String
             Dim cercaNomeC As New RicercaNomeComune
             If logger.IsInfoEnabled() Then logger.Info("Ricerca nome comune di " & CodComune & "; " & Now())
-            Dim nome As String
 
             Try
-                nome = cercaNomeC.RicavaNomeCOMUNExml(CodComune)
-                Return nome
+                Return cercaNomeC.RicavaNomeCOMUNExml(CodComune)
 
             Catch ex As Exception
                 logger.Error("Errore Ricerca nome comune di " & CodComune & " (funzione RicavaNomeFile): " & ex.Message & "; " & ex.StackTrace)
@@ -191,7 +189,7 @@ Namespace business
 
         ''' <summary>
         ''' ElaboraSingoloCXF works on a copy handed over by setDatiComune. DatiPerAgg is replaced
-        ''' only when b returns normally. On an exception the function returns Nothing and the log
+        ''' only when ElaboraSingoloCXF returns normally. On an exception the function returns Nothing and the log
         ''' gets an error line.
         ''' </summary>
         Private Function ElaboraCXF(ByVal pathcxf As String, ByVal CreaCXFGB As Boolean, ByVal csvTotale As Integer, ByVal sistema As talsatorEnums.TipoSistemaRiferimento, ByVal datiareeOmog As Specialized.ListDictionary) As InfoCXF
@@ -619,7 +617,7 @@ Namespace business
         Private Function RicavNomeSisRif(ByVal sistema As talsatorEnums.TipoSistemaRiferimento) As String
             Dim nomeSis As String = Nothing
             Try
-                If sistema = it.dalbeno.norratra.CxfNorlebexConverter.talsatorEnums.TipoSistemaRiferimento.eCassini Then
+                If sistema = talsatorEnums.TipoSistemaRiferimento.eCassini Then
                     nomeSis = "CASSINI"
                 ElseIf sistema = talsatorEnums.TipoSistemaRiferimento.eGaussBoaga Then
                     nomeSis = "GAUSS-BOAGA"

@@ -56,17 +56,17 @@ Public Class GestioneAreeOmogeneeCS
     ''' </summary>
     ''' <returns>L'XmlDocument relativo al file aperto o NULL in caso di errore.</returns>
     Private Function ApriAreeOmog() As XmlDocument
-        Dim cxfToRead As XmlDocument
+        Dim fileAreeOmog As XmlDocument
         Dim percorsoFile As String
 
         If (logger.IsInfoEnabled) Then logger.Info("Apertura file Aree omogenee " & path_AreeOmog & "; " & Now)
 
         Try
-            cxfToRead = New XmlDocument()
+            fileAreeOmog = New XmlDocument()
             ' The local path is passed to Load as a file URI.
             percorsoFile = "file:///" + path_AreeOmog
-            cxfToRead.Load(percorsoFile)
-            Return cxfToRead
+            fileAreeOmog.Load(percorsoFile)
+            Return fileAreeOmog
 
         Catch ex As Exception
             logger.Error("Errore Apertura file Aree omogenee " & path_AreeOmog & " (funzione ApriAreeOmog): " & ex.Message() & "; " & ex.StackTrace())
@@ -120,12 +120,12 @@ Public Class GestioneAreeOmogeneeCS
                     ' Nothing.
                     Dim codice As String = nodoAreaXML.Item("Codice").InnerText
                     For Each nodoParXML As XmlNode In nodoParteXML
-                        Dim nomeArea As New objects.InfoAreaOmogeneaCS
+                        Dim infoAreaOmogenea As New objects.InfoAreaOmogeneaCS
 
                         ' Numero and CSF are required in every Parte. If either is missing, the
                         ' load throws.
-                        nomeArea.NomeArea = nodoParXML.Item("Numero").InnerText
-                        nomeArea.nomeCSF = nodoParXML.Item("CSF").InnerText
+                        infoAreaOmogenea.NomeArea = nodoParXML.Item("Numero").InnerText
+                        infoAreaOmogenea.nomeCSF = nodoParXML.Item("CSF").InnerText
 
                         'recupera i nomi dei fogli
                         nodoFoglioXML = nodoParXML.Item("Fogli")
@@ -140,10 +140,10 @@ Public Class GestioneAreeOmogeneeCS
                             For Each nodoFogliXML As XmlNode In fogliXML
                                 listaFoglio.Add(nodoFogliXML.InnerText)
                             Next
-                            nomeArea.ListaCXF = listaFoglio
+                            infoAreaOmogenea.ListaCXF = listaFoglio
                         End If
 
-                        listaArea.Add(nomeArea)
+                        listaArea.Add(infoAreaOmogenea)
                     Next
 
                     'Inserisce l'elenco delle aree omogenee nel dizionario sulla base del comune

@@ -36,8 +36,7 @@ Public Class GestioneSUP
                     logger.Warn("Non esiste il file SUP__ di : " & pathcxf)
                     ' A missing file gives an empty string, while an exception gives Nothing, so
                     ' callers can tell the two cases apart.
-                    result = ""
-                    Return result
+                    Return ""
                 End If
     
             End If
@@ -51,8 +50,7 @@ Public Class GestioneSUP
                 Return result
             Else
                 logger.Warn("Non esiste il file SUP di : " & pathcxf)
-                result = ""
-                Return result
+                Return ""
             End If
 
 
