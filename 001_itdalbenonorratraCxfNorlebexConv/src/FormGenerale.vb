@@ -36,9 +36,9 @@ Public Class FormGenerale
     Private Sub CaricaHelp()
         ' The help file is looked up in the shared application data folder, not beside the
         ' executable.
-        Dim strRisorsaCap As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+        Dim CommonApplicationData As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
         'Creo il percorso relativo al file di aiuto del programma
-        Dim strPercorsoAiuto As String = strRisorsaCap + "\Dalbeno\CxfNorlebexConverter\Help.pdf"
+        Dim strPercorsoAiuto As String = CommonApplicationData + "\Dalbeno\CxfNorlebexConverter\Help.pdf"
 
         Try
             'Cerco un help con cui aiutare l'utente
@@ -89,14 +89,14 @@ Public Class FormGenerale
     End Sub
 
     Private Sub LinkLog_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LinkLog.LinkClicked
-        Dim frmTest As New FormLog4net()
+        Dim frmLog As New FormLog4net()
         ' Set data bound property
-        frmTest.nomeFileDaVisualizzare = talsatorLog.nomeFileDiLog()
+        frmLog.nomeFileDaVisualizzare = talsatorLog.nomeFileDiLog()
         ' nomeFileDaVisualizzare must be set before ShowDialog so the log form knows which file to
         ' show.
-        frmTest.ShowDialog()
-        frmTest.Dispose()
-        frmTest = Nothing
+        frmLog.ShowDialog()
+        frmLog.Dispose()
+        frmLog = Nothing
 
     End Sub
 

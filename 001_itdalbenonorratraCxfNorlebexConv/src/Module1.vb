@@ -33,7 +33,6 @@ Module Module1
         ' year.
         My.Settings.DataScarico = Now.Month & "/01/" & Now.Year
         My.Settings.Save()
-        Dim percorsiOut As PathOut
         Dim info As InfoInput
 
         Try
@@ -58,7 +57,6 @@ Module Module1
             BU_culture = Nothing
             culture = Nothing
             info = Nothing
-            percorsiOut = Nothing
         End Try
         System.Diagnostics.Process.GetCurrentProcess.Kill()
     End Sub
@@ -66,10 +64,10 @@ Module Module1
         talsatorLog = New TALSATORNetLogger()
 
 
-        Dim pathXml As String = System.Reflection.Assembly.GetExecutingAssembly.Location
+        Dim m_strAppPath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
 
         ' The config file is expected at <exe folder>\conf\CxfNorlebexConverter.log4net.
-        logger = talsatorLog.configureLogger(pathXml.Substring(0, pathXml.LastIndexOf(IO.Path.DirectorySeparatorChar)) & "\conf\CxfNorlebexConverter.log4net", "CxfNorlebexConverter")
+        logger = talsatorLog.configureLogger(m_strAppPath.Substring(0, m_strAppPath.LastIndexOf(IO.Path.DirectorySeparatorChar)) & "\conf\CxfNorlebexConverter.log4net", "CxfNorlebexConverter")
     End Sub
     Private Sub Cancella4net()
         Call talsatorLog.CancellaFileLog()

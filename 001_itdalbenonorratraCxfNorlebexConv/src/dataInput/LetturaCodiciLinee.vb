@@ -62,10 +62,10 @@ Public Class LetturaCodiciLinee
         Dim Nodi As XmlNodeList
         Dim ndx As Integer = 0
 
-        Dim x As XmlElement
+        Dim contenutoFile As XmlElement
         Try
-            x = FileLinee.DocumentElement
-            Nodi = x.SelectNodes("Linea")
+            contenutoFile = FileLinee.DocumentElement
+            Nodi = contenutoFile.SelectNodes("Linea")
             ReDim TipoLinea(Nodi.Count - 1)
             ReDim TipoTratto(Nodi.Count - 1)
             For Each nodo As XmlNode In Nodi
@@ -79,7 +79,7 @@ Public Class LetturaCodiciLinee
             Return False
         Finally
             Nodi = Nothing
-            x = Nothing
+            contenutoFile = Nothing
         End Try
     End Function
 

@@ -21,8 +21,8 @@ Public Class PredisposizioneFileComune
     ''' Set-up file per comuni e geomedia
     ''' </summary>
     ''' <param name="codice">Codice comune</param>
-    ''' <param name="pathOut">paairi</param>
-    ''' <param name="InfoIn">output</param>
+    ''' <param name="pathOut">cartella di output del sistema di riferimento</param>
+    ''' <param name="InfoIn">impostazioni di input</param>
     ''' <param name="SisRif">sistema riferimento</param>
     ''' <param name="Nomefile">nome file</param>
     ''' <returns></returns>
@@ -328,21 +328,21 @@ Public Class PredisposizioneFileComune
     ''' </summary>
     Private Function TrovaPathFogliGB(sistema As TipoSistemaRiferimento) As String
 
-        Dim pathFogliGB As String
+        Dim pathCompleto As String
         Try
             Dim pathalldata As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
 
-            pathFogliGB = pathalldata & "\Dalbeno\CxfNorlebexConverter"
+            pathCompleto = pathalldata & "\Dalbeno\CxfNorlebexConverter"
 
             If sistema = TipoSistemaRiferimento.eGaussBoaga Then
-                If System.IO.File.Exists(pathFogliGB & "\" & "FogliGB.xml") Then
-                    Return pathFogliGB & "\" & "FogliGB.xml"
+                If System.IO.File.Exists(pathCompleto & "\" & "FogliGB.xml") Then
+                    Return pathCompleto & "\" & "FogliGB.xml"
                 Else
                     Return Nothing
                 End If
             Else
-                If System.IO.File.Exists(pathFogliGB & "\" & "FogliWG.xml") Then
-                    Return pathFogliGB & "\" & "FogliWG.xml"
+                If System.IO.File.Exists(pathCompleto & "\" & "FogliWG.xml") Then
+                    Return pathCompleto & "\" & "FogliWG.xml"
                 Else
                     Return Nothing
                 End If
@@ -474,12 +474,11 @@ Public Class PredisposizioneFileComune
         metadata.log = o_datiPerAgg.FileLOG
         Try
             Dim pathalldata As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-            Dim pathFogliGB As String = pathalldata & "\Dalbeno\CxfNorlebexConverter"
+            Dim pathCompleto As String = pathalldata & "\Dalbeno\CxfNorlebexConverter"
             metadata.log = o_datiPerAgg.FileLOG
-            metadata.pathXmlCampi = pathFogliGB & "\CampiFeature.xml"
-            metadata.pathXmlfeature = pathFogliGB & "\Feature.xml"
-            Dim hashmetadata As Collections.Hashtable = metadata.PredispongoHash(NomeDB)
-            Return hashmetadata
+            metadata.pathXmlCampi = pathCompleto & "\CampiFeature.xml"
+            metadata.pathXmlfeature = pathCompleto & "\Feature.xml"
+            Return metadata.PredispongoHash(NomeDB)
 
 
         Catch ex As Exception

@@ -40,13 +40,13 @@ Namespace loggers
         ''' <returns>Stringa con il nome a percorso del file di log associato al logger</returns>
         Public Function nomeFileDiLog() As String
             'Ciclo tutti gli appender configurati
-            For Each appenderZ As log4net.Appender.IAppender In m_logger.Logger.Repository.GetAppenders()
+            For Each aApp As log4net.Appender.IAppender In m_logger.Logger.Repository.GetAppenders()
                 'Se l'appender è un RollingFileAppender restituisco il nome del file aperto
-                If TypeOf appenderZ Is log4net.Appender.RollingFileAppender Then
+                If TypeOf aApp Is log4net.Appender.RollingFileAppender Then
                     ' Only the first RollingFileAppender is used. The same one is closed by
                     ' m_chiudiFileDiLog.
-                    Dim apdImpliciti As log4net.Appender.RollingFileAppender = CType(appenderZ, log4net.Appender.RollingFileAppender)
-                    Return apdImpliciti.File
+                    Dim myApp As log4net.Appender.RollingFileAppender = CType(aApp, log4net.Appender.RollingFileAppender)
+                    Return myApp.File
                 End If
             Next
             ' Nothing when no RollingFileAppender is configured, so callers must handle a missing
@@ -84,11 +84,11 @@ Namespace loggers
         End Sub
         Private Sub m_chiudiFileDiLog()
             'Ciclo tutti gli appender configurati
-            For Each appenderZ As log4net.Appender.IAppender In m_logger.Logger.Repository.GetAppenders()
+            For Each aApp As log4net.Appender.IAppender In m_logger.Logger.Repository.GetAppenders()
                 'Se l'appender è un RollingFileAppender chiudo il file aperto
-                If TypeOf appenderZ Is log4net.Appender.RollingFileAppender Then
-                    Dim apdImpliciti As log4net.Appender.RollingFileAppender = CType(appenderZ, log4net.Appender.RollingFileAppender)
-                    apdImpliciti.Close()
+                If TypeOf aApp Is log4net.Appender.RollingFileAppender Then
+                    Dim myApp As log4net.Appender.RollingFileAppender = CType(aApp, log4net.Appender.RollingFileAppender)
+                    myApp.Close()
                     ' Stops after the first match, the same appender nomeFileDiLog returns.
                     Exit For
                 End If

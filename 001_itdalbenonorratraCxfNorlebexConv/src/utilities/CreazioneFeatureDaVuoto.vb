@@ -124,16 +124,6 @@ Public Class CreazioneFeatureDaVuoto
             logger.Error("Errore nella creazione features (funzione CreaFeatures): " + ex.Message + "; " + ex.StackTrace)
             CreaFeatures = False
         Finally
-            Dim dbNnuovo As GDatabase = Nothing
-            Dim i As Short
-            Dim objTbl As GTableDef
-            Dim objField As GField
-            Dim objInfoFeature As InfoFeature
-
-            i = Nothing
-            objTbl = Nothing
-            objField = Nothing
-            objInfoFeature = Nothing
         End Try
 
         Return CreaFeatures
@@ -146,16 +136,13 @@ Public Class CreazioneFeatureDaVuoto
     ''' </summary>
     Private Function aproDBvuoto(ByVal pathDBvuoto As String) As GDatabase
 
-        Dim db As GDatabase
-        Dim db2 As GDatabase = Nothing
+        Dim db As GDatabase = Nothing
 
         Try
 
 
-            db2 = CType(CreateObject("Access.GDatabase"), GDatabase)
-            db2.OpenDatabase(pathDBvuoto, , True)
-
-            db = db2
+            db = CType(CreateObject("Access.GDatabase"), GDatabase)
+            db.OpenDatabase(pathDBvuoto, , True)
 
             Return db
 
@@ -164,22 +151,18 @@ Public Class CreazioneFeatureDaVuoto
             Dim e As New Exception
             Throw e
         Finally
-            db2 = Nothing
+            db = Nothing
         End Try
 
     End Function
 
     Private Function CreaTab(ByVal nome As String, ByVal db As GDatabase) As GTableDef
 
-        Dim tab As GTableDef
-
-        Dim tab2 As GTableDef = Nothing
+        Dim tab As GTableDef = Nothing
         Try
 
-            tab2 = db.CreateTableDef(nome)
-            tab2.Name = nome
-
-            tab = tab2
+            tab = db.CreateTableDef(nome)
+            tab.Name = nome
 
             Return tab
 
@@ -188,7 +171,7 @@ Public Class CreazioneFeatureDaVuoto
             Dim e As New Exception
             Throw e
         Finally
-            tab2 = Nothing
+            tab = Nothing
         End Try
 
 
@@ -386,7 +369,6 @@ Public Class CreazioneFeatureDaVuoto
 
             With objField
                 .Attributes = Campo.Attributes
-                .DefaultValue = Campo.DefaultValue
                 .DefaultValue = Campo.DefaultValue
                 .Name = Campo.Name
                 .Required = Campo.Required

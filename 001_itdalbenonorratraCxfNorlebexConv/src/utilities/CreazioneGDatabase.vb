@@ -84,21 +84,21 @@ Public Class CreazioneGDatabase
     ''' </summary>
     Private Function CreaGDatabaseNuovo(ByVal path As String) As GDatabase
 
-        Dim db2 As GDatabase = Nothing
+        Dim db As GDatabase = Nothing
 
         Try
 
-            db2 = CType(CreateObject("Access.GDatabase"), GDatabase)
-            db2.CreateDatabase(path, ";LANGID=0x0409;CP=1252;COUNTRY=0")
-            db2.OpenDatabase(path)
+            db = CType(CreateObject("Access.GDatabase"), GDatabase)
+            db.CreateDatabase(path, ";LANGID=0x0409;CP=1252;COUNTRY=0")
+            db.OpenDatabase(path)
 
-            Return db2
+            Return db
 
         Catch ex As Exception
             logger.Error("Errore nella creazione database " + path + " (funzione CreaGDatabaseNuovo): " + ex.Message + "; " + ex.StackTrace)
             Return Nothing
         Finally
-            db2 = Nothing
+            db = Nothing
         End Try
 
     End Function

@@ -46,7 +46,7 @@ Public Class GestioneAdo
         Dim cmd As New OleDb.OleDbCommand
         Dim objParamArrayList As New System.Collections.Specialized.ListDictionary
         Dim reader As OleDb.OleDbDataReader
-        Dim CodParticella As String
+        Dim IdParticella As String
         Dim e As Exception
 
         Try
@@ -69,13 +69,13 @@ Public Class GestioneAdo
             reader.Close()
 
             'AGGIORNARE GC_EDIFICIO
-            For Each CodParticella In objParamArrayList.Keys
+            For Each IdParticella In objParamArrayList.Keys
                 cmd.CommandText = "update GC_EDIFICIO set IDPARTICELLA = ? WHERE GC_EDIFICIO.CODPARTICELLA= ?"
                 cmd.Parameters.Clear()
                 ' OleDb binds ? parameters by position, so the value for IDPARTICELLA must be
                 ' added before the code used in WHERE.
-                cmd.Parameters.AddWithValue("?", CodParticella.ToString)
-                cmd.Parameters.AddWithValue("?", "" & objParamArrayList.Item(CodParticella))
+                cmd.Parameters.AddWithValue("?", IdParticella)
+                cmd.Parameters.AddWithValue("?", "" & objParamArrayList.Item(IdParticella))
                 cmd.ExecuteNonQuery()
             Next
 
@@ -96,7 +96,7 @@ Public Class GestioneAdo
         Dim objParamArrayList As New System.Collections.Specialized.ListDictionary
         Dim reader As OleDb.OleDbDataReader
         Dim strSQL As String
-        Dim CodAbitativo As String
+        Dim IdParticella As String
         Dim e As Exception
 
         Try
@@ -125,10 +125,10 @@ Public Class GestioneAdo
             'AGGIORNARE GC_PARTICELLA
             Dim OkDup As String
             OkDup = "S"
-            For Each CodAbitativo In objParamArrayList.Keys
+            For Each IdParticella In objParamArrayList.Keys
                 cmd.CommandText = "update GC_PARTICELLA set DUPLICATI = '" + OkDup + "' WHERE GC_PARTICELLA.CODPARTICELLA= ?"
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("?", "" & objParamArrayList.Item(CodAbitativo))
+                cmd.Parameters.AddWithValue("?", "" & objParamArrayList.Item(IdParticella))
                 cmd.ExecuteNonQuery()
             Next
 
