@@ -151,11 +151,11 @@ Public Class ScritturaBordo
     ''' num_foglio 123, cod_foglio "ABCDE0123", cod_comune "00".
     ''' </summary>
     Private Sub ArchiviaMappa(ByVal bordo As Caratt_bordo)
-        Dim cod_comune As String
+        Dim cod_allegato As String
         Dim cod_foglio As String
-        Dim cod_quadro As String
-        Dim cod_Mappa As String
-        Dim Nome_sez As String
+        Dim cod_sezione As String
+        Dim cod_comune As String
+        Dim nome_file As String
         Dim num_foglio As Integer
         Dim sezcens As String
         Dim nomecorto As String
@@ -167,11 +167,11 @@ Public Class ScritturaBordo
         Try
             'GESTIONE IN ASSENZA DEL NOME FILE
             If InStr(bordo.Cod_Bordo, "NLL") = 0 Then
-                Nome_sez = bordo.NomeFile
-                cod_comune = bordo.Cod_Bordo.Substring(9, 2)
+                nome_file = bordo.NomeFile
+                cod_allegato = bordo.Cod_Bordo.Substring(9, 2)
                 cod_foglio = bordo.Cod_Bordo.Substring(0, 9)
-                cod_quadro = bordo.Cod_Bordo.Substring(0, 5)
-                cod_Mappa = bordo.Cod_Bordo.Substring(0, 4)
+                cod_sezione = bordo.Cod_Bordo.Substring(0, 5)
+                cod_comune = bordo.Cod_Bordo.Substring(0, 4)
                 ' Implicit string-to-Integer conversion. Leading zeros vanish, so "012" becomes
                 ' 12, and non-digits throw, which skips the whole element.
                 num_foglio = bordo.Cod_Bordo.Substring(6, 3)
@@ -180,11 +180,11 @@ Public Class ScritturaBordo
             Else
                 logger.Warn("Elemento Bordo Mappa del file nullo: " & bordo.NomeFile)
                 PrintLine(log, "Attenzione: Elemento Bordo Mappa del file nullo: " & bordo.NomeFile)
-                Nome_sez = bordo.NomeFile
-                cod_comune = bordo.NomeFile.Substring(9, 2)
+                nome_file = bordo.NomeFile
+                cod_allegato = bordo.NomeFile.Substring(9, 2)
                 cod_foglio = bordo.NomeFile.Substring(0, 9)
-                cod_quadro = bordo.NomeFile.Substring(0, 5)
-                cod_Mappa = bordo.NomeFile.Substring(0, 4)
+                cod_sezione = bordo.NomeFile.Substring(0, 5)
+                cod_comune = bordo.NomeFile.Substring(0, 4)
                 num_foglio = bordo.NomeFile.Substring(6, 3)
                 sezcens = bordo.NomeFile.Substring(4, 1)
                 nomecorto = bordo.NomeFile
@@ -201,12 +201,12 @@ Public Class ScritturaBordo
                     infoPoligono = DirectCast(datiCXF.DatShape("GC_FOGLIO"), InfoShape)
                     If Clasgeom.CostrusciPoligono(bordo, infoPoligono) Then
                         numVal = Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ALL_SVI")
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, numVal, cod_comune)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, numVal, cod_allegato)
                         numVal = Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODFOGLIO")
                         ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, numVal, cod_foglio)
                         ''--Aggiungo valori nel DBF del poligono
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODSEZIONE"), cod_quadro)
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "COMUNE"), cod_Mappa)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODSEZIONE"), cod_sezione)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "COMUNE"), cod_comune)
                         ShapeLib.DBFWriteIntegerAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FOGLIO"), num_foglio)
                         ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "SEZCENS"), sezcens)
                         ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODMAPPA"), nomecorto)
@@ -214,20 +214,20 @@ Public Class ScritturaBordo
                         ' gives "ABCDE012300000007". Values above 999999 add digits.
                         ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ID"), nomecorto & Format(datiCXF.Nmappa, "000000"))
 
-                        ' NOMEFOGLIO drops the section when sezcens is "_" and drops cod_comune
+                        ' NOMEFOGLIO drops the section when sezcens is "_" and drops cod_allegato
                         ' when it is "00". With num_foglio 12 this gives "12", or "1201" with
-                        ' cod_comune "01", or "E_12" with sezcens "E", or "E_1201" with both.
+                        ' cod_allegato "01", or "E_12" with sezcens "E", or "E_1201" with both.
                         If sezcens = "_" Then
-                            If cod_comune = "00" Then
+                            If cod_allegato = "00" Then
                                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), num_foglio)
                             Else
-                                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), num_foglio & cod_comune)
+                                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), num_foglio & cod_allegato)
                             End If
                         Else
-                            If cod_comune = "00" Then
+                            If cod_allegato = "00" Then
                                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio)
                             Else
-                                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_comune)
+                                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_allegato)
                             End If
 
                         End If
@@ -266,16 +266,16 @@ Public Class ScritturaBordo
                             End If
 
                             If sezcens = "_" Then
-                                If cod_comune = "00" Then
+                                If cod_allegato = "00" Then
                                     ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), num_foglio)
                                 Else
-                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), num_foglio & cod_comune)
+                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), num_foglio & cod_allegato)
                                 End If
                             Else
-                                If cod_comune = "00" Then
+                                If cod_allegato = "00" Then
                                     ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio)
                                 Else
-                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_comune)
+                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_allegato)
                                 End If
                             End If
                             ' IDMAPPA takes the value set by the polygon step above. If that step
@@ -295,26 +295,26 @@ Public Class ScritturaBordo
                     infoPoligono = DirectCast(datiCXF.DatShape("GC_QUADRO_UNIONE"), InfoShape)
                     If Clasgeom.CostrusciPoligono(bordo, infoPoligono) Then
                         ''--Aggiungo valori nel DBF del poligono
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ALL_SVI"), cod_comune)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ALL_SVI"), cod_allegato)
                         ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODFOGLIO"), cod_foglio)
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODSEZIONE"), cod_quadro)
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "COMUNE"), cod_Mappa)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODSEZIONE"), cod_sezione)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "COMUNE"), cod_comune)
 
                         ShapeLib.DBFWriteIntegerAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FOGLIO"), num_foglio)
                         ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "SEZCENS"), sezcens)
                         ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODMAPPA"), nomecorto)
                         ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ID"), nomecorto & Format(datiCXF.Nmappa, "000000"))
                         If sezcens = "_" Then
-                            If cod_comune = "00" Then
+                            If cod_allegato = "00" Then
                                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), num_foglio)
                             Else
-                                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), num_foglio & cod_comune)
+                                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), num_foglio & cod_allegato)
                             End If
                         Else
-                            If cod_comune = "00" Then
+                            If cod_allegato = "00" Then
                                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio)
                             Else
-                                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_comune)
+                                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_allegato)
                             End If
                         End If
                         ''--Memor
@@ -340,16 +340,16 @@ Public Class ScritturaBordo
                             End If
 
                             If sezcens = "_" Then
-                                If cod_comune = "00" Then
+                                If cod_allegato = "00" Then
                                     ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), num_foglio)
                                 Else
-                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), num_foglio & cod_comune)
+                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), num_foglio & cod_allegato)
                                 End If
                             Else
-                                If cod_comune = "00" Then
+                                If cod_allegato = "00" Then
                                     ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio)
                                 Else
-                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_comune)
+                                    ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "NOMEFOGLIO"), sezcens & "_" & num_foglio & cod_allegato)
                                 End If
                             End If
 
@@ -393,11 +393,11 @@ Public Class ScritturaBordo
             logger.Error("Errore nella scrittura dell'elemento Bordo Mappa " & bordo.Cod_Bordo & " (funzione ArchiviaMappa): " & ex.Message & "; " & ex.StackTrace)
             PrintLine(log, "Errore: nella scrittura dell'elemento Bordo Mappa " & bordo.Cod_Bordo & " del file: " & bordo.NomeFile & " " & ex.Message)
         Finally
-            Nome_sez = Nothing
-            cod_comune = Nothing
+            nome_file = Nothing
+            cod_allegato = Nothing
             cod_foglio = Nothing
-            cod_quadro = Nothing
-            cod_Mappa = Nothing
+            cod_sezione = Nothing
+            cod_comune = Nothing
             num_foglio = Nothing
             sezcens = Nothing
             nomecorto = Nothing
@@ -421,18 +421,18 @@ Public Class ScritturaBordo
 
         Dim c_str As String
         Dim cod_str As String
-        Dim cod_Strada_forfetta As String
-        Dim nome_sezione As String
+        Dim cod_strada_f As String
+        Dim denominatore As String
         Dim Pos_Slash As Integer
         Dim Pos_Backslash As Integer
         Dim num_foglio As String
         Dim cod_foglio As String
         Dim lung As Integer
-        Dim nome_comune As String
+        Dim x_denominatore As String
         Dim cod_str1 As String
         Dim x_res As String
         Dim nomecorto As String
-        Dim gg As String
+        Dim zeri As String
         Dim InfoPoligono As InfoShape
         Dim Infolinecol As InfoShape
         Dim InfoTesto As InfoShape, infotestoA As InfoShape
@@ -445,60 +445,60 @@ Public Class ScritturaBordo
                 ' StrDup count negative, which throws.
                 x_res = StrDup(5 - CStr(datiCXF.Nstrada).Length, "0")
                 cod_str = c_str & "S" & x_res & datiCXF.Nstrada & "000000"
-                cod_Strada_forfetta = Nothing
+                cod_strada_f = Nothing
             Else
                 ' A Fondiario road whose name is literally "STRADA" gets the sequence code, as
                 ' non-Fondiario files do.
                 If bordo.Cod_Bordo = "STRADA" Then
                     x_res = StrDup(5 - CStr(datiCXF.Nstrada).Length, "0")
                     cod_str = c_str & "S" & x_res & datiCXF.Nstrada & "000000"
-                    cod_Strada_forfetta = Nothing
+                    cod_strada_f = Nothing
                 Else
                     ' The name is split at "/" (a "\" is also accepted and logged) into cod_foglio
-                    ' before it and nome_sezione after it. Without either separator the whole name
+                    ' before it and denominatore after it. Without either separator the whole name
                     ' goes to cod_foglio.
                     Pos_Slash = bordo.Cod_Bordo.IndexOf("/")
                     Pos_Backslash = bordo.Cod_Bordo.IndexOf("\")
                     If Pos_Slash <> -1 Then
                         cod_foglio = bordo.Cod_Bordo.Substring(0, Pos_Slash)
-                        nome_sezione = bordo.Cod_Bordo.Substring(Pos_Slash + 1)
+                        denominatore = bordo.Cod_Bordo.Substring(Pos_Slash + 1)
                     ElseIf Pos_Backslash <> -1 Then
                         If logger.IsInfoEnabled Then logger.Info("Denominatore indicato con \ nella strada di " & datiCXF.NomeFile)
                         PrintLine(log, "Attenzione: Denominatore indicato con \")
                         cod_foglio = bordo.Cod_Bordo.Substring(0, Pos_Backslash)
-                        nome_sezione = bordo.Cod_Bordo.Substring(Pos_Backslash + 1)
+                        denominatore = bordo.Cod_Bordo.Substring(Pos_Backslash + 1)
                     Else
                         cod_foglio = bordo.Cod_Bordo
-                        nome_sezione = ""
+                        denominatore = ""
                     End If
 
                     ' With a denominator, cod_foglio is padded to 5 with "S" replaced by "0", the
                     ' denominator is padded to 4, and "00" is appended. For "12/3" CODSTRADA is
                     ' "ABCDE012300S00012000300" and CODSTRADAF is "ABCDE01S00012000300".
-                    If nome_sezione <> "" Then
+                    If denominatore <> "" Then
                         lung = cod_foglio.Length
                         If cod_foglio.Length < 5 Then
                             cod_str1 = StrDup(5 - cod_foglio.Length, "0")
                         Else
                             cod_str1 = ""
                         End If
-                        If nome_sezione <> "" Then
-                            If nome_sezione.Length < 4 Then
-                                nome_comune = StrDup(4 - nome_sezione.Length, "0")
-                            ElseIf nome_sezione.Length > 4 And nome_sezione <> "" Then
+                        If denominatore <> "" Then
+                            If denominatore.Length < 4 Then
+                                x_denominatore = StrDup(4 - denominatore.Length, "0")
+                            ElseIf denominatore.Length > 4 And denominatore <> "" Then
                                 GeneralComune.iLen6 = GeneralComune.iLen6 + 1
-                                nome_sezione = "D" & GeneralComune.iLen6
-                                nome_comune = StrDup(4 - nome_sezione.Length, "0")
+                                denominatore = "D" & GeneralComune.iLen6
+                                x_denominatore = StrDup(4 - denominatore.Length, "0")
                             Else
-                                nome_comune = ""
+                                x_denominatore = ""
                             End If
                         Else
-                            nome_sezione = "0000"
-                            nome_comune = ""
+                            denominatore = "0000"
+                            x_denominatore = ""
                         End If
                         num_foglio = Replace(cod_foglio, "S", "0")
-                        cod_str = c_str & "S" & cod_str1 & num_foglio & nome_comune & nome_sezione & "00"
-                        cod_Strada_forfetta = c_str.Substring(0, c_str.Length - 4) & "S" & cod_str1 & num_foglio & nome_comune & nome_sezione & "00"
+                        cod_str = c_str & "S" & cod_str1 & num_foglio & x_denominatore & denominatore & "00"
+                        cod_strada_f = c_str.Substring(0, c_str.Length - 4) & "S" & cod_str1 & num_foglio & x_denominatore & denominatore & "00"
                     Else
                         ' Without a denominator, leading "S" characters are stripped and the rest
                         ' is padded to 9: "S12" gives "ABCDE012300S00000001200". A name longer
@@ -506,7 +506,7 @@ Public Class ScritturaBordo
                         cod_foglio = cod_foglio.TrimStart("S"c)
                         cod_str1 = StrDup(9 - cod_foglio.Length, "0")
                         cod_str = c_str & "S" & cod_str1 & cod_foglio & "00"
-                        cod_Strada_forfetta = c_str.Substring(0, c_str.Length - 4) & "S" & cod_str1 & cod_foglio & "00"
+                        cod_strada_f = c_str.Substring(0, c_str.Length - 4) & "S" & cod_str1 & cod_foglio & "00"
                     End If
                 End If
             End If
@@ -516,8 +516,8 @@ Public Class ScritturaBordo
             If cod_str.Length > 23 Then
                 GeneralComune.iLen6 = GeneralComune.iLen6 + 1
                 cod_str = c_str & "SLNG" & GeneralComune.iLen6
-                gg = StrDup(23 - cod_str.Length, "0")
-                cod_str = c_str & "S" & gg & "LNG" & GeneralComune.iLen6
+                zeri = StrDup(23 - cod_str.Length, "0")
+                cod_str = c_str & "S" & zeri & "LNG" & GeneralComune.iLen6
             End If
             nomecorto = Left(bordo.NomeFile, 11)
             ' There is no Nothing check here, unlike the sheet layers. GC_STRADA must be present
@@ -530,7 +530,7 @@ Public Class ScritturaBordo
                 '--Aggiungo valori nel DBF del poligono
                 ShapeLib.DBFWriteStringAttribute(InfoPoligono.FilDbf, InfoPoligono.maxID - 1, Clasgeom.ReturnIdField(InfoPoligono.FilDbf, "IDMAPPA"), datiCXF.IDmappa)
                 ShapeLib.DBFWriteStringAttribute(InfoPoligono.FilDbf, InfoPoligono.maxID - 1, Clasgeom.ReturnIdField(InfoPoligono.FilDbf, "CODMAPPA"), nomecorto)
-                ShapeLib.DBFWriteStringAttribute(InfoPoligono.FilDbf, InfoPoligono.maxID - 1, Clasgeom.ReturnIdField(InfoPoligono.FilDbf, "CODSTRADAF"), cod_Strada_forfetta)
+                ShapeLib.DBFWriteStringAttribute(InfoPoligono.FilDbf, InfoPoligono.maxID - 1, Clasgeom.ReturnIdField(InfoPoligono.FilDbf, "CODSTRADAF"), cod_strada_f)
                 ' The ID is the file name minus its last four characters, plus Nstrada padded to
                 ' six digits. The file name needs at least four characters.
                 ShapeLib.DBFWriteStringAttribute(InfoPoligono.FilDbf, InfoPoligono.maxID - 1, Clasgeom.ReturnIdField(InfoPoligono.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nstrada, "000000"))
@@ -572,7 +572,7 @@ Public Class ScritturaBordo
                     ShapeLib.DBFWriteStringAttribute(infotestoA.FilDbf, infotestoA.maxID - 1, Clasgeom.ReturnIdField(infotestoA.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
                     ShapeLib.DBFWriteIntegerAttribute(infotestoA.FilDbf, infotestoA.maxID - 1, Clasgeom.ReturnIdField(infotestoA.FilDbf, "DIMENSIONE"), bordo.D_Car)
                     ShapeLib.DBFWriteStringAttribute(infotestoA.FilDbf, infotestoA.maxID - 1, Clasgeom.ReturnIdField(infotestoA.FilDbf, "VALTESTO"), bordo.Cod_Bordo)
-                    ShapeLib.DBFWriteStringAttribute(infotestoA.FilDbf, infotestoA.maxID - 1, Clasgeom.ReturnIdField(infotestoA.FilDbf, "CODSTRADAF"), cod_Strada_forfetta)
+                    ShapeLib.DBFWriteStringAttribute(infotestoA.FilDbf, infotestoA.maxID - 1, Clasgeom.ReturnIdField(infotestoA.FilDbf, "CODSTRADAF"), cod_strada_f)
                     ShapeLib.DBFWriteDoubleAttribute(infotestoA.FilDbf, infotestoA.maxID - 1, Clasgeom.ReturnIdField(infotestoA.FilDbf, "ANGOLO"), bordo.A_Car)
                     ' The label ID is the same value as the road polygon's ID.
                     ShapeLib.DBFWriteStringAttribute(infotestoA.FilDbf, infotestoA.maxID - 1, Clasgeom.ReturnIdField(infotestoA.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nstrada, "000000"))
@@ -610,7 +610,7 @@ Public Class ScritturaBordo
                         ShapeLib.DBFWriteStringAttribute(InfoTesto.FilDbf, InfoTesto.maxID - 1, Clasgeom.ReturnIdField(InfoTesto.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
                         ShapeLib.DBFWriteIntegerAttribute(InfoTesto.FilDbf, InfoTesto.maxID - 1, Clasgeom.ReturnIdField(InfoTesto.FilDbf, "DIMENSIONE"), bordo.D_Car)
                         ShapeLib.DBFWriteStringAttribute(InfoTesto.FilDbf, InfoTesto.maxID - 1, Clasgeom.ReturnIdField(InfoTesto.FilDbf, "VALTESTO"), bordo.Cod_Bordo)
-                        ShapeLib.DBFWriteStringAttribute(InfoTesto.FilDbf, InfoTesto.maxID - 1, Clasgeom.ReturnIdField(InfoTesto.FilDbf, "CODSTRADAF"), cod_Strada_forfetta)
+                        ShapeLib.DBFWriteStringAttribute(InfoTesto.FilDbf, InfoTesto.maxID - 1, Clasgeom.ReturnIdField(InfoTesto.FilDbf, "CODSTRADAF"), cod_strada_f)
                         ShapeLib.DBFWriteStringAttribute(InfoTesto.FilDbf, InfoTesto.maxID - 1, Clasgeom.ReturnIdField(InfoTesto.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nstrada, "000000"))
 
                         If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
@@ -656,7 +656,7 @@ Public Class ScritturaBordo
 
                         ShapeLib.DBFWriteStringAttribute(Infolinecol.FilDbf, Infolinecol.maxID - 1, Clasgeom.ReturnIdField(Infolinecol.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nlineacollstrada, "000000"))
                         ShapeLib.DBFWriteStringAttribute(Infolinecol.FilDbf, Infolinecol.maxID - 1, Clasgeom.ReturnIdField(Infolinecol.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
-                        ShapeLib.DBFWriteStringAttribute(Infolinecol.FilDbf, Infolinecol.maxID - 1, Clasgeom.ReturnIdField(Infolinecol.FilDbf, "CODSTRADAF"), cod_Strada_forfetta)
+                        ShapeLib.DBFWriteStringAttribute(Infolinecol.FilDbf, Infolinecol.maxID - 1, Clasgeom.ReturnIdField(Infolinecol.FilDbf, "CODSTRADAF"), cod_strada_f)
 
                         Try
 
@@ -693,7 +693,7 @@ Public Class ScritturaBordo
             Pos_Slash = Nothing
             Pos_Backslash = Nothing
             cod_foglio = Nothing
-            nome_sezione = Nothing
+            denominatore = Nothing
             lung = Nothing
             num_foglio = Nothing
             rett_geom = Nothing
@@ -715,19 +715,19 @@ Public Class ScritturaBordo
     Private Sub ArchiviaAcqua(ByVal bordo As Caratt_bordo)
 
         Dim cod_acqua As String
-        Dim cod_acquaf_forfetta As String
+        Dim cod_acqua_f As String
         Dim Pos_Slash As Integer
         Dim Pos_Backslash As Integer
         Dim nome_acqua As String = ""
         Dim x_acqua As String = ""
         Dim cod_foglio As String = ""
-        Dim nome_sezione As String = ""
+        Dim denominatore As String = ""
         Dim x_res As String = ""
         Dim base As String = ""
         Dim nomecorto As String = ""
-        Dim NomeFile As String = ""
+        Dim id_acqua As String = ""
         Dim cod_str1 As String = ""
-        Dim nome_comune As String = ""
+        Dim x_denominatore As String = ""
         Dim infoPoligono As InfoShape
         Dim infoLinea As InfoShape
         Dim infoTesto As InfoShape
@@ -738,57 +738,57 @@ Public Class ScritturaBordo
             If datiCXF.Fondiario = False Then
                 x_acqua = StrDup(5 - CStr(datiCXF.Nacqua).Length, "0")
                 cod_acqua = nome_acqua & "A" & x_acqua & datiCXF.Nacqua & "000000"
-                cod_acquaf_forfetta = Nothing
+                cod_acqua_f = Nothing
             Else
                 If bordo.Cod_Bordo = "ACQUA" Then
                     x_acqua = StrDup(5 - CStr(datiCXF.Nacqua).Length, "0")
                     cod_acqua = nome_acqua & "A" & x_acqua & datiCXF.Nacqua & "000000"
-                    cod_acquaf_forfetta = Nothing
+                    cod_acqua_f = Nothing
                 Else
                     Pos_Slash = bordo.Cod_Bordo.IndexOf("/")
                     Pos_Backslash = bordo.Cod_Bordo.IndexOf("\")
                     If Pos_Slash <> -1 Then
                         cod_foglio = bordo.Cod_Bordo.Substring(0, Pos_Slash)
-                        nome_sezione = bordo.Cod_Bordo.Substring(Pos_Slash + 1)
+                        denominatore = bordo.Cod_Bordo.Substring(Pos_Slash + 1)
                     ElseIf Pos_Backslash <> -1 Then
                         PrintLine(log, "Attenzione: " & datiCXF.NomeFile & " Denominatore indicato con \ : " & bordo.Cod_Bordo)
                         If logger.IsInfoEnabled Then logger.Info("Denominatore indicato con \ nell'acqua di " & datiCXF.NomeFile)
                         cod_foglio = bordo.Cod_Bordo.Substring(0, Pos_Backslash)
-                        nome_sezione = bordo.Cod_Bordo.Substring(Pos_Backslash + 1)
+                        denominatore = bordo.Cod_Bordo.Substring(Pos_Backslash + 1)
                     Else
                         cod_foglio = bordo.Cod_Bordo
-                        nome_sezione = ""
+                        denominatore = ""
                     End If
-                    If nome_sezione <> "" Then
+                    If denominatore <> "" Then
                         If cod_foglio.Length <= 5 Then
                             cod_str1 = StrDup(5 - cod_foglio.Length, "0")
                         Else
                             cod_str1 = ""
                         End If
 
-                        If nome_sezione <> "" Then
-                            If nome_sezione.Length < 4 Then
-                                nome_comune = StrDup(4 - nome_sezione.Length, "0")
+                        If denominatore <> "" Then
+                            If denominatore.Length < 4 Then
+                                x_denominatore = StrDup(4 - denominatore.Length, "0")
                             Else
-                                nome_comune = ""
+                                x_denominatore = ""
                             End If
                         Else
-                            nome_sezione = "0000"
+                            denominatore = "0000"
                         End If
                         ' With "7/12" the code is "ABCDE012300" & "A" & "00007" & "0012" & "00" =
                         ' "ABCDE012300A00007001200".
                         base = Replace(cod_foglio, "A", "0")
 
-                        cod_acqua = nome_acqua & "A" & cod_str1 & base & nome_comune & nome_sezione & "00"
+                        cod_acqua = nome_acqua & "A" & cod_str1 & base & x_denominatore & denominatore & "00"
 
-                        cod_acquaf_forfetta = nome_acqua.Substring(0, nome_acqua.Length - 4) & "A" & cod_str1 & base & nome_comune & nome_sezione & "00"
+                        cod_acqua_f = nome_acqua.Substring(0, nome_acqua.Length - 4) & "A" & cod_str1 & base & x_denominatore & denominatore & "00"
                     Else
                         ' Leading "A" characters are stripped and the rest is padded to 9. A name
                         ' longer than 9 characters makes StrDup throw.
                         cod_foglio = cod_foglio.TrimStart("A"c)
                         cod_str1 = StrDup(9 - cod_foglio.Length, "0")
                         cod_acqua = nome_acqua & "A" & cod_str1 & cod_foglio & "00"
-                        cod_acquaf_forfetta = nome_acqua.Substring(0, nome_acqua.Length - 4) & "A" & cod_str1 & cod_foglio & "00"
+                        cod_acqua_f = nome_acqua.Substring(0, nome_acqua.Length - 4) & "A" & cod_str1 & cod_foglio & "00"
                     End If
 
                 End If
@@ -813,7 +813,7 @@ Public Class ScritturaBordo
 
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "IDMAPPA"), datiCXF.IDmappa)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODMAPPA"), nomecorto)
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODACQUAF"), cod_acquaf_forfetta)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODACQUAF"), cod_acqua_f)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOME"), bordo.Cod_Bordo)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000"))
                 Try
@@ -823,7 +823,7 @@ Public Class ScritturaBordo
                     ' leader line written later. A second failure leaves through the outer
                     ' handler.
                     ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODACQUA"), cod_acqua)
-                    NomeFile = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000")
+                    id_acqua = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000")
                 Catch ex As Exception When Err.Number = -2147218482
                     GeneralComune.i_codA = GeneralComune.i_codA + 1
                     If CStr(GeneralComune.i_codA).Length = 1 Then
@@ -852,7 +852,7 @@ Public Class ScritturaBordo
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
                     ShapeLib.DBFWriteIntegerAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "DIMENSIONE"), bordo.D_Car)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "VALTESTO"), bordo.Cod_Bordo)
-                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODACQUAF"), cod_acquaf_forfetta)
+                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODACQUAF"), cod_acqua_f)
                     ShapeLib.DBFWriteDoubleAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "ANGOLO"), bordo.A_Car)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000"))
                     If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
@@ -893,7 +893,7 @@ Public Class ScritturaBordo
                         ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
                         ShapeLib.DBFWriteIntegerAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "DIMENSIONE"), bordo.D_Car)
                         ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "VALTESTO"), bordo.Cod_Bordo)
-                        ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "CODACQUAF"), cod_acquaf_forfetta)
+                        ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "CODACQUAF"), cod_acqua_f)
                         ShapeLib.DBFWriteDoubleAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "ANGOLO"), bordo.A_Car)
                         ShapeLib.DBFWriteStringAttribute(infoTesto.FilDbf, infoTesto.maxID - 1, Clasgeom.ReturnIdField(infoTesto.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000"))
                         If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
@@ -936,7 +936,7 @@ Public Class ScritturaBordo
                 If Clasgeom.CostruisciLineaColl(infoLinea, bordo) Then
 
                     ShapeLib.DBFWriteStringAttribute(infoLinea.FilDbf, infoLinea.maxID - 1, Clasgeom.ReturnIdField(infoLinea.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
-                    ShapeLib.DBFWriteStringAttribute(infoLinea.FilDbf, infoLinea.maxID - 1, Clasgeom.ReturnIdField(infoLinea.FilDbf, "CODACQUAF"), cod_acquaf_forfetta)
+                    ShapeLib.DBFWriteStringAttribute(infoLinea.FilDbf, infoLinea.maxID - 1, Clasgeom.ReturnIdField(infoLinea.FilDbf, "CODACQUAF"), cod_acqua_f)
                     ShapeLib.DBFWriteStringAttribute(infoLinea.FilDbf, infoLinea.maxID - 1, Clasgeom.ReturnIdField(infoLinea.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.nlineacollacqua, "000000"))
                     Try
                         ShapeLib.DBFWriteStringAttribute(infoLinea.FilDbf, infoLinea.maxID - 1, Clasgeom.ReturnIdField(infoLinea.FilDbf, "CODACQUA"), cod_acqua)
@@ -970,11 +970,11 @@ Public Class ScritturaBordo
             Pos_Slash = Nothing
             Pos_Backslash = Nothing
             cod_foglio = Nothing
-            nome_sezione = Nothing
+            denominatore = Nothing
             x_res = Nothing
             base = Nothing
             nomecorto = Nothing
-            NomeFile = Nothing
+            id_acqua = Nothing
             rett_geom = Nothing
             rett_txt = Nothing
             rett_lin = Nothing
@@ -993,25 +993,25 @@ Public Class ScritturaBordo
     ''' </summary>
     Private Sub ArchiviaEdificio(ByVal bordo As Caratt_bordo)
 
-        Dim cod_comune As String
+        Dim cod_allegato As String
         Dim nomecorto As String
-        Dim cod_foglio As String
+        Dim cod_comune As String
         Dim cod_bordo_edificio As String
-        Dim x_subalterno As String
+        Dim cod_bordo_edificio_f As String
         Dim code_edificio As String
         Dim pos_slash As Integer
         Dim pos_backslash As Integer
         Dim num_foglio As Integer
-        Dim edificio As String
+        Dim id_edificio As String
         Dim nome_edificio_Cod_b As String
         Dim nome_edificio As String
         Dim mapp As String
         Dim d As String
         Dim zeri As String
-        Dim x_ecav As String
+        Dim x_contatore As String
         Dim sezcens As String
-        Dim idecav As String
-        Dim nome_edificio_Feat As String
+        Dim contatore_edif As String
+        Dim suffisso As String
         Dim b As Boolean
         Dim infoPoligono As InfoShape, infoLine As InfoShape, infotesto As InfoShape
         Dim info_txt As InfoShape, infoLinea As InfoShape, infoTestoBordo As InfoShape
@@ -1022,8 +1022,8 @@ Public Class ScritturaBordo
             ' The last character of Cod_Bordo is dropped before parsing. Left with Len - 1 throws
             ' on an empty Cod_Bordo, which skips the element.
             nome_edificio_Cod_b = Left(bordo.Cod_Bordo, Len(bordo.Cod_Bordo) - 1)
-            cod_comune = datiCXF.NomeFile.Substring(9, 2)
-            cod_foglio = datiCXF.NomeFile.Substring(0, 4)
+            cod_allegato = datiCXF.NomeFile.Substring(9, 2)
+            cod_comune = datiCXF.NomeFile.Substring(0, 4)
             num_foglio = datiCXF.NomeFile.Substring(6, 3)
             sezcens = datiCXF.NomeFile.Substring(4, 1)
 
@@ -1044,11 +1044,11 @@ Public Class ScritturaBordo
                 nome_edificio = nome_edificio_Cod_b
             End If
 
-            nome_edificio_Feat = nome_edificio_Cod_b.Substring(nome_edificio_Cod_b.Length - 1)
-            If Asc(nome_edificio_Feat) <= 48 And Asc(nome_edificio_Feat) >= 57 Then
-                idecav = nome_edificio_Feat
+            suffisso = nome_edificio_Cod_b.Substring(nome_edificio_Cod_b.Length - 1)
+            If Asc(suffisso) <= 48 And Asc(suffisso) >= 57 Then
+                contatore_edif = suffisso
             Else
-                idecav = ""
+                contatore_edif = ""
 
             End If
 
@@ -1090,27 +1090,27 @@ Public Class ScritturaBordo
             Else
                 mapp = "0000"
             End If
-            If idecav <> "" Then
-                If idecav.Length < 4 And idecav <> "" Then
-                    x_ecav = StrDup(4 - idecav.Length, "0")
+            If contatore_edif <> "" Then
+                If contatore_edif.Length < 4 And contatore_edif <> "" Then
+                    x_contatore = StrDup(4 - contatore_edif.Length, "0")
                 Else
-                    x_ecav = ""
+                    x_contatore = ""
                 End If
             Else
-                x_ecav = "0000"
+                x_contatore = "0000"
 
 
             End If
             ' Layout: 9-character sheet prefix, name padded to 5, denominator padded to 4 ("0000"
             ' when absent), then 4 more characters. Name "12" with no denominator and an empty
-            ' idecav gives "ABCDE0123" & "00012" & "0000" & "0000", 22 characters.
-            cod_bordo_edificio = Left(nomecorto, 9) & d & nome_edificio & mapp & code_edificio & x_ecav & idecav
+            ' contatore_edif gives "ABCDE0123" & "00012" & "0000" & "0000", 22 characters.
+            cod_bordo_edificio = Left(nomecorto, 9) & d & nome_edificio & mapp & code_edificio & x_contatore & contatore_edif
             If datiCXF.Fondiario = True Then
                 ' Removes characters 5 to 8: "ABCDE01230001200000000" becomes
                 ' "ABCDE0001200000000".
-                x_subalterno = cod_bordo_edificio.Substring(0, 5) & cod_bordo_edificio.Substring(9)
+                cod_bordo_edificio_f = cod_bordo_edificio.Substring(0, 5) & cod_bordo_edificio.Substring(9)
             Else
-                x_subalterno = Nothing
+                cod_bordo_edificio_f = Nothing
             End If
             ' Over 22 characters the code becomes the prefix, zero fill, and "LNG" plus iLen6, 22
             ' long: iLen6 3 gives "ABCDE0123000000000LNG3".
@@ -1131,10 +1131,10 @@ Public Class ScritturaBordo
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000"))
 
                 '--Aggiungo valori nel DBF del poligono
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ALL_SVI"), cod_comune)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ALL_SVI"), cod_allegato)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODPARTIC"), cod_bordo_edificio)
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODPARTICF"), x_subalterno)
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "COMUNE"), cod_foglio)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODPARTICF"), cod_bordo_edificio_f)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "COMUNE"), cod_comune)
                 ShapeLib.DBFWriteIntegerAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FOGLIO"), num_foglio)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "IDMAPPA"), datiCXF.IDmappa)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOME"), Left(bordo.Cod_Bordo, Len(bordo.Cod_Bordo) - 1))
@@ -1151,9 +1151,9 @@ Public Class ScritturaBordo
                     End If
                 Else
                     If sezcens = "_" Then
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FG_MAPPALE"), cod_foglio & "_" & num_foglio & "-" & nome_edificio_Cod_b)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FG_MAPPALE"), cod_comune & "_" & num_foglio & "-" & nome_edificio_Cod_b)
                     Else
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FG_MAPPALE"), cod_foglio & sezcens & "_" & num_foglio & "-" & nome_edificio_Cod_b)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FG_MAPPALE"), cod_comune & sezcens & "_" & num_foglio & "-" & nome_edificio_Cod_b)
                     End If
                 End If
                 ' Mappale and MappAlice always receive the same value. Fondiario files leave the
@@ -1179,9 +1179,9 @@ Public Class ScritturaBordo
                 End If
 
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODMAPPA"), nomecorto)
-                ' edificio is set only when the polygon is written. The label and leader-line
+                ' id_edificio is set only when the polygon is written. The label and leader-line
                 ' records below read it for IDEDIFICIO.
-                edificio = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000")
+                id_edificio = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000")
 
 
                 rett_geom.numRecord = infoPoligono.maxID
@@ -1201,7 +1201,7 @@ Public Class ScritturaBordo
                     ShapeLib.DBFWriteIntegerAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "DIMENSIONE"), bordo.D_Car)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "VALTESTO"), bordo.Cod_Bordo)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODPARTIC"), cod_bordo_edificio)
-                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODPARTICF"), x_subalterno)
+                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODPARTICF"), cod_bordo_edificio_f)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000"))
 
                     If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
@@ -1239,7 +1239,7 @@ Public Class ScritturaBordo
                         ShapeLib.DBFWriteIntegerAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "DIMENSIONE"), bordo.D_Car)
                         ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "VALTESTO"), bordo.Cod_Bordo)
                         ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "CODPARTIC"), cod_bordo_edificio)
-                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "CODPARTICF"), x_subalterno)
+                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "CODPARTICF"), cod_bordo_edificio_f)
 
                         ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000"))
                         If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
@@ -1247,7 +1247,7 @@ Public Class ScritturaBordo
                         Else
                             ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "EST_INT"), "I")
                         End If
-                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "IDEDIFICIO"), edificio)
+                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "IDEDIFICIO"), id_edificio)
 
                         rett_txt.numRecord = infotesto.maxID
                         listRett.Add("GC_TESTOEDIFICIO", rett_txt)
@@ -1262,9 +1262,9 @@ Public Class ScritturaBordo
                     If Clasgeom.CostruisciLineaColl(infoLine, bordo) Then
 
                         ShapeLib.DBFWriteStringAttribute(infoLine.FilDbf, infoLine.maxID - 1, Clasgeom.ReturnIdField(infoLine.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
-                        ShapeLib.DBFWriteStringAttribute(infoLine.FilDbf, infoLine.maxID - 1, Clasgeom.ReturnIdField(infoLine.FilDbf, "IDEDIFICIO"), edificio)
+                        ShapeLib.DBFWriteStringAttribute(infoLine.FilDbf, infoLine.maxID - 1, Clasgeom.ReturnIdField(infoLine.FilDbf, "IDEDIFICIO"), id_edificio)
                         ShapeLib.DBFWriteStringAttribute(infoLine.FilDbf, infoLine.maxID - 1, Clasgeom.ReturnIdField(infoLine.FilDbf, "CODPARTIC"), cod_bordo_edificio)
-                        ShapeLib.DBFWriteStringAttribute(infoLine.FilDbf, infoLine.maxID - 1, Clasgeom.ReturnIdField(infoLine.FilDbf, "CODPARTICF"), x_subalterno)
+                        ShapeLib.DBFWriteStringAttribute(infoLine.FilDbf, infoLine.maxID - 1, Clasgeom.ReturnIdField(infoLine.FilDbf, "CODPARTICF"), cod_bordo_edificio_f)
                         ShapeLib.DBFWriteStringAttribute(infoLine.FilDbf, infoLine.maxID - 1, Clasgeom.ReturnIdField(infoLine.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.nlineacolledificio, "000000"))
 
                         rett_lin.numRecord = infoLine.maxID
@@ -1282,18 +1282,18 @@ Public Class ScritturaBordo
         Finally
             nomecorto = Nothing
             nome_edificio_Cod_b = Nothing
+            cod_allegato = Nothing
             cod_comune = Nothing
-            cod_foglio = Nothing
             num_foglio = Nothing
             sezcens = Nothing
             pos_slash = Nothing
             pos_backslash = Nothing
             nome_edificio = Nothing
             code_edificio = Nothing
-            idecav = Nothing
+            contatore_edif = Nothing
             d = Nothing
             mapp = Nothing
-            x_ecav = Nothing
+            x_contatore = Nothing
             cod_bordo_edificio = Nothing
             zeri = Nothing
             rett_geom = Nothing
@@ -1318,24 +1318,24 @@ Public Class ScritturaBordo
 
         Dim nomecorto As String = ""
         Dim nome_foglio As String = ""
-        Dim cod_particellaf As String
-        Dim cod_particella_forfetta As String
+        Dim cod_particella As String
+        Dim cod_particella_f As String
         Dim area As Double
         Dim num_foglio As Integer
         Dim Pos_Slash As Integer
         Dim Pos_Backslash As Integer
-        Dim num_quadro As String
+        Dim id_particella As String
         Dim num_bordo As String = ""
+        Dim cod_allegato As String = ""
         Dim cod_comune As String = ""
-        Dim cod_foglio As String = ""
-        Dim num_foglio_pp As String
+        Dim zeri As String
         Dim sezcens As String = ""
-        Dim nome_comune As String = ""
-        Dim nome_particella As String = ""
-        Dim comune As String = ""
+        Dim num_particella As String = ""
+        Dim denominatore As String = ""
+        Dim subalterno As String = ""
         Dim esponente As String = ""
         Dim x_particella As String = ""
-        Dim x_ecav As String = ""
+        Dim x_denominatore As String = ""
         Dim x_subalterno As String = ""
         Dim particella As String
         Dim est_int As String
@@ -1354,26 +1354,26 @@ Public Class ScritturaBordo
             num_bordo = bordo.Cod_Bordo
             ' The same file-name positions as the sheet, so datiCXF.NomeFile needs at least 11
             ' characters.
-            cod_comune = datiCXF.NomeFile.Substring(9, 2)
-            cod_foglio = datiCXF.NomeFile.Substring(0, 4)
+            cod_allegato = datiCXF.NomeFile.Substring(9, 2)
+            cod_comune = datiCXF.NomeFile.Substring(0, 4)
             num_foglio = datiCXF.NomeFile.Substring(6, 3)
             sezcens = datiCXF.NomeFile.Substring(4, 1)
 
-            ' The name is split at "/" (a "\" is also accepted and logged): nome_comune takes the
-            ' part before, nome_particella the part after. Without a separator, nome_particella
+            ' The name is split at "/" (a "\" is also accepted and logged): num_particella takes the
+            ' part before, denominatore the part after. Without a separator, denominatore
             ' stays empty.
             Pos_Slash = bordo.Cod_Bordo.IndexOf("/")
             Pos_Backslash = bordo.Cod_Bordo.IndexOf("\")
             If Pos_Slash <> -1 Then
-                nome_comune = bordo.Cod_Bordo.Substring(0, Pos_Slash)
-                nome_particella = bordo.Cod_Bordo.Substring(Pos_Slash + 1)
+                num_particella = bordo.Cod_Bordo.Substring(0, Pos_Slash)
+                denominatore = bordo.Cod_Bordo.Substring(Pos_Slash + 1)
             ElseIf Pos_Backslash <> -1 Then
                 PrintLine(log, "Attenzione: " & datiCXF.NomeFile & " Denominatore indicato con \ : " & bordo.Cod_Bordo)
                 If logger.IsInfoEnabled Then logger.Info("Denominatore indicato con \ nella particella " & bordo.Cod_Bordo & " di " & datiCXF.NomeFile)
-                nome_comune = num_bordo.Substring(0, Pos_Backslash)
-                nome_particella = num_bordo.Substring(Pos_Backslash + 1)
+                num_particella = num_bordo.Substring(0, Pos_Backslash)
+                denominatore = num_bordo.Substring(Pos_Backslash + 1)
             Else
-                nome_comune = bordo.Cod_Bordo
+                num_particella = bordo.Cod_Bordo
             End If
             ' Last character of Cod_Bordo. An empty Cod_Bordo throws here and skips the parcel.
             esponente = bordo.Cod_Bordo.Substring(bordo.Cod_Bordo.Length - 1)
@@ -1381,53 +1381,53 @@ Public Class ScritturaBordo
             If InStr(bordo.Cod_Bordo, "NLL") = 0 Then 'se il comune è senza il codice della particella non assegno l'esponente.
 
                 If Asc(esponente) <= 48 And Asc(esponente) >= 57 Then
-                    comune = esponente
+                    subalterno = esponente
                 Else
-                    comune = ""
+                    subalterno = ""
                 End If
             End If
 
             ' The 5-character warning is not raised for names containing "NLL".
-            If nome_comune.Length = 5 And nome_comune.IndexOf(".") = -1 And InStr(bordo.Cod_Bordo, "NLL") = 0 Then
-                PrintLine(log, "Attenzione: Particella con 5 caratteri " & nome_comune & " in: " & nomecorto)
+            If num_particella.Length = 5 And num_particella.IndexOf(".") = -1 And InStr(bordo.Cod_Bordo, "NLL") = 0 Then
+                PrintLine(log, "Attenzione: Particella con 5 caratteri " & num_particella & " in: " & nomecorto)
                 If logger.IsInfoEnabled Then logger.Info("Particella con 5 caratteri  " & bordo.Cod_Bordo & " di " & datiCXF.NomeFile)
             End If
-            ' nome_comune and num_bordo become "LNG" plus the next iLen6. NUMERO, FG_MAPPALE and
+            ' num_particella and num_bordo become "LNG" plus the next iLen6. NUMERO, FG_MAPPALE and
             ' Mappale then show the replacement, while NOME and VALTESTO keep Cod_Bordo.
-            If nome_comune.Length > 5 Then
-                PrintLine(log, "Attenzione: Particella con più di 5 caratteri " & nome_comune & " in: " & nomecorto)
+            If num_particella.Length > 5 Then
+                PrintLine(log, "Attenzione: Particella con più di 5 caratteri " & num_particella & " in: " & nomecorto)
                 If logger.IsInfoEnabled Then logger.Info("Particella con più di 5 caratteri  " & bordo.Cod_Bordo & " di " & datiCXF.NomeFile)
                 GeneralComune.iLen6 = GeneralComune.iLen6 + 1
-                nome_comune = "LNG" & GeneralComune.iLen6
+                num_particella = "LNG" & GeneralComune.iLen6
                 num_bordo = "LNG" & GeneralComune.iLen6
             End If
 
-            If nome_comune.Length < 5 Then
-                x_particella = StrDup(5 - nome_comune.Length, "0")
+            If num_particella.Length < 5 Then
+                x_particella = StrDup(5 - num_particella.Length, "0")
             Else
                 x_particella = ""
             End If
 
-            If nome_particella <> "" Then
+            If denominatore <> "" Then
 
-                If nome_particella.Length < 4 And nome_particella <> "" Then
-                    x_ecav = StrDup(4 - nome_particella.Length, "0")
-                ElseIf nome_particella.Length > 4 And nome_particella <> "" Then
+                If denominatore.Length < 4 And denominatore <> "" Then
+                    x_denominatore = StrDup(4 - denominatore.Length, "0")
+                ElseIf denominatore.Length > 4 And denominatore <> "" Then
                     GeneralComune.iLen6 = GeneralComune.iLen6 + 1
-                    nome_particella = "D" & GeneralComune.iLen6
-                    x_ecav = StrDup(4 - nome_particella.Length, "0")
+                    denominatore = "D" & GeneralComune.iLen6
+                    x_denominatore = StrDup(4 - denominatore.Length, "0")
                 Else
-                    x_ecav = ""
+                    x_denominatore = ""
                 End If
             Else
-                x_ecav = "0000"
+                x_denominatore = "0000"
 
             End If
 
-            If comune <> "" Then
+            If subalterno <> "" Then
 
-                If comune.Length < 4 And comune <> "" Then
-                    x_subalterno = StrDup(4 - comune.Length, "0")
+                If subalterno.Length < 4 And subalterno <> "" Then
+                    x_subalterno = StrDup(4 - subalterno.Length, "0")
                 Else
                     x_subalterno = ""
                 End If
@@ -1437,23 +1437,23 @@ Public Class ScritturaBordo
             End If
             ' With sheet prefix "ABCDE0123" and "45/2": "ABCDE0123" & "00045" & "0002" & "0000" =
             ' "ABCDE01230004500020000", 22 characters.
-            cod_particellaf = nome_foglio & x_particella & nome_comune & x_ecav & nome_particella & x_subalterno & comune
+            cod_particella = nome_foglio & x_particella & num_particella & x_denominatore & denominatore & x_subalterno & subalterno
 
 
             ' The same 22-character "LNG" fallback as buildings.
-            If cod_particellaf.Length > 22 Then
+            If cod_particella.Length > 22 Then
                 GeneralComune.iLen6 = GeneralComune.iLen6 + 1
-                cod_particellaf = Left(nomecorto, 9) & "LNG" & GeneralComune.iLen6
-                num_foglio_pp = StrDup(22 - cod_particellaf.Length, "0")
-                cod_particellaf = Left(nomecorto, 9) & num_foglio_pp & "LNG" & GeneralComune.iLen6
+                cod_particella = Left(nomecorto, 9) & "LNG" & GeneralComune.iLen6
+                zeri = StrDup(22 - cod_particella.Length, "0")
+                cod_particella = Left(nomecorto, 9) & zeri & "LNG" & GeneralComune.iLen6
             End If
 
             If datiCXF.Fondiario = True Then
                 ' Taken after the fallback, removing characters 5 to 8: the example becomes
                 ' "ABCDE0004500020000".
-                cod_particella_forfetta = cod_particellaf.Substring(0, 5) & cod_particellaf.Substring(9)
+                cod_particella_f = cod_particella.Substring(0, 5) & cod_particella.Substring(9)
             Else
-                cod_particella_forfetta = Nothing
+                cod_particella_f = Nothing
             End If
 
             ' An N_Isole of 0 means the whole vertex list is treated as a single ring.
@@ -1469,20 +1469,20 @@ Public Class ScritturaBordo
 
             If Clasgeom.CostrusciPoligono(bordo, infoPoligono) Then
 
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ALL_SVI"), cod_comune)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ALL_SVI"), cod_allegato)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODFOGLIO"), nome_foglio)
                 ' Math.Round defaults to banker's rounding: 96.5 becomes 96 and 97.5 becomes 98.
                 ' The area is in the square of the coordinate unit.
                 ShapeLib.DBFWriteDoubleAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "SUPERFICIE"), Math.Round(area))
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODPARTIC"), cod_particellaf)
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODPARTICF"), cod_particella_forfetta)
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "COMUNE"), cod_foglio)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODPARTIC"), cod_particella)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODPARTICF"), cod_particella_f)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "COMUNE"), cod_comune)
                 ShapeLib.DBFWriteIntegerAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FOGLIO"), num_foglio)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "IDMAPPA"), datiCXF.IDmappa)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NOME"), bordo.Cod_Bordo)
                 ' NUMERO holds the unpadded part before the separator, for example "45" rather
                 ' than "00045".
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NUMERO"), nome_comune)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "NUMERO"), num_particella)
 
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "SEZCENS"), sezcens)
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nparticella, "000000"))
@@ -1495,9 +1495,9 @@ Public Class ScritturaBordo
                     End If
                 Else
                     If sezcens = "_" Then
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FG_MAPPALE"), cod_foglio & "_" & num_foglio & "-" & num_bordo)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FG_MAPPALE"), cod_comune & "_" & num_foglio & "-" & num_bordo)
                     Else
-                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FG_MAPPALE"), cod_foglio & sezcens & "_" & num_foglio & "-" & num_bordo)
+                        ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "FG_MAPPALE"), cod_comune & sezcens & "_" & num_foglio & "-" & num_bordo)
                     End If
                 End If
 
@@ -1522,19 +1522,19 @@ Public Class ScritturaBordo
 
                 ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "CODMAPPA"), nomecorto)
 
-                If nome_particella Is Nothing Then
+                If denominatore Is Nothing Then
                     ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "DENOMIN"), "")
                 Else
-                    ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "DENOMIN"), nome_particella)
+                    ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "DENOMIN"), denominatore)
                 End If
 
 
-                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "SUBALTERNO"), comune)
+                ShapeLib.DBFWriteStringAttribute(infoPoligono.FilDbf, infoPoligono.maxID - 1, Clasgeom.ReturnIdField(infoPoligono.FilDbf, "SUBALTERNO"), subalterno)
 
 
-                ' num_quadro is set only when the polygon is written. The labels and the leader
+                ' id_particella is set only when the polygon is written. The labels and the leader
                 ' line read it for IDPARTIC.
-                num_quadro = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nparticella, "000000")
+                id_particella = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nparticella, "000000")
                 rett_geom.numRecord = infoPoligono.maxID
                 listRett.Add("GC_PARTICELLA", rett_geom)
 
@@ -1547,15 +1547,15 @@ Public Class ScritturaBordo
                 datiCXF.DatShape("GC_TESTOPARTICELLAAT").maxID = datiCXF.DatShape("GC_TESTOPARTICELLAAT").maxID + 1
                 info_txt = DirectCast(datiCXF.DatShape("GC_TESTOPARTICELLAAT"), InfoShape)
                 If Clasgeom.CostruisciTestoPuntiforme_perBordo(bordo, info_txt, False) Then
-                    particella = Left(nomecorto, 9) & x_particella & nome_comune & x_ecav & nome_particella & x_subalterno & comune
+                    particella = Left(nomecorto, 9) & x_particella & num_particella & x_denominatore & denominatore & x_subalterno & subalterno
 
                     ShapeLib.DBFWriteDoubleAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "ANGOLO"), bordo.A_Car)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "IDMAPPA"), datiCXF.IDmappa)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
                     ShapeLib.DBFWriteIntegerAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "DIMENSIONE"), bordo.D_Car)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "VALTESTO"), bordo.Cod_Bordo)
-                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODPARTIC"), cod_particellaf)
-                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODPARTICF"), cod_particella_forfetta)
+                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODPARTIC"), cod_particella)
+                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "CODPARTICF"), cod_particella_f)
                     ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nparticella, "000000"))
 
 
@@ -1584,7 +1584,7 @@ Public Class ScritturaBordo
                             ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "MappAlice"), sezcens & "_" & num_bordo)
                         End If
                     End If
-                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "IDPARTIC"), num_quadro)
+                    ShapeLib.DBFWriteStringAttribute(info_txt.FilDbf, info_txt.maxID - 1, Clasgeom.ReturnIdField(info_txt.FilDbf, "IDPARTIC"), id_particella)
                     rett_txt.numRecord = info_txt.maxID
                     listRett.Add("GC_TESTOPARTICELLAAT", rett_txt)
                 End If
@@ -1607,8 +1607,8 @@ Public Class ScritturaBordo
                         ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
                         ShapeLib.DBFWriteIntegerAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "DIMENSIONE"), bordo.D_Car)
                         ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "VALTESTO"), bordo.Cod_Bordo)
-                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "CODPARTIC"), cod_particellaf)
-                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "CODPARTICF"), cod_particella_forfetta)
+                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "CODPARTIC"), cod_particella)
+                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "CODPARTICF"), cod_particella_f)
                         ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nparticella, "000000"))
                         If bordo.P_Esterno(0) <> bordo.P_Interno(0) Or bordo.P_Esterno(1) <> bordo.P_Interno(1) Then
 
@@ -1617,7 +1617,7 @@ Public Class ScritturaBordo
 
                             ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "EST_INT"), "I")
                         End If
-                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "IDPARTIC"), num_quadro)
+                        ShapeLib.DBFWriteStringAttribute(infotesto.FilDbf, infotesto.maxID - 1, Clasgeom.ReturnIdField(infotesto.FilDbf, "IDPARTIC"), id_particella)
 
                         rett_txt.numRecord = infotesto.maxID
                         listRett.Add("GC_TESTOPARTICELLA", rett_txt)
@@ -1634,9 +1634,9 @@ Public Class ScritturaBordo
                 If Clasgeom.CostruisciLineaColl(infolinecol, bordo) Then
 
                     ShapeLib.DBFWriteStringAttribute(infolinecol.FilDbf, infolinecol.maxID - 1, Clasgeom.ReturnIdField(infolinecol.FilDbf, "CODMAPPA"), Left(datiCXF.NomeFile, 11))
-                    ShapeLib.DBFWriteStringAttribute(infolinecol.FilDbf, infolinecol.maxID - 1, Clasgeom.ReturnIdField(infolinecol.FilDbf, "IDPARTIC"), num_quadro)
-                    ShapeLib.DBFWriteStringAttribute(infolinecol.FilDbf, infolinecol.maxID - 1, Clasgeom.ReturnIdField(infolinecol.FilDbf, "CODPARTIC"), cod_particellaf)
-                    ShapeLib.DBFWriteStringAttribute(infolinecol.FilDbf, infolinecol.maxID - 1, Clasgeom.ReturnIdField(infolinecol.FilDbf, "CODPARTICF"), cod_particella_forfetta)
+                    ShapeLib.DBFWriteStringAttribute(infolinecol.FilDbf, infolinecol.maxID - 1, Clasgeom.ReturnIdField(infolinecol.FilDbf, "IDPARTIC"), id_particella)
+                    ShapeLib.DBFWriteStringAttribute(infolinecol.FilDbf, infolinecol.maxID - 1, Clasgeom.ReturnIdField(infolinecol.FilDbf, "CODPARTIC"), cod_particella)
+                    ShapeLib.DBFWriteStringAttribute(infolinecol.FilDbf, infolinecol.maxID - 1, Clasgeom.ReturnIdField(infolinecol.FilDbf, "CODPARTICF"), cod_particella_f)
 
                     ShapeLib.DBFWriteStringAttribute(infolinecol.FilDbf, infolinecol.maxID - 1, Clasgeom.ReturnIdField(infolinecol.FilDbf, "ID"), datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nlineacollparticella, "000000"))
                     rett_lin.numRecord = infolinecol.maxID
@@ -1652,18 +1652,18 @@ Public Class ScritturaBordo
             nomecorto = Nothing
             nome_foglio = Nothing
             num_bordo = Nothing
+            cod_allegato = Nothing
             cod_comune = Nothing
-            cod_foglio = Nothing
             num_foglio = Nothing
             sezcens = Nothing
             Pos_Slash = Nothing
             Pos_Backslash = Nothing
-            nome_comune = Nothing
-            nome_particella = Nothing
-            comune = Nothing
+            num_particella = Nothing
+            denominatore = Nothing
+            subalterno = Nothing
             esponente = Nothing
-            cod_particellaf = Nothing
-            num_foglio_pp = Nothing
+            cod_particella = Nothing
+            zeri = Nothing
             rett_geom = Nothing
             rett_txt = Nothing
             rett_lin = Nothing
