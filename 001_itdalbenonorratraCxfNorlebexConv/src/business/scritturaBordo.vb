@@ -118,9 +118,9 @@ Public Class ScritturaBordo
       gss = CreateObject("Geomedia.GeometryStorageService")
       'GEOMETRIA POL
       If bordo.N_Isole = 0 Then
-        gss.GeometryToStorage(DirectCast(BordoGeom, Intergraph.GeoMedia.PBasic.PolygonGeometry), pol)
+        gss.GeometryToStorage(BordoGeom, pol)
       Else
-        gss.GeometryToStorage(DirectCast(BordoConIsoleGeom, Intergraph.GeoMedia.PBasic.BoundaryGeometry), pol)
+        gss.GeometryToStorage(BordoConIsoleGeom, pol)
       End If
 
       If bordo.ScrivereText Then
@@ -586,9 +586,9 @@ Public Class ScritturaBordo
     recTxtOrAtt = datiCXF.MdbCXF.listaFeature.Item("GC_TESTOSTRADAAT").RecSet
 
     'Variabili contenuto
-    Dim allegatoS As String, codNome As String, codMappa As String, codNome1 As String
+    Dim nomecorto As String, codNome As String, codMappa As String, codNome1 As String
     Dim pos1 As Integer, pos2 As Integer
-    Dim cod As String, codZ As String, codessere As String
+    Dim cod As String, codZ As String, codStradaF As String
     Dim lung As Integer
     Dim pref As String
     Dim prefCod As String
@@ -598,21 +598,21 @@ Public Class ScritturaBordo
       Dim idStrada As String
       Dim prefLng As String
 
-      ' allegatoS is the first 11 characters of NomeFile. codessere below drops the last four of
+      ' nomecorto is the first 11 characters of NomeFile. codStradaF below drops the last four of
       ' those characters.
-      allegatoS = Left(bordo.NomeFile, 11)
+      nomecorto = Left(bordo.NomeFile, 11)
       If datiCXF.Fondiario = False Then
         ' The road counter is padded to 5 digits, and six zeros are appended. For example, Nstrada
-        ' = 42 gives allegatoS & "S00042000000", 23 characters. A counter with more than 5 digits
+        ' = 42 gives nomecorto & "S00042000000", 23 characters. A counter with more than 5 digits
         ' makes StrDup throw, and nothing is written for the road.
         pref = StrDup(5 - CStr(datiCXF.Nstrada).Length, "0")
-        codZ = allegatoS & "S" & pref & CStr(datiCXF.Nstrada) & "000000"
-        codessere = Nothing
+        codZ = nomecorto & "S" & pref & CStr(datiCXF.Nstrada) & "000000"
+        codStradaF = Nothing
       Else
         If bordo.Cod_Bordo = "STRADA" Then
           pref = StrDup(5 - CStr(datiCXF.Nstrada).Length, "0")
-          codZ = allegatoS & "S" & pref & CStr(datiCXF.Nstrada) & "000000"
-          codessere = Nothing
+          codZ = nomecorto & "S" & pref & CStr(datiCXF.Nstrada) & "000000"
+          codStradaF = Nothing
         Else
           ' "/" is checked before "\". When both are present, the text before the first "/" is the
           ' number, and the rest, including any "\", is the denominator.
@@ -658,20 +658,20 @@ Public Class ScritturaBordo
             ' "010".
             codMappa = Replace(cod, "S", "0")
             ' Example with a denominator: Cod_Bordo "S12/3" gives cod "S12", prefCod "00",
-            ' codMappa "012", codNome "000" and codNome1 "3". So codZ is allegatoS & "S0001200030"
-            ' & "0" & "0", which is 11 + 1 + 2 + 3 + 3 + 1 + 2 = 23 characters. codessere uses
-            ' allegatoS without its last four characters, so it is 4 characters shorter.
-            codZ = allegatoS & "S" & prefCod & codMappa & codNome & codNome1 & "00"
-            codessere = allegatoS.Substring(0, allegatoS.Length - 4) & "S" & prefCod & codMappa & codNome & codNome1 & "00"
+            ' codMappa "012", codNome "000" and codNome1 "3". So codZ is nomecorto & "S0001200030"
+            ' & "0" & "0", which is 11 + 1 + 2 + 3 + 3 + 1 + 2 = 23 characters. codStradaF uses
+            ' nomecorto without its last four characters, so it is 4 characters shorter.
+            codZ = nomecorto & "S" & prefCod & codMappa & codNome & codNome1 & "00"
+            codStradaF = nomecorto.Substring(0, nomecorto.Length - 4) & "S" & prefCod & codMappa & codNome & codNome1 & "00"
           Else
             ' Without a denominator, only leading "S" characters are stripped, and the number is
-            ' padded to 9 digits. For example, "S12" becomes "12", which gives allegatoS & "S" &
+            ' padded to 9 digits. For example, "S12" becomes "12", which gives nomecorto & "S" &
             ' "0000000" & "12" & "00", 23 characters in total. A number longer than 9 characters
             ' makes StrDup throw, and the outer handler logs it.
             cod = cod.TrimStart("S"c)
             prefCod = StrDup(9 - cod.Length, "0")
-            codZ = allegatoS & "S" & prefCod & cod & "00"
-            codessere = allegatoS.Substring(0, allegatoS.Length - 4) & "S" & prefCod & cod & "00"
+            codZ = nomecorto & "S" & prefCod & cod & "00"
+            codStradaF = nomecorto.Substring(0, nomecorto.Length - 4) & "S" & prefCod & cod & "00"
           End If
         End If
       End If
@@ -679,9 +679,9 @@ Public Class ScritturaBordo
       'Controllo lunghezza nome fondiario
       If codZ.Length > 23 Then
         GeneralComune.iLen6 = GeneralComune.iLen6 + 1
-        codZ = allegatoS & "SLNG" & GeneralComune.iLen6
+        codZ = nomecorto & "SLNG" & GeneralComune.iLen6
         prefLng = StrDup(23 - codZ.Length, "0")
-        codZ = allegatoS & "S" & prefLng & "LNG" & GeneralComune.iLen6
+        codZ = nomecorto & "S" & prefLng & "LNG" & GeneralComune.iLen6
       End If
 
       'Aggiorna la tabella
@@ -691,7 +691,7 @@ Public Class ScritturaBordo
       recGeomS.GFields("Geometry1").Value = pol
       recGeomS.GFields("CODICEMAPPA").Value = codiceMappa
       recGeomS.GFields("IDMAPPA").Value = datiCXF.IDmappa
-      recGeomS.GFields("CODSTRADAF").Value = codessere
+      recGeomS.GFields("CODSTRADAF").Value = codStradaF
       recGeomS.GFields("NOME").Value = bordo.Cod_Bordo
       ' The ID is NomeFile without its last four characters, plus Nstrada padded to at least six
       ' digits. A counter of 1234567 gives seven digits.
@@ -724,7 +724,7 @@ Public Class ScritturaBordo
         recTxtAtt.GFields("DIMENSIONE").Value = bordo.D_Car
         recTxtAtt.GFields("IDMAPPA").Value = datiCXF.IDmappa
         recTxtAtt.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-        recTxtAtt.GFields("CODSTRADAF").Value = codessere
+        recTxtAtt.GFields("CODSTRADAF").Value = codStradaF
         recTxtAtt.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nstrada, "000000")
         If (bordo.P_Esterno(0) = bordo.P_Interno(0) And bordo.P_Esterno(1) = bordo.P_Interno(1)) = False Then
           recTxtAtt.GFields("ESTERNOINTERNO").Value = "E"
@@ -753,7 +753,7 @@ Public Class ScritturaBordo
         recTxtOrAtt.GFields("DIMENSIONE").Value = bordo.D_Car
         recTxtOrAtt.GFields("IDMAPPA").Value = datiCXF.IDmappa
         recTxtOrAtt.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-        recTxtOrAtt.GFields("CODSTRADAF").Value = codessere
+        recTxtOrAtt.GFields("CODSTRADAF").Value = codStradaF
         recTxtOrAtt.GFields("ROTAZIONE").Value = bordo.A_Car
         recTxtOrAtt.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nstrada, "000000")
         If (bordo.P_Esterno(0) = bordo.P_Interno(0) And bordo.P_Esterno(1) = bordo.P_Interno(1)) = False Then
@@ -784,7 +784,7 @@ Public Class ScritturaBordo
           recTxtS.GFields("DIMENSIONE").Value = bordo.D_Car
           recTxtS.GFields("IDMAPPA").Value = datiCXF.IDmappa
           recTxtS.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-          recTxtS.GFields("CODSTRADAF").Value = codessere
+          recTxtS.GFields("CODSTRADAF").Value = codStradaF
           Try
             recTxtS.GFields("CODSTRADA").Value = codZ
             recTxtS.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nstrada, "000000")
@@ -798,9 +798,9 @@ Public Class ScritturaBordo
             End If
             recTxtS.Update()
           Catch ex As Exception When Err.Number = -2147218482 Or Err.Number = -2147218443 ' MODIFICA PER CHIAVE DUPLICATA
-            ' The handler checks two error numbers, marked as duplicate key by the existing
-            ' comment. The renumbering is done inline with the same digits-over-tail rule as
-            ' cambiacod, and the row is then rewritten and updated once more.
+            ' The handler checks two error numbers, both duplicate-key errors. The renumbering is
+            ' done inline with the same digits-over-tail rule as cambiacod, and the row is then
+            ' rewritten and updated once more.
             Dim lungCod As Integer
             GeneralComune.i_codS = GeneralComune.i_codS + 1
             If CStr(GeneralComune.i_codS).Length = 1 Then
@@ -833,7 +833,7 @@ Public Class ScritturaBordo
           recTxtOrS.GFields("ROTAZIONE").Value = bordo.A_Car
           recTxtOrS.GFields("IDMAPPA").Value = datiCXF.IDmappa
           recTxtOrS.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-          recTxtOrS.GFields("CODSTRADAF").Value = codessere
+          recTxtOrS.GFields("CODSTRADAF").Value = codStradaF
 
           Try
             recTxtOrS.GFields("CODSTRADA").Value = codZ
@@ -882,7 +882,7 @@ Public Class ScritturaBordo
           recLineaColl.AddNew()
           recLineaColl.GFields("Geometry1").Value = lin
           recLineaColl.GFields("CODICEMAPPA").Value = Left(datiCXF.NomeFile, 11)
-          recLineaColl.GFields("CODSTRADAF").Value = codessere
+          recLineaColl.GFields("CODSTRADAF").Value = codStradaF
 
           Try
             recLineaColl.GFields("CODSTRADA").Value = codZ
@@ -920,7 +920,7 @@ Public Class ScritturaBordo
       orPnt = Nothing
       orPnt1 = Nothing
       codZ = Nothing
-      allegatoS = Nothing
+      nomecorto = Nothing
       pref = Nothing
       pos1 = 0
       pos2 = 0
@@ -957,13 +957,13 @@ Public Class ScritturaBordo
   Private Sub ArchiviaAcqua(ByVal bordo As objects.Caratt_bordo)
 
     'Variabili contenuto
-    Dim codZ As String, codessere As String
-    Dim allegatoS As String = ""
+    Dim codZ As String, codAcquaF As String
+    Dim nomecorto As String = ""
     Dim pos1 As Integer, pos2 As Integer
-    Dim codMy As String = ""
+    Dim pref As String = ""
     Dim cod As String = ""
     Dim codNome1 As String = ""
-    Dim pref As String = ""
+    Dim prefLng As String = ""
     Dim codMappa As String = ""
     Dim codiceMappa As String = ""
     Dim idAcqua As String = ""
@@ -982,18 +982,18 @@ Public Class ScritturaBordo
 
     Try
       'Variabili contenuto
-      allegatoS = Left(bordo.NomeFile, 11)
+      nomecorto = Left(bordo.NomeFile, 11)
 
-      ' Example: Nacqua = 3 gives allegatoS & "A00003000000", 23 characters.
+      ' Example: Nacqua = 3 gives nomecorto & "A00003000000", 23 characters.
       If datiCXF.Fondiario = False Then
-        codMy = StrDup(5 - CStr(datiCXF.Nacqua).Length, "0")
-        codZ = allegatoS & "A" & codMy & CStr(datiCXF.Nacqua) & "000000"
-        codessere = Nothing
+        pref = StrDup(5 - CStr(datiCXF.Nacqua).Length, "0")
+        codZ = nomecorto & "A" & pref & CStr(datiCXF.Nacqua) & "000000"
+        codAcquaF = Nothing
       Else
         If bordo.Cod_Bordo = "ACQUA" Then
-          codMy = StrDup(5 - CStr(datiCXF.Nacqua).Length, "0")
-          codZ = allegatoS & "A" & codMy & CStr(datiCXF.Nacqua) & "000000"
-          codessere = Nothing
+          pref = StrDup(5 - CStr(datiCXF.Nacqua).Length, "0")
+          codZ = nomecorto & "A" & pref & CStr(datiCXF.Nacqua) & "000000"
+          codAcquaF = Nothing
         Else ' ACQUA IN SERVIZIO 
           pos1 = bordo.Cod_Bordo.IndexOf("/")
           pos2 = bordo.Cod_Bordo.IndexOf("\")
@@ -1034,13 +1034,13 @@ Public Class ScritturaBordo
             End If
             ' Every "A" in cod becomes "0": "A12" gives "012".
             codMappa = Replace(cod, "A", "0")
-            codZ = allegatoS & "A" & codAlung & codMappa & codAnome & codNome1 & "00"
-            codessere = allegatoS.Substring(0, allegatoS.Length - 4) & "A" & codAlung & codMappa & codAnome & codNome1 & "00"
+            codZ = nomecorto & "A" & codAlung & codMappa & codAnome & codNome1 & "00"
+            codAcquaF = nomecorto.Substring(0, nomecorto.Length - 4) & "A" & codAlung & codMappa & codAnome & codNome1 & "00"
           Else
             cod = cod.TrimStart("A"c)
             codAlung = StrDup(9 - cod.Length, "0")
-            codZ = allegatoS & "A" & codAlung & cod & "00"
-            codessere = allegatoS.Substring(0, allegatoS.Length - 4) & "A" & codAlung & cod & "00"
+            codZ = nomecorto & "A" & codAlung & cod & "00"
+            codAcquaF = nomecorto.Substring(0, nomecorto.Length - 4) & "A" & codAlung & cod & "00"
           End If
         End If
       End If
@@ -1048,9 +1048,9 @@ Public Class ScritturaBordo
       'Controllo lunghezza nome acqua
       If codZ.Length > 23 Then
         GeneralComune.iLen6 = GeneralComune.iLen6 + 1
-        codZ = allegatoS & "ALNG" & GeneralComune.iLen6
-        pref = StrDup(23 - codZ.Length, "0")
-        codZ = allegatoS & "A" & pref & "LNG" & GeneralComune.iLen6
+        codZ = nomecorto & "ALNG" & GeneralComune.iLen6
+        prefLng = StrDup(23 - codZ.Length, "0")
+        codZ = nomecorto & "A" & prefLng & "LNG" & GeneralComune.iLen6
       End If
 
       'Archiviazione
@@ -1062,7 +1062,7 @@ Public Class ScritturaBordo
       recGeomA.GFields("CODICEMAPPA").Value = codiceMappa
       recGeomA.GFields("IDMAPPA").Value = datiCXF.IDmappa
       recGeomA.GFields("NOME").Value = bordo.Cod_Bordo
-      recGeomA.GFields("CODACQUAF").Value = codessere
+      recGeomA.GFields("CODACQUAF").Value = codAcquaF
       'MODIFICATO IL 03/01/2006 LA CHIAVE È MERGE VALORE DI CODACQUA CON UNA STRINGA DI 6 CARATTERI CHE IN GENERALE è 000000, MA NEL CASO DI UPLOAD POTREBBE ESSERE 005046
       Try
         recGeomA.GFields("CODACQUA").Value = codZ
@@ -1095,7 +1095,7 @@ Public Class ScritturaBordo
         recTxtAtt.GFields("DIMENSIONE").Value = bordo.D_Car
         recTxtAtt.GFields("IDMAPPA").Value = datiCXF.IDmappa
         recTxtAtt.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-        recTxtAtt.GFields("CODACQUAF").Value = codessere
+        recTxtAtt.GFields("CODACQUAF").Value = codAcquaF
         Try
           recTxtAtt.GFields("CODACQUA").Value = codZ
           recTxtAtt.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000")
@@ -1131,7 +1131,7 @@ Public Class ScritturaBordo
         recTxtOrAtt.GFields("ROTAZIONE").Value = bordo.A_Car
         recTxtOrAtt.GFields("IDMAPPA").Value = datiCXF.IDmappa
         recTxtOrAtt.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-        recTxtOrAtt.GFields("CODACQUAF").Value = codessere
+        recTxtOrAtt.GFields("CODACQUAF").Value = codAcquaF
         Try
           recTxtOrAtt.GFields("CODACQUA").Value = codZ
           recTxtOrAtt.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000")
@@ -1165,7 +1165,7 @@ Public Class ScritturaBordo
           recTxtA.GFields("DIMENSIONE").Value = bordo.D_Car
           recTxtA.GFields("IDMAPPA").Value = datiCXF.IDmappa
           recTxtA.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-          recTxtA.GFields("CODACQUAF").Value = codessere
+          recTxtA.GFields("CODACQUAF").Value = codAcquaF
           Try
             recTxtA.GFields("CODACQUA").Value = codZ
             recTxtA.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000")
@@ -1209,7 +1209,7 @@ Public Class ScritturaBordo
           recTxtOrA.GFields("ROTAZIONE").Value = bordo.A_Car
           recTxtOrA.GFields("IDMAPPA").Value = datiCXF.IDmappa
           recTxtOrA.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-          recTxtOrA.GFields("CODACQUAF").Value = codessere
+          recTxtOrA.GFields("CODACQUAF").Value = codAcquaF
           Try
             recTxtOrA.GFields("CODACQUA").Value = codZ
             recTxtOrA.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nacqua, "000000")
@@ -1254,7 +1254,7 @@ Public Class ScritturaBordo
           recLineaColl.AddNew()
           recLineaColl.GFields("Geometry1").Value = lin
           recLineaColl.GFields("CODICEMAPPA").Value = Left(datiCXF.NomeFile, 11)
-          recLineaColl.GFields("CODACQUAF").Value = codessere
+          recLineaColl.GFields("CODACQUAF").Value = codAcquaF
           Try
             recLineaColl.GFields("CODACQUA").Value = codZ
             recLineaColl.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.nlineacollacqua, "000000")
@@ -1288,13 +1288,13 @@ Public Class ScritturaBordo
       txt = Nothing
       txt1 = Nothing
       codZ = Nothing
-      allegatoS = Nothing
-      codMy = Nothing
+      nomecorto = Nothing
+      pref = Nothing
       pos1 = 0
       pos2 = 0
       cod = Nothing
       codNome1 = Nothing
-      pref = Nothing
+      prefLng = Nothing
       codMappa = Nothing
       codiceMappa = Nothing
       idAcqua = Nothing
@@ -1333,13 +1333,13 @@ Public Class ScritturaBordo
     Dim recLineaColl As Intergraph.GeoMedia.PClient.GRecordset = datiCXF.MdbCXF.listaFeature.Item("GC_LINEACOLLEDIFICIO").RecSet
     Dim recTxtE As Intergraph.GeoMedia.PClient.GRecordset = datiCXF.MdbCXF.listaFeature.Item("GCN_TESTOEDIFICIO").RecSet
     Dim recTxtAtt As Intergraph.GeoMedia.PClient.GRecordset = datiCXF.MdbCXF.listaFeature.Item("GCN_TESTOEDIFICIOAT").RecSet
-    Dim recTxtE_pop As Intergraph.GeoMedia.PClient.GRecordset
+    Dim recTxtOrE As Intergraph.GeoMedia.PClient.GRecordset
     Dim recTxtOrAtt As Intergraph.GeoMedia.PClient.GRecordset
     recTxtOrAtt = datiCXF.MdbCXF.listaFeature.Item("GC_TESTOEDIFICIOAT").RecSet
-    recTxtE_pop = datiCXF.MdbCXF.listaFeature.Item("GC_TESTOEDIFICIO").RecSet
+    recTxtOrE = datiCXF.MdbCXF.listaFeature.Item("GC_TESTOEDIFICIO").RecSet
 
     'Variabili contenuto
-    Dim allegatoS As String, allegatoSV As String, codComune As String, codPart As String, codPartF As String, codNa As String
+    Dim nomecorto As String, allegatoSV As String, codComune As String, codPart As String, codPartF As String, codNa As String
     Dim foglio As Integer, pos1 As Integer, pos2 As Integer
     Dim mappaleE As String, cod As String, codNb As String, pref As String, codAlung As String, contatoreFab As String
     Dim nomeSez As String
@@ -1349,7 +1349,7 @@ Public Class ScritturaBordo
       Dim idEdificio As String
       Dim suffisso As String
 
-      allegatoS = Left(datiCXF.NomeFile, 11)
+      nomecorto = Left(datiCXF.NomeFile, 11)
       ' Cod_Bordo needs at least two characters. An empty code fails in Left, a single character
       ' fails in the Substring below, and either failure is logged by the outer handler.
       mappaleE = Left(bordo.Cod_Bordo, Len(bordo.Cod_Bordo) - 1)
@@ -1384,7 +1384,7 @@ Public Class ScritturaBordo
       End If
       '***************************** TOKEN EDIFICIO
       If cod.Length = 5 And cod.IndexOf(".") = -1 And (InStr(bordo.Cod_Bordo, "NLL") = 0) Then
-        PrintLine(log, "Attenzione: Edificio con 5 caratteri " & cod & " in: " & allegatoS)
+        PrintLine(log, "Attenzione: Edificio con 5 caratteri " & cod & " in: " & nomecorto)
         If logger.IsInfoEnabled Then
           logger.Info("Edificio con 5 caratteri " & bordo.Cod_Bordo & " di " & datiCXF.NomeFile)
         End If
@@ -1392,7 +1392,7 @@ Public Class ScritturaBordo
       ' A number longer than 5 characters is replaced in both the key and the displayed mappale by
       ' "LNG" and the shared iLen6 counter, for example "LNG4".
       If cod.Length > 5 Then
-        PrintLine(log, "Attenzione: Edificio con più di 5 caratteri " & cod & " in: " & allegatoS)
+        PrintLine(log, "Attenzione: Edificio con più di 5 caratteri " & cod & " in: " & nomecorto)
         If logger.IsInfoEnabled Then
           logger.Info("Edificio con più di 5 caratteri " & bordo.Cod_Bordo & " di " & datiCXF.NomeFile)
         End If
@@ -1432,9 +1432,9 @@ Public Class ScritturaBordo
       End If
 
       ' With no denominator, codPart is 9 + 5 + 4 + 4 = 22 characters. For example, cod "123"
-      ' gives Left(allegatoS, 9) & "00123" & "0000" & "0000". A denominator "5" takes the place of
+      ' gives Left(nomecorto, 9) & "00123" & "0000" & "0000". A denominator "5" takes the place of
       ' one padding zero: "000" & "5".
-      codPart = Left(allegatoS, 9) & pref & cod & codNb & codNa & contatoreFab & contatoreEdif
+      codPart = Left(nomecorto, 9) & pref & cod & codNb & codNa & contatoreFab & contatoreEdif
 
       ' codPartF is taken before the length cap below. An over-long building code therefore keeps
       ' its long form in CODPARTICELLAF, while CODPARTICELLA gets the "LNG" form. codPartF drops
@@ -1445,16 +1445,16 @@ Public Class ScritturaBordo
         codPartF = Nothing
       End If
 
-      ' Caps the building key at 22 characters. For example, with iLen6 = 8, Left(allegatoS, 9) &
+      ' Caps the building key at 22 characters. For example, with iLen6 = 8, Left(nomecorto, 9) &
       ' "LNG8" is 13 characters, so nine zeros are inserted and the key becomes 9 + 9 + 4 = 22
       ' characters.
       If codPart.Length > 22 Then
         GeneralComune.iLen6 = GeneralComune.iLen6 + 1
-        codPart = Left(allegatoS, 9) & "LNG" & GeneralComune.iLen6
+        codPart = Left(nomecorto, 9) & "LNG" & GeneralComune.iLen6
 
         codAlung = StrDup(22 - codPart.Length, "0")
 
-        codPart = Left(allegatoS, 9) & codAlung & "LNG" & GeneralComune.iLen6
+        codPart = Left(nomecorto, 9) & codAlung & "LNG" & GeneralComune.iLen6
       End If
 
       recGeomE.AddNew()
@@ -1502,7 +1502,7 @@ Public Class ScritturaBordo
         End If
       End If
 
-      recGeomE.GFields("CODICEMAPPA").Value = allegatoS
+      recGeomE.GFields("CODICEMAPPA").Value = nomecorto
       'MODIFICA DEL 24/02/2012
       recGeomE.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000")
       idEdificio = recGeomE.GFields("ID").Value
@@ -1574,25 +1574,25 @@ Public Class ScritturaBordo
           rett_txt.numRecord = recTxtE.RecordCount
           listRett.Add("GCN_TESTOEDIFICIO", rett_txt)
 
-          recTxtE_pop.AddNew()
-          recTxtE_pop.GFields("CODICEMAPPA").Value = Left(datiCXF.NomeFile, 11)
-          recTxtE_pop.GFields("DIMENSIONE").Value = bordo.D_Car
-          recTxtE_pop.GFields("ROTAZIONE").Value = bordo.A_Car
+          recTxtOrE.AddNew()
+          recTxtOrE.GFields("CODICEMAPPA").Value = Left(datiCXF.NomeFile, 11)
+          recTxtOrE.GFields("DIMENSIONE").Value = bordo.D_Car
+          recTxtOrE.GFields("ROTAZIONE").Value = bordo.A_Car
           If (bordo.P_Esterno(0) = bordo.P_Interno(0) And bordo.P_Esterno(1) = bordo.P_Interno(1)) = False Then
-            recTxtE_pop.GFields("ESTERNOINTERNO").Value = "E"
-            recTxtE_pop.GFields("Offset").Value = orPnt1
+            recTxtOrE.GFields("ESTERNOINTERNO").Value = "E"
+            recTxtOrE.GFields("Offset").Value = orPnt1
           Else
-            recTxtE_pop.GFields("ESTERNOINTERNO").Value = "I"
-            recTxtE_pop.GFields("Offset").Value = orPnt
+            recTxtOrE.GFields("ESTERNOINTERNO").Value = "I"
+            recTxtOrE.GFields("Offset").Value = orPnt
           End If
-          recTxtE_pop.GFields("IDmappa").Value = datiCXF.IDmappa
-          recTxtE_pop.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-          recTxtE_pop.GFields("CODPARTICELLA").Value = codPart
-          recTxtE_pop.GFields("CODPARTICELLAF").Value = codPartF
-          recTxtE_pop.GFields("IDEDIFICIO").Value = idEdificio
-          recTxtE_pop.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000")
-          recTxtE_pop.Update()
-          rett_txt.numRecord = recTxtE_pop.RecordCount
+          recTxtOrE.GFields("IDmappa").Value = datiCXF.IDmappa
+          recTxtOrE.GFields("VALORETESTO").Value = bordo.Cod_Bordo
+          recTxtOrE.GFields("CODPARTICELLA").Value = codPart
+          recTxtOrE.GFields("CODPARTICELLAF").Value = codPartF
+          recTxtOrE.GFields("IDEDIFICIO").Value = idEdificio
+          recTxtOrE.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nedificio, "000000")
+          recTxtOrE.Update()
+          rett_txt.numRecord = recTxtOrE.RecordCount
           listRett.Add("GC_TESTOEDIFICIO", rett_txt)
 
         End If  'GeneralComune.TutteTab = True Then
@@ -1618,7 +1618,7 @@ Public Class ScritturaBordo
       logger.Error("Errore nella scrittura dell'elemento Bordo Edificio " & bordo.Cod_Bordo & " del file: " & bordo.NomeFile & " (funzione ArchiviaEdificio): " + ex.Message & "; " & ex.StackTrace)
       PrintLine(log, "Errore: nella scrittura dell'elemento Bordo Edificio " & bordo.Cod_Bordo & " del file: " & datiCXF.NomeFile & " " & ex.Message)
     Finally
-      allegatoS = Nothing
+      nomecorto = Nothing
       mappaleE = Nothing
       allegatoSV = Nothing
       codComune = Nothing
@@ -1650,7 +1650,7 @@ Public Class ScritturaBordo
       recLineaColl = Nothing
 
       recTxtAtt = Nothing
-      recTxtE_pop = Nothing
+      recTxtOrE = Nothing
       recTxtOrAtt = Nothing
 
       If BordoGeom IsNot Nothing Then
@@ -1663,7 +1663,7 @@ Public Class ScritturaBordo
         BordoConIsoleGeom = Nothing
       End If
 
-      recTxtE_pop = Nothing
+      recTxtOrE = Nothing
       recTxtOrAtt = Nothing
 
     End Try
@@ -1676,7 +1676,7 @@ Public Class ScritturaBordo
   Private Sub ArchiviaParticella(ByVal bordo As objects.Caratt_bordo)
     'variabili locali
 
-    Dim allegatoS As String = ""
+    Dim nomecorto As String = ""
     Dim codMappa As String = ""
     Dim codNome1 As String = ""
     Dim allegatoSV As String = ""
@@ -1685,14 +1685,14 @@ Public Class ScritturaBordo
     Dim cod As String = ""
     Dim codNome As String = ""
     Dim codSub As String = ""
-    Dim a_text As String = ""
+    Dim esponente As String = ""
     Dim codNome2 As String = ""
     Dim codNome1sub As String = ""
     Dim suffissoP As String = ""
     Dim codPart As String
     Dim codPartF As String
     Dim codAlung As String
-    Dim lunghezza As Double
+    Dim area As Double
     Dim foglio As Integer
     Dim pos1 As Integer, pos2 As Integer
 
@@ -1701,17 +1701,17 @@ Public Class ScritturaBordo
     Dim recLineaColl As Intergraph.GeoMedia.PClient.GRecordset = datiCXF.MdbCXF.listaFeature.Item("GC_LINEACOLLPARTICELLA").RecSet
     Dim recTxtP As Intergraph.GeoMedia.PClient.GRecordset = datiCXF.MdbCXF.listaFeature.Item("GCN_TESTOPARTICELLA").RecSet
     Dim RecTxtA As Intergraph.GeoMedia.PClient.GRecordset = datiCXF.MdbCXF.listaFeature.Item("GCN_TESTOPARTICELLAAT").RecSet
-    Dim recTxtP_pop As Intergraph.GeoMedia.PClient.GRecordset
+    Dim recTxtOrP As Intergraph.GeoMedia.PClient.GRecordset
     Dim recOrPntAtt As Intergraph.GeoMedia.PClient.GRecordset
-    recTxtP_pop = datiCXF.MdbCXF.listaFeature.Item("GC_TESTOPARTICELLA").RecSet
+    recTxtOrP = datiCXF.MdbCXF.listaFeature.Item("GC_TESTOPARTICELLA").RecSet
     recOrPntAtt = datiCXF.MdbCXF.listaFeature.Item("GC_TESTOPARTICELLAAT").RecSet
 
     Try
       Dim valTxt As String
-      Dim suffissoT As String
+      Dim estInt As String
       Dim IDPart As String
 
-      allegatoS = Left(datiCXF.NomeFile, 11)
+      nomecorto = Left(datiCXF.NomeFile, 11)
       codMappa = Left(datiCXF.NomeFile, 9)
       codNome1 = bordo.Cod_Bordo
       allegatoSV = datiCXF.NomeFile.Substring(9, 2)
@@ -1740,13 +1740,13 @@ Public Class ScritturaBordo
         cod = bordo.Cod_Bordo
       End If
 
-      a_text = bordo.Cod_Bordo.Substring(bordo.Cod_Bordo.Length - 1)
+      esponente = bordo.Cod_Bordo.Substring(bordo.Cod_Bordo.Length - 1)
 
       ' codSub is filled only for codes without "NLL". Otherwise it stays "" and is padded to
       ' "0000" below.
       If (InStr(bordo.Cod_Bordo, "NLL")) = 0 Then
-        If (Asc(a_text) <= 48 And Asc(a_text) >= 57) = True Then
-          codSub = a_text
+        If (Asc(esponente) <= 48 And Asc(esponente) >= 57) = True Then
+          codSub = esponente
         Else
           codSub = ""
         End If
@@ -1754,13 +1754,13 @@ Public Class ScritturaBordo
 
 
       If cod.Length = 5 And cod.IndexOf(".") = -1 And (InStr(bordo.Cod_Bordo, "NLL")) = 0 Then  'AGGIUNTA LA FUNZIONE PER NON CONTROLLARE LE NLL
-        PrintLine(log, "Attenzione: Particella con 5 caratteri " & cod & " in: " & allegatoS)
+        PrintLine(log, "Attenzione: Particella con 5 caratteri " & cod & " in: " & nomecorto)
         If logger.IsInfoEnabled Then
           logger.Info("Particella con 5 caratteri  " & bordo.Cod_Bordo & " di " & datiCXF.NomeFile)
         End If
       End If
       If cod.Length > 5 Then
-        PrintLine(log, "Attenzione: Particella con più di 5 caratteri " & cod & " in: " & allegatoS)
+        PrintLine(log, "Attenzione: Particella con più di 5 caratteri " & cod & " in: " & nomecorto)
         If logger.IsInfoEnabled Then
           logger.Info("Particella con più di 5 caratteri  " & bordo.Cod_Bordo & " di " & datiCXF.NomeFile)
         End If
@@ -1807,9 +1807,9 @@ Public Class ScritturaBordo
 
       If codPart.Length > 22 Then
         GeneralComune.iLen6 = GeneralComune.iLen6 + 1
-        codPart = Left(allegatoS, 9) & "LNG" & GeneralComune.iLen6
+        codPart = Left(nomecorto, 9) & "LNG" & GeneralComune.iLen6
         codAlung = StrDup(22 - codPart.Length, "0")
-        codPart = Left(allegatoS, 9) & codAlung & "LNG" & GeneralComune.iLen6
+        codPart = Left(nomecorto, 9) & codAlung & "LNG" & GeneralComune.iLen6
       End If
 
       ' Unlike the building code, codPartF here is cut after the 22-character cap. The short form
@@ -1878,21 +1878,21 @@ Public Class ScritturaBordo
         ' The area is measured from BordoGeom or BordoConIsoleGeom. This is why
         ' PredisponeGeometria leaves those two fields alive, and why they are released only in the
         ' Finally of each Archivia method.
-        lunghezza = calcolaAreaGeomedia(BordoGeom, bordo.Cod_Bordo)
+        area = calcolaAreaGeomedia(BordoGeom, bordo.Cod_Bordo)
       Else
-        lunghezza = calcolaAreaGeomedia(BordoConIsoleGeom, bordo.Cod_Bordo)
+        area = calcolaAreaGeomedia(BordoConIsoleGeom, bordo.Cod_Bordo)
       End If
 
       ' A failed measure has already returned 0, so this branch and the rounding agree on 0.
-      If lunghezza <> 0 Then
+      If area <> 0 Then
         ' Math.Round with no mode rounds halves to the even neighbour. For example, 12.5 is stored
         ' as 12 and 13.5 as 14.
-        recGeomP.GFields("SUPERFICIE").Value = Math.Round(lunghezza)
+        recGeomP.GFields("SUPERFICIE").Value = Math.Round(area)
       Else
         recGeomP.GFields("SUPERFICIE").Value = 0
       End If
 
-      recGeomP.GFields("CODICEMAPPA").Value = allegatoS
+      recGeomP.GFields("CODICEMAPPA").Value = nomecorto
       If codNome Is Nothing Then
         recGeomP.GFields("DENOMINATORE").Value = ""
       Else
@@ -1909,7 +1909,7 @@ Public Class ScritturaBordo
       listRett.Add("GC_PARTICELLA", rett_geom)
 
       'COSTRUZIONE TESTO IMMISSIONE
-      valTxt = Left(allegatoS, 9) & codNome2 & cod & codNome1sub & codNome & suffissoP & codSub
+      valTxt = Left(nomecorto, 9) & codNome2 & cod & codNome1sub & codNome & suffissoP & codSub
       'TABELLE DEL TESTO
 
       If bordo.ScrivereText = True Then
@@ -1920,10 +1920,10 @@ Public Class ScritturaBordo
 
         If (bordo.P_Esterno(0) = bordo.P_Interno(0) And bordo.P_Esterno(1) = bordo.P_Interno(1)) = False Then
           RecTxtA.GFields("ESTERNOINTERNO").Value = "E"
-          suffissoT = "E"
+          estInt = "E"
         Else
           RecTxtA.GFields("ESTERNOINTERNO").Value = "I"
-          suffissoT = "I"
+          estInt = "I"
         End If
 
         If datiCXF.Fondiario = False Then
@@ -1963,10 +1963,10 @@ Public Class ScritturaBordo
 
         If (bordo.P_Esterno(0) = bordo.P_Interno(0) And bordo.P_Esterno(1) = bordo.P_Interno(1)) = False Then
           recOrPntAtt.GFields("ESTERNOINTERNO").Value = "E"
-          suffissoT = "E"
+          estInt = "E"
         Else
           recOrPntAtt.GFields("ESTERNOINTERNO").Value = "I"
-          suffissoT = "I"
+          estInt = "I"
         End If
 
         If datiCXF.Fondiario = False Then
@@ -2021,27 +2021,27 @@ Public Class ScritturaBordo
           rett_txt.numRecord = recTxtP.RecordCount
           listRett.Add("GCN_TESTOPARTICELLA", rett_txt)
 
-          recTxtP_pop.AddNew()
-          recTxtP_pop.GFields("CODICEMAPPA").Value = Left(datiCXF.NomeFile, 11)
-          recTxtP_pop.GFields("CODPARTICELLA").Value = codPart
-          recTxtP_pop.GFields("CODPARTICELLAF").Value = codPartF
-          recTxtP_pop.GFields("DIMENSIONE").Value = bordo.D_Car
-          recTxtP_pop.GFields("ROTAZIONE").Value = bordo.A_Car
+          recTxtOrP.AddNew()
+          recTxtOrP.GFields("CODICEMAPPA").Value = Left(datiCXF.NomeFile, 11)
+          recTxtOrP.GFields("CODPARTICELLA").Value = codPart
+          recTxtOrP.GFields("CODPARTICELLAF").Value = codPartF
+          recTxtOrP.GFields("DIMENSIONE").Value = bordo.D_Car
+          recTxtOrP.GFields("ROTAZIONE").Value = bordo.A_Car
 
           If (bordo.P_Esterno(0) = bordo.P_Interno(0) And bordo.P_Esterno(1) = bordo.P_Interno(1)) = False Then
-            recTxtP_pop.GFields("ESTERNOINTERNO").Value = "E"
-            recTxtP_pop.GFields("Geometry1").Value = orPnt1
+            recTxtOrP.GFields("ESTERNOINTERNO").Value = "E"
+            recTxtOrP.GFields("Geometry1").Value = orPnt1
           Else
-            recTxtP_pop.GFields("ESTERNOINTERNO").Value = "I"
-            recTxtP_pop.GFields("Geometry1").Value = orPnt
+            recTxtOrP.GFields("ESTERNOINTERNO").Value = "I"
+            recTxtOrP.GFields("Geometry1").Value = orPnt
           End If
-          recTxtP_pop.GFields("IDMAPPA").Value = datiCXF.IDmappa
-          recTxtP_pop.GFields("IDPARTICELLA").Value = IDPart
-          recTxtP_pop.GFields("VALORETESTO").Value = bordo.Cod_Bordo
-          recTxtP_pop.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nparticella, "000000")
-          recTxtP_pop.Update()
+          recTxtOrP.GFields("IDMAPPA").Value = datiCXF.IDmappa
+          recTxtOrP.GFields("IDPARTICELLA").Value = IDPart
+          recTxtOrP.GFields("VALORETESTO").Value = bordo.Cod_Bordo
+          recTxtOrP.GFields("ID").Value = datiCXF.NomeFile.Substring(0, datiCXF.NomeFile.Length - 4) & Format(datiCXF.Nparticella, "000000")
+          recTxtOrP.Update()
 
-          rett_txt.numRecord = recTxtP_pop.RecordCount
+          rett_txt.numRecord = recTxtOrP.RecordCount
           listRett.Add("GC_TESTOPARTICELLA", rett_txt)
         End If '--- IF GeneralComune.TutteTab = True
 
@@ -2068,7 +2068,7 @@ Public Class ScritturaBordo
 
       PrintLine(log, "Errore:  nella scrittura dell'elemento Bordo Particella " & bordo.Cod_Bordo & " del file: " & datiCXF.NomeFile & " " & ex.Message)
     Finally
-      allegatoS = Nothing
+      nomecorto = Nothing
       codMappa = Nothing
       codNome1 = Nothing
       allegatoSV = Nothing
@@ -2080,7 +2080,7 @@ Public Class ScritturaBordo
       cod = Nothing
       codNome = Nothing
       codSub = Nothing
-      a_text = Nothing
+      esponente = Nothing
       codPart = Nothing
       codAlung = Nothing
 
@@ -2097,7 +2097,7 @@ Public Class ScritturaBordo
       recTxtP = Nothing
       recLineaColl = Nothing
       RecTxtA = Nothing
-      recTxtP_pop = Nothing
+      recTxtOrP = Nothing
       recOrPntAtt = Nothing
 
       If BordoGeom IsNot Nothing Then
@@ -2110,7 +2110,7 @@ Public Class ScritturaBordo
         BordoConIsoleGeom = Nothing
       End If
 
-      recTxtP_pop = Nothing
+      recTxtOrP = Nothing
       recOrPntAtt = Nothing
 
     End Try
