@@ -142,19 +142,19 @@ Public Class RicercaNomeComune
 
     Public Function getPathCartellaConfig() As String
         Dim pathCartellaConfig As String
-        Dim cartelladocairo As String
+        Dim cartellaDati As String
         Dim cartellaDocumenti As String
         Try
             'prendo cartella common dati e documenti.
-            cartelladocairo = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+            cartellaDati = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
             cartellaDocumenti = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal)
             ' The result has no trailing backslash, so callers append "\" plus the file name.
-            pathCartellaConfig = cartelladocairo & "\Dalbeno\Cxf2ShapeConverter"
+            pathCartellaConfig = cartellaDati & "\Dalbeno\Cxf2ShapeConverter"
             Return pathCartellaConfig
         Catch ex As Exception
             Return Nothing
         Finally
-            cartelladocairo = Nothing
+            cartellaDati = Nothing
             cartellaDocumenti = Nothing
             pathCartellaConfig = Nothing
         End Try
